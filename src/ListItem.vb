@@ -1,0 +1,73 @@
+Public Class SortListArray
+    Implements IComparer
+
+    Private _Ascending As Boolean = True
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal Ascending As Boolean)
+        _Ascending = Ascending
+    End Sub
+
+    Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer _
+                     Implements IComparer.Compare
+
+        If _Ascending Then
+            ' Both arguments must be ListItem or the cast throws; the comparison ignores case.
+            Return New CaseInsensitiveComparer().Compare(CType(x, ListItem).mRealName, CType(y, ListItem).mRealName)
+        Else
+            ' Descending order compares ToString, which is the display Name, with y and x swapped,
+            ' not the sort name.
+            Return New CaseInsensitiveComparer().Compare(y.ToString(), x.ToString())
+        End If
+    End Function
+
+End Class
+
+Public Class ListItem
+    Private mID As Integer
+    Private mName As String
+    Private mFile As String
+    Public mRealName As String
+    Public Sub New(ByVal ID As Integer, ByVal Name As String, Optional ByVal tFile As String = "", Optional ByVal RealName As String = "")
+        mID = ID
+        mName = Name
+        mRealName = RealName
+        ' An empty sort name falls back to the display name, so every item built here has a sort
+        ' key.
+        If RealName = "" Then
+            mRealName = mName
+        End If
+        mFile = tFile
+    End Sub
+    Public Sub New()
+    End Sub
+    Public Property ID() As Integer
+        Get
+            Return mID
+        End Get
+        Set(ByVal Value As Integer)
+            mID = Value
+        End Set
+    End Property
+    Public Property Name() As String
+        Get
+            Return mName
+        End Get
+        Set(ByVal Value As String)
+            mName = Value
+        End Set
+    End Property
+    Public Property File() As String
+        Get
+            Return mFile
+        End Get
+        Set(ByVal Value As String)
+            mFile = Value
+        End Set
+    End Property
+    Public Overrides Function ToString() As String
+        Return mName
+    End Function
+End Class
