@@ -1,0 +1,3 @@
+Public Enum UnitDecisionSubEnum
+    NoUnitDecision = 0
+End Enum
