@@ -6,7 +6,7 @@ Imports System.Drawing.Imaging
 ''' the size its callers expect: AddSprite registers an id with its size at variant 0 (variant 1 is
 ''' twice as large, variant -1 half, as the hex zoom levels 128 x 96 / 64 x 48 / 32 x 24) and a
 ''' style (a light-grey box with a thin border, transparent, or a white hex mask). Ids nobody
-''' registered (scenario pictures) get the default 64 x 64 box. The bitmaps are made once and
+''' registered (the scenario's symbols and pictures) get a blank 38 x 38 (counter-sized) one. The bitmaps are made once and
 ''' cached. simpleByteCacheSet/simpleByteCacheObj hold the pixel caches CustomBitmapClass builds.
 ''' </summary>
 Public Module BitmapStore
@@ -43,7 +43,7 @@ Public Module BitmapStore
         SyncLock Cache
             If Cache.TryGetValue(key, bmp) Then Return bmp
             Dim size As Size = SpriteSize(id, tvariant)
-            Dim style As Integer = StyleBox
+            Dim style As Integer = StyleTransparent
             If id > 0 And id <= SpriteCounter Then style = SpriteStyle(id)
             bmp = MakePlaceholder(size.Width, size.Height, style)
             Cache(key) = bmp
@@ -60,8 +60,8 @@ Public Module BitmapStore
     End Function
 
     Private Function SpriteSize(ByVal id As Integer, ByVal tvariant As Integer) As Size
-        Dim w As Integer = 64
-        Dim h As Integer = 64
+        Dim w As Integer = 38
+        Dim h As Integer = 38
         If id > 0 And id <= SpriteCounter Then
             w = SpriteWidth(id)
             h = SpriteHeight(id)

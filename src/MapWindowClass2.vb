@@ -71,6 +71,13 @@ Public Class MapWindowClass2
                 Next
             Next
         Next
+        If game.EditObj.MapPopupMode Then
+            Dim tip As String = "Choose a marked hex for the card (right click: cancel)"
+            If game.EditObj.PopupValue = 3 Then tip = "Choose a marked unit for the card (right click: cancel)"
+            If game.EditObj.PopupValue = 30 Then tip = "Click marked units to add or remove attackers (right click: back to the attack)"
+            DrawMod.DrawBlock(g, 0, 0, w, 24, 0, 0, 0, 180)
+            DrawMod.DrawTextColoured(g, tip, game.BradatroFont4, 8, 4, Color.White)
+        End If
         g.Dispose()
     End Sub
 
@@ -205,11 +212,95 @@ Public Class MapWindowClass2
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
         Dim rv As New WindowReturnClass
-        If b <> 1 Then Return rv
         Dim c As Coordinate = ScreenToHex(x, y)
+        If game.EditObj.MapPopupMode Then Return PopupClick(c, b)
+        If b <> 1 Then Return rv
         If Not c.onmap Then Return rv
         Return UdsClickUnit(c.x, c.y, c.map, False)
     End Function
+
+    ''' <summary>
+    ''' A click while the map stands in for popup 1 (choose a hex for a card), 3 (choose a unit for
+    ''' a card) or 30 (choose attackers): a hex the card's pre-event marked (AreaCode(AreaSlot) =
+    ''' AreaValue), or a unit marked TempUnitSelectable, is chosen and the card played; for 30 a
+    ''' marked unit is added to or taken from TempUnitList. The right button ends the choice: 1 and 3
+    ''' without playing, 30 back to the attack window (popup 22).
+    ''' </summary>
+    Public Function PopupClick(ByVal c As Coordinate, ByVal b As Integer) As WindowReturnClass
+        Dim rv As New WindowReturnClass
+        Dim unr As Integer = -1
+        If c.onmap Then
+            With game.Data.MapObj(c.map).HexObj(c.x, c.y)
+                For i As Integer = .UnitCounter To 0 Step -1
+                    If game.Data.UnitObj(.UnitList(i)).TempUnitSelectable Then
+                        unr = .UnitList(i)
+                        Exit For
+                    End If
+                Next
+            End With
+        End If
+        If b <> 1 Then
+            game.EditObj.MapPopupMode = False
+            If game.EditObj.PopupValue = 30 Then
+                game.EditObj.PopupValue = 22
+                rv.AddCommand(5, 10)
+            Else
+                EndMapPopup(rv)
+            End If
+            rv.SetFlag(True)
+            Return rv
+        End If
+        If Not c.onmap Then Return rv
+        Select Case game.EditObj.PopupValue
+            Case 1
+                If game.EditObj.AreaSlot > -1 AndAlso game.Data.MapObj(c.map).HexObj(c.x, c.y).AreaCode(game.EditObj.AreaSlot) <> game.EditObj.AreaValue Then Return rv
+                game.EditObj.AreaX = c.x
+                game.EditObj.AreaY = c.y
+                game.EditObj.AreaMap = c.map
+                PlayChosenCard(rv)
+            Case 3
+                If unr = -1 Then Return rv
+                game.EditObj.UnitSelected = unr
+                PlayChosenCard(rv)
+            Case 30
+                If unr = -1 Then Return rv
+                If game.EditObj.TempUnitList.CheckIfPresent(unr) Then
+                    game.EditObj.TempUnitList.remove(unr)
+                Else
+                    game.EditObj.TempUnitList.add(unr)
+                End If
+                dostuff()
+        End Select
+        rv.SetFlag(True)
+        Return rv
+    End Function
+
+    ' Plays EditObj.DoCardSlot (a unit's hand card when EditObj.HandCard is set, else a slot of the
+    ' regime's hand) on the chosen target, then ends the choice; an event's text follows as popup 21.
+    Private Sub PlayChosenCard(ByVal rv As WindowReturnClass)
+        game.EditObj.MapPopupMode = False
+        game.EditObj.UDSpopupText = ""
+        If game.EditObj.HandCard > -1 Then
+            game.ProcessingObj.PlayCard(game.EditObj.DoCardSlot)
+        Else
+            game.ProcessingObj.PlayCard(game.Data.Turn, game.EditObj.DoCardSlot, False)
+        End If
+        game.EditObj.DoCardSlot = -1
+        game.EditObj.HandCard = -1
+        EndMapPopup(rv)
+        If game.EditObj.UDSpopupText <> "" Then
+            game.EditObj.PopupValue = 21
+            rv.AddCommand(5, 10)
+        End If
+    End Sub
+
+    Private Sub EndMapPopup(ByVal rv As WindowReturnClass)
+        Dim d As EditClass.AfterPopUpRefresh = game.EditObj.MyDelegate
+        game.EditObj.MyDelegate = Nothing
+        If d IsNot Nothing Then d.Invoke()
+        dostuff()
+        rv.AddCommand(WindowReturnClass.ECommand.DoNextAfterUDS, Enums.UDScode.messageDOALLCONTENTS)
+    End Sub
 
     ''' <summary>
     ''' Selects hex (x, y) of map: SelectX/SelectY and MapSelected. With keepUnit the caller has put

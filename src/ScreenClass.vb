@@ -336,8 +336,12 @@ Public Class ScreenClass
                 Case 5
                     ' 14: the new popup replaces the sender when that is a popup; 10: over it.
                     Dim nr As Integer = WindowNr(sender)
-                    If value = 14 And nr > -1 AndAlso WindowPopup(nr) Then RemoveWindow(sender)
-                    OpenPopup(Nothing)
+                    Dim caller As WindowClass = sender
+                    If value = 14 And nr > -1 AndAlso WindowPopup(nr) Then
+                        caller = sender.LowerWindow
+                        RemoveWindow(sender)
+                    End If
+                    OpenPopup(Nothing, caller)
                 Case 6
                     ClosePopup(sender)
                 Case WindowCommandEnum.fromWindowClassSetBuildStep, WindowCommandEnum.fromWindowClassDoBuildStep, WindowCommandEnum.fromWindowClassQueueBuildStep
@@ -353,7 +357,7 @@ Public Class ScreenClass
     Private Sub DoUDSCommand(ByVal sender As WindowClass, ByVal code As Integer, ByVal refreshSender As Boolean)
         Select Case code
             Case Enums.UDScode.UDS_popup, Enums.UDScode.UDS_popupShowWithClickHere
-                OpenPopup(If(refreshSender, sender, Nothing))
+                OpenPopup(If(refreshSender, sender, Nothing), sender)
             Case Enums.UDScode.messageDOALLCONTENTS, Enums.UDScode.messageUNITACTIONOK
                 RefreshAll(sender)
             Case Enums.UDScode.messageSETVIEWEXTRAMODE
@@ -368,13 +372,41 @@ Public Class ScreenClass
     ''' The popup window for EditObj.PopupValue (0 messages, 1 choose a hex, 2 hand card, 3 choose a
     ''' unit, 4 officer, 7 battle, 22 attack ...), or Nothing when there is none for that number.
     ''' </summary>
-    Public Overridable Function CreatePopup(ByVal popupValue As Integer) As WindowClass
+    Public Overridable Function CreatePopup(ByVal popupValue As Integer, ByVal caller As WindowClass) As WindowClass
+        Dim r As Rectangle = MapRect()
+        Select Case popupValue
+            Case 0, 5, 21
+                Return New PopupMessageWindowClass(game, caller, r)
+            Case 1, 3, 30
+                ' Choosing a hex, a unit or attackers happens on the map itself.
+                game.EditObj.MapPopupMode = True
+                SetDirty(GetWindow(GetType(MapWindowClass2)))
+                Return Nothing
+            Case 2
+                Return New PopupHandCardWindowClass(game, caller, r)
+            Case 4
+                Return New PopupOfficerWindowClass(game, caller, r)
+            Case 6
+                Return New PopupSubformationWindowClass(game, caller, r)
+            Case 10
+                Return New PopupQuestionWindowClass(game, caller, r)
+            Case 26
+                Return New PopupTransportWindowClass(game, caller, r)
+            Case 27
+                Return New PopupBattlegroupWindowClass(game, caller, r)
+            Case 31
+                Return New PopupSetHQWindowClass(game, caller, r)
+            Case 32, 33
+                Return New PopupBridgeWindowClass(game, caller, r)
+            Case 35
+                Return New PopupAutoMoveWindowClass(game, caller, r)
+        End Select
         Return Nothing
     End Function
 
     ''' <summary>Opens popup EditObj.PopupValue on top; refreshOnClose is rebuilt when it closes.</summary>
-    Public Sub OpenPopup(ByVal refreshOnClose As WindowClass)
-        Dim w As WindowClass = CreatePopup(game.EditObj.PopupValue)
+    Public Sub OpenPopup(ByVal refreshOnClose As WindowClass, Optional ByVal caller As WindowClass = Nothing)
+        Dim w As WindowClass = CreatePopup(game.EditObj.PopupValue, caller)
         If w Is Nothing Then Exit Sub
         AddWindow(w, PopupID, True)
         PopupRefresh(WindowNr(w)) = refreshOnClose
