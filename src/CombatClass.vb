@@ -1,8 +1,9 @@
 ''' <summary>
 ''' The combat engine (game.TempCombat). InitBattle takes the attackers (EditObj.TempUnitList) and the
 ''' defenders on the target hex and splits their subformations into individuals (IList, one per Qty);
-''' DoRound resolves one round of fire (losses, retreats, panic, out of AP) until BattleEnded is set;
-''' EndBattle applies the result to game.Data once. A DryRun instance (the odds preview) never writes
+''' DoRound resolves one round of fire (losses, retreats, panic, out of AP) until BattleEnded is set,
+''' and as the battle ends the attackers pay their AP; EndBattle applies the rest of the result to
+''' game.Data once. A DryRun instance (the odds preview) never writes
 ''' game data and calls no event hooks.
 ''' </summary>
 Public Class CombatClass
@@ -43,6 +44,8 @@ Public Class CombatClass
     Private Const RANGEDROUNDS As Integer = 3
     ' Units of fewer individuals than this are a small battlegroup (-20% attack).
     Private Const SMALLSIZE As Integer = 10
+    ' Share of the hit chance attval / (attval + defval) that kills.
+    Private Const KILLCHANCE As Double = 0.25
 
     Public game As GameClass
     Public UCounter As Integer = -1
@@ -83,9 +86,11 @@ Public Class CombatClass
     Public DryRun As Boolean
     Public CustomCalls As CustomCombatCalls
     ' The factors of the last ShotValues call: 0 readiness, 1 experience, 2 attack type, 3 river,
-    ' 4 landscape attack, 5 landscape defence, 6 entrenchment, 7 landscape hit points, 8 attack type
-    ' hit points, 9 dice, 10 early round, 11 small battlegroup.
+    ' 4 landscape attack, 5 landscape defence, 6 entrenchment, 7 (unused), 8 attack type hit points,
+    ' 9 dice, 10 early round, 11 small battlegroup.
     Public LastMods(11) As Single
+    ' Per custom modifier m (CustomCombatCalls.numberOfMods): factor on attval at 2m, on defval at 2m+1.
+    Public LastCustomMods() As Single = New Single() {}
 
     Private rand As Random
     ' Individuals per UList entry at the start.
@@ -273,7 +278,11 @@ Public Class CombatClass
                 ind.IvisibleFromRound = visible
                 IList(ICounter) = ind
                 If side = 0 Then
-                    ind.IEntrench = s.CurrentEntrench
+                    ' The landscape adds its entrenchment (DefBonus) up to its maximum (DefBonusMax).
+                    Dim lt As LandscapeTypeClass = d.LandscapeTypeObj(d.MapObj(TargetMap).HexObj(TargetX, TargetY).LandscapeType)
+                    Dim grp As Integer = Math.Max(0, Math.Min(99, d.SFTypeObj(s.Type).UnitGroup))
+                    ind.IEntrench = s.CurrentEntrench + CInt(lt.DefBonus(grp))
+                    If lt.DefBonusMax(grp) > 0 Then ind.IEntrench = Math.Min(ind.IEntrench, CInt(lt.DefBonusMax(grp)))
                     If Hooks() Then ind.IEntrench = CustomCalls.EntrenchModifier(Me, ICounter, TargetX, TargetY, ind.IEntrench)
                 End If
                 UStartCount(UCounter) += 1
@@ -326,8 +335,9 @@ Public Class CombatClass
         Dim limit As Integer = FrontLimit(side)
         Dim c As New List(Of Integer)
         For i As Integer = 0 To ICounter
+            If IList(i).IAttacker <> side Then Continue For
             IList(i).IFront = False
-            If IList(i).IAttacker = side AndAlso Fighting(i) Then c.Add(i)
+            If Fighting(i) Then c.Add(i)
         Next
         Shuffle(c)
         Dim used As Integer = 0
@@ -354,7 +364,7 @@ Public Class CombatClass
 
     ''' <summary>
     ''' One round: both sides' front individuals fire once at a random enemy at the front (in a ranged
-    ''' attack only the attackers fire); a shot kills with chance attval / (attval + defval). Then each
+    ''' attack only the attackers fire); a shot kills with chance 25% x attval / (attval + defval). Then each
     ''' unit pays AP (attackers), checks its losses against the retreat threshold and may panic, and
     ''' the battle ends when a side has nobody left fighting or the round cap is reached.
     ''' </summary>
@@ -409,8 +419,22 @@ Public Class CombatClass
                 If IList(i).IKilled > 0 Then lost(IList(i).IAttacker) += 1
             Next
             game.EditObj.CombatOneSentence = "The attacker lost " & lost(1).ToString & " and the defender " & lost(0).ToString & " troops."
+            PayAp()
             If EventHooks() Then CustomCalls.EndCombatCall(Me, game)
         End If
+    End Sub
+
+    ' When the battle ends: the attackers' fighting subformations pay the AP spent (UApSpend), so the
+    ' battle window's end view shows the AP left.
+    Private Sub PayAp()
+        Dim paid As New HashSet(Of Integer)
+        For i As Integer = 0 To ICounter
+            If IList(i).IAttacker = 1 AndAlso Not paid.Contains(IList(i).ISFNr) Then
+                paid.Add(IList(i).ISFNr)
+                Dim s As SFClass = game.Data.SFObj(IList(i).ISFNr)
+                s.Ap = Math.Max(0, s.Ap - UList(IList(i).IUlistNr).UApSpend)
+            End If
+        Next
     End Sub
 
     ' One shot of individual a at individual t; True when t is killed by it.
@@ -420,7 +444,7 @@ Public Class CombatClass
         Dim attval, defval As Single
         ShotValues(a, t, isCounter, True, attval, defval, s9)
         Dim result As Integer = 0
-        If attval > 0 AndAlso rand.NextDouble() * (attval + defval) < attval Then result = 1
+        If attval > 0 AndAlso rand.NextDouble() * (attval + defval) < attval * KILLCHANCE Then result = 1
         If EventHooks() Then result = CustomCalls.IndividualCombatCall_ResultModifier(result, Me, game, a, t, isCounter, attval, defval, s9)
 
         Dim ia As IndividualClass = IList(a)
@@ -448,9 +472,10 @@ Public Class CombatClass
     ''' attval = AttackPower (attacker) or DefencePower (defender firing back) against t's unit group,
     ''' x readiness (50%..100%), x experience (up to +50%), x attack type, x AI help, x dice, x early
     ''' round (-20% for attackers in round 1), x small battlegroup (-20%), x terrain (river attack
-    ''' penalty x SF type's CombatModAtt for the landscape / landscape DefBonus for t's group).
-    ''' defval = t's HitPoints (0 read as 10) x CombatModDef of the landscape and entrenchment (defenders)
-    ''' or x the attack type's hit points (attackers). shot = False for the preview (no per-shot hooks).
+    ''' penalty x the firing attacker's CombatModAtt for the target hex's landscape / the defending
+    ''' target's CombatModDef for it). defval = t's HitPoints (0 read as 10) x entrenchment (defenders,
+    ''' +0.5% a point) or x the attack type's hit points (attackers). shot = False for the preview (no
+    ''' per-shot hooks).
     ''' </summary>
     Public Sub ShotValues(ByVal a As Integer, ByVal t As Integer, ByVal isCounter As Boolean, ByVal shot As Boolean, ByRef attval As Single, ByRef defval As Single, ByRef s9 As String)
         Dim d As DataClass = game.Data
@@ -488,7 +513,8 @@ Public Class CombatClass
         attval = attval * LastMods(0) * LastMods(1) * LastMods(2) * LastMods(9) * LastMods(10) * LastMods(11) * (100 + help) / 100
         If shot And Hooks() Then attval = attval * (100 + CustomCalls.IndividualCombatCall_FirstAttackOfRound(Me, game, a, t, s9)) / 100
 
-        ' Terrain: river crossing and landscape for the attacker, landscape defence bonus for a defender.
+        ' Terrain: river crossing and landscape attack modifier for an attacker, the landscape defence
+        ' modifier for a defending target.
         Dim river As Integer = 100
         Dim landAtt As Integer = 100
         Dim landDef As Integer = 100
@@ -502,11 +528,7 @@ Public Class CombatClass
                 End If
             End If
         End If
-        If it.IAttacker = 0 Then
-            Dim bonus As Single = d.LandscapeTypeObj(land).DefBonus(grpT)
-            If d.LandscapeTypeObj(land).DefBonusMax(grpT) > 0 Then bonus = Math.Min(bonus, d.LandscapeTypeObj(land).DefBonusMax(grpT))
-            landDef = Math.Max(1, CInt(100 + bonus))
-        End If
+        If it.IAttacker = 0 And tt.CombatModDef(land) > 0 Then landDef = CInt(tt.CombatModDef(land) * 100)
         Dim terrain As Integer = CInt(river * landAtt / landDef)
         If Hooks() Then terrain = CustomCalls.IndividualCombatCall_RiverTypeAndLandscapeTypeModifier(Me, game, a, t, isCounter, s9, river, landAtt, landDef, 100)
         LastMods(3) = river / 100.0!
@@ -517,17 +539,22 @@ Public Class CombatClass
         defval = tt.HitPoints
         If defval <= 0 Then defval = 10
         If it.IAttacker = 0 Then
-            If tt.CombatModDef(land) > 0 Then LastMods(7) = tt.CombatModDef(land)
             LastMods(6) = 1 + it.IEntrench / 200.0!
         Else
             LastMods(8) = AttackerHpMod
         End If
-        defval = defval * LastMods(6) * LastMods(7) * LastMods(8)
+        defval = defval * LastMods(6) * LastMods(8)
 
         If Hooks() Then
-            For m As Integer = 0 To CInt(CustomCalls.numberOfMods()) - 1
+            Dim n As Integer = CInt(CustomCalls.numberOfMods())
+            ReDim LastCustomMods(Math.Max(0, n) * 2)
+            For m As Integer = 0 To n - 1
+                Dim av As Single = attval
+                Dim dv As Single = defval
                 attval = CustomCalls.IndividualCombatCall_AttValModder(m, Me, game, a, t, isCounter, attval, s9)
                 defval = CustomCalls.IndividualCombatCall_DefValModder(m, Me, game, a, t, isCounter, defval, s9)
+                LastCustomMods(m * 2) = If(av > 0, attval / av, 1)
+                LastCustomMods(m * 2 + 1) = If(dv > 0, defval / dv, 1)
             Next
         End If
         If attval < 0 Then attval = 0
@@ -590,9 +617,8 @@ Public Class CombatClass
                 mode = 5
                 ud.UBreaks = avgMor < 25
             End If
-        ElseIf ud.Uattacker = 1 And ud.UApStart - ud.UApSpend < APPERROUND Then
-            mode = 2
         End If
+        If mode = 0 And ud.Uattacker = 1 And ud.UApStart - ud.UApSpend < APPERROUND Then mode = 2
         If mode = 0 Then Exit Sub
         ud.URetreat = CombatRound
         ud.URetreatMode = mode
@@ -610,8 +636,7 @@ Public Class CombatClass
     ''' Applies the ended battle to game.Data, once: defenders that retreat move to a free own or allied
     ''' neighbour hex (or capitulate when there is none); killed and capitulated individuals leave their
     ''' subformations (kills reported through EventRelatedObj.AddRegimeKill, the unit's Kills and the
-    ''' hex's PowerPointsKilled/Lost); survivors keep their readiness, experience and morale; attackers
-    ''' pay their AP; the location takes the structural damage; the hex's battle stack grows; a won land
+    ''' hex's PowerPointsKilled/Lost); survivors keep their readiness, experience and morale; the location takes the structural damage; the hex's battle stack grows; a won land
     ''' attack takes the hex; emptied units are removed; a row goes to the combat history (RuleVar(485)).
     ''' </summary>
     Public Sub EndBattle()
@@ -677,15 +702,7 @@ Public Class CombatClass
             End If
         Next
 
-        ' AP of the attackers' fighting subformations; units that attacked are marked.
-        Dim paid As New HashSet(Of Integer)
-        For i = 0 To ICounter
-            If IList(i).IAttacker = 1 And Not paid.Contains(IList(i).ISFNr) Then
-                paid.Add(IList(i).ISFNr)
-                Dim s As SFClass = d.SFObj(IList(i).ISFNr)
-                s.Ap = Math.Max(0, s.Ap - UList(IList(i).IUlistNr).UApSpend)
-            End If
-        Next
+        ' Units that attacked are marked (their AP was paid when the battle ended).
         For u = 0 To UCounter
             If UList(u).Uattacker = 1 Then d.UnitObj(UList(u).UNr).DidAttack = True
         Next

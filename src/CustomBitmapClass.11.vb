@@ -144,8 +144,8 @@ Partial Public Class CustomBitmapClass
                 End Using
             End If
 
-            If .UnitCounter > -1 And game.EditObj.HideUnit <> 0 Then
-                nr = .UnitList(.UnitCounter)
+            nr = TopVisibleUnit(cx, cy, cmap)
+            If nr > -1 And game.EditObj.HideUnit <> 0 Then
                 Dim hl As Boolean = (nr = game.EditObj.UnitSelected)
                 If Zoom >= 1 Then
                     DrawUnitBig(nr, hl, g, tx + (hw - 76) \ 2, ty + (hh - 76) \ 2)
@@ -208,4 +208,17 @@ Partial Public Class CustomBitmapClass
         Return land(lt Mod land.Length)
     End Function
 
+    ''' <summary>
+    ''' The top unit of hex (cx, cy) that the regime on turn can see (under fog of war an enemy
+    ''' unit at recon level 0 stays hidden), -1 for none.
+    ''' </summary>
+    Public Function TopVisibleUnit(ByVal cx As Integer, ByVal cy As Integer, ByVal cmap As Integer) As Integer
+        With game.Data.MapObj(cmap).HexObj(cx, cy)
+            For i As Integer = .UnitCounter To 0 Step -1
+                If Not game.Data.FOWOn Or game.Data.Turn < 0 Then Return .UnitList(i)
+                If game.HandyFunctionsObj.CanWeSeeUnit(.UnitList(i), game.Data.Turn) > 0 Then Return .UnitList(i)
+            Next
+        End With
+        Return -1
+    End Function
 End Class

@@ -95,7 +95,8 @@ Public Class DataClass
 
     ''' <summary>
     ''' A fresh world: one map of mapWidth x mapHeight hexes of landscape type 0 ("Plain"), the
-    ''' bridge rules BridgeObj(0), turn 0, round 1. With withRegimes, two regimes (0 and 1) at war.
+    ''' bridge rules BridgeObj(0), round 1. With withRegimes, two regimes (0 and 1) at war and turn 0;
+    ''' without, no regime and turn -1 (no regime on turn).
     ''' </summary>
     Public Sub New(ByVal mapWidth As Integer, ByVal mapHeight As Integer, ByVal withRegimes As Boolean)
         For i As Integer = 0 To TempString.GetUpperBound(0)
@@ -118,9 +119,11 @@ Public Class DataClass
         ReDim MapObj(0)
         MapObj(0) = New MapClass(mapWidth, mapHeight, 1)
         Me.MapWidth = MapObj(0).MapWidth
+        Turn = -1
         If withRegimes Then
             AddRegime()
             AddRegime()
+            Turn = 0
         End If
     End Sub
 
@@ -241,6 +244,8 @@ Public Class DataClass
             End Using
         End Using
         Dim json As String = PlainArray.Replace(sb.ToString(), AddressOf JoinPlainArray)
+        Dim dir As String = Path.GetDirectoryName(file.Replace("\", "/"))
+        If Len(dir) > 0 Then Directory.CreateDirectory(dir)
         System.IO.File.WriteAllText(file, json, New UTF8Encoding(False))
     End Sub
 

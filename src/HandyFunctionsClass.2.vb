@@ -11,7 +11,7 @@ Partial Public Class HandyFunctionsClass
     ''' 25-28: 25 attacking troops, 26 attack strength, 27 defending troops, 28 defence strength),
     ''' Data3 1 offensive / 0 defensive column, Data4 1 = show. Attack strength is the sum of the
     ''' attackers' shot values against the (visible) defenders, defence strength the sum of the
-    ''' defenders' values against those shots: a shot kills with chance attack / (attack + defence).
+    ''' defenders' values against those shots: a shot kills in proportion to attack / (attack + defence).
     ''' Hidden defenders (fog of war) give no totals: "unknown odds".
     ''' </summary>
     Public Function CombatPreviewStats(ByVal x As Integer, ByVal y As Integer) As SimpleStringList
@@ -55,6 +55,9 @@ Partial Public Class HandyFunctionsClass
         Dim attTot, defTot, w As Double
         Dim offM(11), defM(11) As Double
         Dim offW, defW As Double
+        Dim nMods As Integer = 0
+        If cc.CustomCalls.HasCustumCalls() Then nMods = Math.Max(0, CInt(cc.CustomCalls.numberOfMods()))
+        Dim cusM(nMods * 2) As Double
         Dim s9 As String = ""
         Dim av, dv As Single
         For a As Integer = 0 To rep(1).Count - 1
@@ -65,6 +68,9 @@ Partial Public Class HandyFunctionsClass
                 defTot += w * dv / nAtt
                 For k As Integer = 0 To 11
                     offM(k) += w * cc.LastMods(k)
+                Next
+                For k As Integer = 0 To Math.Min(nMods * 2, cc.LastCustomMods.Length) - 1
+                    cusM(k) += w * cc.LastCustomMods(k)
                 Next
                 offW += w
                 cc.ShotValues(rep(0)(t), rep(1)(a), True, False, av, dv, s9)
@@ -86,11 +92,16 @@ Partial Public Class HandyFunctionsClass
             AddPreview(res, "Small battlegroup#Units with fewer than 10 troops in the battle.", 8, Pct(offM(11), offW), 1)
             AddPreview(res, "Hit points#The attack option's hit points of the attackers.", 9, Pct(defM(8), defW), 1)
             ' Defensive mods: the defenders as targets, then their own return fire.
-            AddPreview(res, "Terrain defence#The landscape's defence bonus for the defenders.", 10, Pct(offM(5), offW), 0)
-            AddPreview(res, "Entrenchment#Defenders' entrenchment (up to +50% hit points).", 11, Pct(offM(6), offW), 0)
-            AddPreview(res, "Terrain hit points#The troop types' defence modifier for the landscape.", 12, Pct(offM(7), offW), 0)
+            AddPreview(res, "Terrain defence#The defending troop types' defence modifier for the landscape.", 10, Pct(offM(5), offW), 0)
+            AddPreview(res, "Entrenchment#Defenders' entrenchment with the landscape's (+0.5% hit points a point).", 11, Pct(offM(6), offW), 0)
             AddPreview(res, "Readiness#Defenders' readiness for their return fire.", 13, Pct(defM(0), defW), 0)
             AddPreview(res, "Experience#Defenders' experience for their return fire.", 14, Pct(defM(1), defW), 0)
+            ' Custom modifiers (CustomCombatCalls), icons from 15 on.
+            For m As Integer = 0 To nMods - 1
+                Dim nm As String = cc.CustomCalls.GetModName(m)
+                AddPreview(res, nm & "#Custom attack modifier '" & nm & "'.", Math.Min(24, 15 + m), Pct(cusM(m * 2), offW), 1)
+                AddPreview(res, nm & "#Custom defence modifier '" & nm & "'.", Math.Min(24, 15 + m), Pct(cusM(m * 2 + 1), offW), 0)
+            Next
         End If
         AddPreview(res, "Attack strength#Sum of the attackers' attack values.", 26, CInt(Math.Round(attTot)), 1)
         AddPreview(res, "Defence strength#Sum of the defenders' hit points against them.", 28, CInt(Math.Round(defTot)), 0)

@@ -22,7 +22,7 @@ Public Class HistoricalUnitClass
     Public Green As Integer
     Public Blue As Integer
     Public AIlist As Integer
-    Public BattleGroup As Integer
+    Public BattleGroup As Integer = -1
     Public HisVarCount As Integer = -1
     Public HisVarType() As Integer = New Integer() {}
     Public HisVarValue() As Integer = New Integer() {}

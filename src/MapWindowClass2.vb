@@ -72,6 +72,29 @@ Public Class MapWindowClass2
             Next
         Next
         If game.EditObj.MapPopupMode Then
+            ' Popup 1: the hexes the card's pre-event marked get a yellow frame; popup 3: the hexes
+            ' holding a unit it marked.
+            If (game.EditObj.PopupValue = 1 And game.EditObj.AreaSlot > -1) Or game.EditObj.PopupValue = 3 Then
+                Using p As New Pen(Color.Yellow, Math.Max(1, CInt(4 * f)))
+                    For x = Math.Max(0, game.CornerX) To Math.Min(game.Data.MapObj(map).MapWidth, game.CornerX + w \ colW + 1)
+                        For y = Math.Max(0, game.CornerY - 1) To Math.Min(game.Data.MapObj(map).MapHeight, game.CornerY + h \ rowH + 1)
+                            Dim marked As Boolean = False
+                            If game.EditObj.PopupValue = 1 Then
+                                marked = game.Data.MapObj(map).HexObj(x, y).AreaCode(game.EditObj.AreaSlot) = game.EditObj.AreaValue
+                            Else
+                                For i As Integer = 0 To game.Data.MapObj(map).HexObj(x, y).UnitCounter
+                                    If game.Data.UnitObj(game.Data.MapObj(map).HexObj(x, y).UnitList(i)).TempUnitSelectable Then marked = True
+                                Next
+                            End If
+                            If marked Then
+                                tx = (x - game.CornerX) * colW
+                                ty = (y - game.CornerY) * rowH + (x Mod 2) * (rowH \ 2)
+                                g.DrawPolygon(p, CustomBitmapClass.HexCorners(tx, ty, z, Math.Max(2, CInt(6 * f))))
+                            End If
+                        Next
+                    Next
+                End Using
+            End If
             Dim tip As String = "Choose a marked hex for the card (right click: cancel)"
             If game.EditObj.PopupValue = 3 Then tip = "Choose a marked unit for the card (right click: cancel)"
             If game.EditObj.PopupValue = 30 Then tip = "Click marked units to add or remove attackers (right click: back to the attack)"
@@ -224,7 +247,7 @@ Public Class MapWindowClass2
     ''' a card) or 30 (choose attackers): a hex the card's pre-event marked (AreaCode(AreaSlot) =
     ''' AreaValue), or a unit marked TempUnitSelectable, is chosen and the card played; for 30 a
     ''' marked unit is added to or taken from TempUnitList. The right button ends the choice: 1 and 3
-    ''' without playing, 30 back to the attack window (popup 22).
+    ''' without playing (a unit's hand card goes back to its hand), 30 back to the attack window (popup 22).
     ''' </summary>
     Public Function PopupClick(ByVal c As Coordinate, ByVal b As Integer) As WindowReturnClass
         Dim rv As New WindowReturnClass
@@ -245,6 +268,7 @@ Public Class MapWindowClass2
                 game.EditObj.PopupValue = 22
                 rv.AddCommand(5, 10)
             Else
+                If game.EditObj.HandCard > -1 Then ReturnHandCard()
                 EndMapPopup(rv)
             End If
             rv.SetFlag(True)
@@ -276,10 +300,12 @@ Public Class MapWindowClass2
     End Function
 
     ' Plays EditObj.DoCardSlot (a unit's hand card when EditObj.HandCard is set, else a slot of the
-    ' regime's hand) on the chosen target, then ends the choice; an event's text follows as popup 21.
+    ' regime's hand) on the chosen target, then ends the choice; an event's text follows as popup 21,
+    ' else its new messages as popup 0.
     Private Sub PlayChosenCard(ByVal rv As WindowReturnClass)
         game.EditObj.MapPopupMode = False
         game.EditObj.UDSpopupText = ""
+        Dim messcount As Integer = game.Data.RegimeObj(game.Data.Turn).MessCounter
         If game.EditObj.HandCard > -1 Then
             game.ProcessingObj.PlayCard(game.EditObj.DoCardSlot)
         Else
@@ -291,7 +317,25 @@ Public Class MapWindowClass2
         If game.EditObj.UDSpopupText <> "" Then
             game.EditObj.PopupValue = 21
             rv.AddCommand(5, 10)
+        ElseIf game.Data.RegimeObj(game.Data.Turn).MessCounter > messcount Then
+            game.EditObj.PopupValue = 0
+            game.EditObj.FromMessage = messcount + 1
+            rv.AddCommand(5, 10)
         End If
+    End Sub
+
+    ' A unit's hand card whose choice was cancelled goes back to the hand of the selected unit's
+    ' historical, from which PopupHandCardWindowClass took it.
+    Private Sub ReturnHandCard()
+        Dim unr As Integer = game.EditObj.UnitSelected
+        If unr > -1 And unr <= game.Data.UnitCounter AndAlso game.Data.UnitObj(unr).Historical > -1 Then
+            Dim hu As HistoricalUnitClass = game.Data.HistoricalUnitObj(game.Data.UnitObj(unr).Historical)
+            hu.HandCardCounter += 1
+            If hu.HandCard.Length <= hu.HandCardCounter Then ReDim Preserve hu.HandCard(hu.HandCardCounter)
+            hu.HandCard(hu.HandCardCounter) = game.EditObj.HandCard
+        End If
+        game.EditObj.HandCard = -1
+        game.EditObj.DoCardSlot = -1
     End Sub
 
     Private Sub EndMapPopup(ByVal rv As WindowReturnClass)
@@ -324,9 +368,7 @@ Public Class MapWindowClass2
             game.EditObj.MapSelected = map
             If Not HexInView(x, y) Then game.HandyFunctionsObj.CenterOnXY(x, y, False, -1, -1)
         Else
-            If game.Data.MapObj(map).HexObj(x, y).UnitCounter > -1 Then
-                top = game.Data.MapObj(map).HexObj(x, y).UnitList(game.Data.MapObj(map).HexObj(x, y).UnitCounter)
-            End If
+            top = game.CustomBitmapObj.TopVisibleUnit(x, y, map)
             If top > -1 And top = game.EditObj.UnitSelected And x = game.SelectX And y = game.SelectY And map = game.EditObj.MapSelected Then
                 If game.EditObj.rightSideBarMode = 1 Then
                     game.EditObj.rightSideBarMode = 2

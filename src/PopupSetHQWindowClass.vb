@@ -77,12 +77,13 @@ Public Class PopupSetHQWindowClass
                 DrawMod.DrawTextColouredBradatroCenter(g, u.Name & " - HQ now: " & cur, game.BradatroFont5, W \ 2, 38, Color.LightGray)
                 DrawMod.DrawTextColouredBradatroCenter(g, "Switch cost: " & game.HandyFunctionsObj.ExtraHQSwitchPPCost(unr).ToString & " PP (you have " & game.Data.RegimeObj(game.Data.Turn).ResPts.ToString & " PP)", game.BradatroFont5, W \ 2, 58, Color.LightGray)
                 Dim y As Integer = 86
-                For Each h As Integer In PossibleHQs(unr)
-                    Dim s As String = game.Data.UnitObj(h).Name
-                    If h = u.HQ Then s &= " (current)"
-                    If h = SelHQ Then DrawMod.DrawBlock(g, 20, y, W - 40, RowH - 2, 90, 80, 50, 255) Else DrawMod.DrawBlock(g, 20, y, W - 40, RowH - 2, 45, 45, 45, 255)
+                ' (hq, not h: Visual Basic would take h for the constant H below.)
+                For Each hq As Integer In PossibleHQs(unr)
+                    Dim s As String = game.Data.UnitObj(hq).Name
+                    If hq = u.HQ Then s &= " (current)"
+                    If hq = SelHQ Then DrawMod.DrawBlock(g, 20, y, W - 40, RowH - 2, 90, 80, 50, 255) Else DrawMod.DrawBlock(g, 20, y, W - 40, RowH - 2, 45, 45, 45, 255)
                     DrawMod.DrawTextColouredBradatro(g, Left(s, 50), game.BradatroFont5, 24, y + 2, Color.White)
-                    AddMouse(New Rectangle(20, y, W - 40, RowH), "", "Click to select this HQ", 1000 + h)
+                    AddMouse(New Rectangle(20, y, W - 40, RowH), "", "Click to select this HQ", 1000 + hq)
                     y += RowH
                     If y > H - 90 Then Exit For
                 Next

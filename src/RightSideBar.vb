@@ -2064,13 +2064,14 @@ Public Class RightSideBar
 
                             ' Manpower shortfall against manpower carry is scaled the same way.
                             ' Example: tc 110, tm 100 and a rule value of 20 give cdp 0.1 and cprc
-                            ' 50.
+                            ' 50. With no manpower carry at all (tm 0) the ratio is infinite and
+                            ' the chance 0.
                             If tc > tm Then
                                 Dim cdp As Single = 1
                                 cdp = tc / tm
                                 cdp -= 1
                                 Dim cdp2 As Single = game.Data.RuleVar(490) / 100
-                                cprc = CInt((1 - (cdp / cdp2)) * 100)
+                                cprc = CInt(Math.Max(0, (1 - (cdp / cdp2)) * 100))
                                 If cprc < 0 Then
                                     cprc = 0
                                 End If

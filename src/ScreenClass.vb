@@ -214,7 +214,7 @@ Public Class ScreenClass
 
     ''' <summary>
     ''' A click (b 1 = left, 2 = right) goes to the top window under the mouse, and on down to the
-    ''' next windows under it as long as they answer NoMouseClickBelow = False and no command. An open popup takes
+    ''' next windows under it as long as they answer NoMouseClickBelow = False, no flag and no command. An open popup takes
     ''' every click itself (clicks outside it are dropped).
     ''' </summary>
     Public Sub HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer)
@@ -231,7 +231,7 @@ Public Class ScreenClass
             If nr > -1 AndAlso WindowRect(nr).Contains(x, y) Then
                 Dim ret As WindowReturnClass = w.HandleMouseClick(x - WindowRect(nr).X, y - WindowRect(nr).Y, b)
                 DoCommands(w, ret)
-                If ret.NoMouseClickBelow Or ret.CommandCounter > -1 Then Exit For
+                If ret.NoMouseClickBelow Or ret.Flag Or ret.CommandCounter > -1 Then Exit For
             End If
         Next
     End Sub
@@ -378,9 +378,15 @@ Public Class ScreenClass
             Case 0, 5, 21
                 Return New PopupMessageWindowClass(game, caller, r)
             Case 1, 3, 30
-                ' Choosing a hex, a unit or attackers happens on the map itself.
+                ' Choosing a hex, a unit or attackers happens on the map itself; the Cards view,
+                ' which lies over the map, shuts for it.
+                If game.EditObj.SetViewMode2 = ViewEnum.Cards And popupValue <> 30 Then
+                    game.EditObj.SetViewMode2 = 0
+                    RemoveWindowID(TabWindowID)
+                    RefreshWindow(TopBarID)
+                End If
                 game.EditObj.MapPopupMode = True
-                SetDirty(GetWindow(GetType(MapWindowClass2)))
+                RefreshWindow(MapWindowID)
                 Return Nothing
             Case 2
                 Return New PopupHandCardWindowClass(game, caller, r)
@@ -442,6 +448,13 @@ Public Class ScreenClass
                     Dim r As Rectangle = MapRect()
                     AddWindow(New TabCardsWindowClass2(game, GetWindow(GetType(MapWindowClass2)), r, r), TabWindowID, False, r)
                 End If
+            Case BuildStepEnum.StartupMenu
+                ' The start menu is not in the source: the fresh world the callers made (it has no
+                ' regime for the bars to show) is shown on its own.
+                RemoveAllWindows()
+                game.SelectX = -1
+                game.SelectY = -1
+                AddWindow(New MapWindowClass2(game, 0, 0, game.ScreenWidth, game.ScreenHeight), MapWindowID, False, New Rectangle(0, 0, game.ScreenWidth, game.ScreenHeight))
             Case BuildStepEnum.EndTurnStuff
                 game.ProcessingObj.EndTurn()
                 game.FormRef.Cursor = Cursors.Default
@@ -476,7 +489,8 @@ Public Class ScreenClass
         AddWindow(New PlayExtraWindowClass2(game), BottomBarID, False, New Rectangle(0, r.Bottom, game.ScreenWidth, 150))
         If keepTab IsNot Nothing Then
             RemoveWindow(keepTab)
-            AddWindow(keepTab, TabWindowID, False, r)
+            ' The new top bar closes the view in history mode or while the AI moves.
+            If game.EditObj.SetViewMode2 = ViewEnum.Cards Then AddWindow(keepTab, TabWindowID, False, r)
         End If
     End Sub
 End Class
