@@ -484,13 +484,13 @@ Public Class RightSideBar
             ' Mode 3 tries sections 3, 2, 1 in that order, again at most twice per call.
             For i As Integer = 1 To 2
                 If tcount > maxlines Then
-                    If game.EditObj.Dc4_RightWindow_Expand3 = True And Not (lastOpened = 1) Then
+                    If game.EditObj.Dc4_RightWindow_Expand3 = True And Not (lastOpened = 3) Then
                         game.EditObj.Dc4_RightWindow_Expand3 = False
                         tcount -= 1
                     ElseIf game.EditObj.Dc4_RightWindow_Expand2 = True And Not (lastOpened = 2) Then
                         game.EditObj.Dc4_RightWindow_Expand2 = False
                         tcount -= 1
-                    ElseIf game.EditObj.Dc4_RightWindow_Expand1 = True And Not (lastOpened = 3) Then
+                    ElseIf game.EditObj.Dc4_RightWindow_Expand1 = True And Not (lastOpened = 1) Then
                         game.EditObj.Dc4_RightWindow_Expand1 = False
                         tcount -= 1
                     End If

@@ -303,6 +303,7 @@ Public Class ScreenClass
 
     ''' <summary>The timer tick goes to every window.</summary>
     Public Sub HandleTimer()
+        If game.EditObj.BattleTimerActive AndAlso Now >= game.EditObj.BattleTimer Then StartBattle()
         For Each w As WindowClass In Snapshot()
             If WindowNr(w) = -1 Then Continue For
             DoCommands(w, w.handleTimer())
@@ -390,6 +391,12 @@ Public Class ScreenClass
                 Return Nothing
             Case 2
                 Return New PopupHandCardWindowClass(game, caller, r)
+            Case 7
+                Return New CombatResultWindowClass2(game, 700)
+            Case 8
+                Return New PopupBattleDetailWindowClass(game, caller, r)
+            Case 22
+                Return New CombatSelectWindowClass(game)
             Case 4
                 Return New PopupOfficerWindowClass(game, caller, r)
             Case 6
@@ -409,6 +416,18 @@ Public Class ScreenClass
         End Select
         Return Nothing
     End Function
+
+    ''' <summary>
+    ''' The battle timer that the attack's return (RightSideBar.PopUpRefresh) arms: the battle of
+    ''' EditObj.TempUnitList on the target hex (OrderType 2 land, 11 ranged) opens as popup 7.
+    ''' </summary>
+    Public Sub StartBattle()
+        game.EditObj.BattleTimerActive = False
+        game.TempCombat = New CombatClass(game)
+        game.TempCombat.InitBattle(game.EditObj.TargetX, game.EditObj.TargetY, game.EditObj.TargetMap, game.EditObj.OrderType)
+        game.EditObj.PopupValue = 7
+        OpenPopup(Nothing)
+    End Sub
 
     ''' <summary>Opens popup EditObj.PopupValue on top; refreshOnClose is rebuilt when it closes.</summary>
     Public Sub OpenPopup(ByVal refreshOnClose As WindowClass, Optional ByVal caller As WindowClass = Nothing)

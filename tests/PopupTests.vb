@@ -223,7 +223,8 @@ Public Class PopupTests
     Public Sub BuildBridgeIsRefusedTowardsAnEnemyHexAndWithTooFewEP()
         Dim game As GameClass = EngineerAtBridge()
         game.Data.MapObj(0).HexObj(7, 4).Regime = 0
-        ' The bridge at SE is gone: its far bank (7,5) is Borovian.
+        ' The bridge at SE is gone and its far bank (7,5) is Borovian.
+        game.Data.MapObj(0).HexObj(7, 5).Regime = 1
         game.Data.MapObj(0).HexObj(6, 5).Bridge(2) = False
         game.Data.MapObj(0).HexObj(7, 5).Bridge(5) = False
         Dim bar As RightSideBar = SelectUnit(game, 2)

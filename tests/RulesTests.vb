@@ -8,7 +8,7 @@ Public Class RulesTests
         Assert.Equal(3, hf.GetReconMinusHide(1, 0).x)
         Assert.Equal(0, hf.CanWeSeeUnit(5, 0))
         Assert.False(hf.VisibleEnemyUnitsInHex(8, 4, 0, 0))
-        Assert.False(hf.VisibleEnemyUnitsInOrAroundHEx(8, 5, 0, 0))
+        Assert.False(hf.VisibleEnemyUnitsInOrAroundHEx(8, 3, 0, 0))
 
         ' Unit 1 (recon 30) moves next to unit 5 on plain: 30 is above the spot level RuleVar(55) = 25
         ' and below full recon RuleVar(56) = 100, so level 2 with 5 points above the spot level.
@@ -17,7 +17,7 @@ Public Class RulesTests
         Assert.Equal(2, c.x)
         Assert.Equal(5, c.y)
         Assert.True(hf.VisibleEnemyUnitsInHex(8, 4, 0, 0))
-        Assert.True(hf.VisibleEnemyUnitsInOrAroundHEx(8, 5, 0, 0))
+        Assert.True(hf.VisibleEnemyUnitsInOrAroundHEx(8, 3, 0, 0))
         ' On hills (hide 10) the same unit is only spotted.
         MoveUnit(game, 5, 8, 3)
         Assert.Equal(1, hf.GetReconMinusHide(5, 0).x)
@@ -129,13 +129,17 @@ Public Class RulesTests
         Assert.True(hf.CanTransport(1))
         Assert.False(hf.CanTransport(2))
 
-        ' The bridge at (6,5)/(7,5): only from the own bank.
+        ' The bridge at (6,5)/(7,5): only from an own bank.
         Assert.True(hf.CanWeBlowBridge(6, 5, 0))
+        Assert.True(hf.CanWeBlowBridge(7, 5, 0))
+        game.Data.MapObj(0).HexObj(7, 5).Regime = 1
         Assert.False(hf.CanWeBlowBridge(7, 5, 0))
         Assert.False(hf.CanWeBlowBridge(5, 5, 0))
         Assert.False(hf.CanWeBlowBridge(12, 5, 0))
 
-        ' No engineers in the sample: no demolition points, no infrastructure work.
+        ' Without engineers: no demolition points, no infrastructure work.
+        game.Data.SFTypeObj(1).EP = 0
+        game.Data.SFObj(5).EP = 0
         Assert.Equal(0, hf.GetBlowBridgePts(1))
         Assert.False(hf.CanUnitInfra(1))
         game.Data.SFTypeObj(1).EP = 5
