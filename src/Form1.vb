@@ -44,6 +44,9 @@ Public Class Form1
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         MyBase.OnLoad(e)
+        FormBorderStyle = FormBorderStyle.None
+        StartPosition = FormStartPosition.Manual
+        Location = New Point(0, 0)
         ClientSize = New Size(Math.Max(1280, Screen.PrimaryScreen.WorkingArea.Width), Math.Max(768, Screen.PrimaryScreen.WorkingArea.Height))
         Dim args() As String = Environment.GetCommandLineArgs()
         StartGame(If(args.Length > 1, args(1), ""))
