@@ -17,24 +17,16 @@ Public Class BradatroButtonPartClass
                    ByVal x As Integer, ByVal y As Integer, Optional ByVal tstyle As Integer = 1, Optional ByVal tsize As Integer = 29)
         SpriteId = tspriteId
         State = tstate
-        Descript = tdescript
         Style = tstyle
-        Width = tsize
-        Height = tsize
-        TakeBackground(parentBitmap, x, y)
+        Place(tdescript, tsize, tsize, parentBitmap, x, y)
     End Sub
 
-    Public Overrides Function Paint() As Bitmap
-        Dim bmp As Bitmap = NewCanvas()
-        Using g As Graphics = Graphics.FromImage(bmp)
-            DrawSpriteButton(g, SpriteId, New Rectangle(0, 0, Height, Height), State, Style, Hover)
-        End Using
-        Return bmp
-    End Function
+    Protected Overrides Sub PaintOn(ByVal g As Graphics)
+        DrawSpriteButton(g, SpriteId, New Rectangle(0, 0, Height, Height), State, Style, Hover)
+    End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
-        If State = 1 Then Return 0
-        Return 1
+        Return If(State = 1, 0, 1)
     End Function
 
     ''' <summary>Draws a framed sprite button into r (shared with BradatroButtonFlexPartClass).</summary>

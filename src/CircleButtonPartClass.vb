@@ -23,37 +23,30 @@ Public Class CircleButtonPartClass
         SpriteRect = tspriteRect
         FillColor = tfillColor
         RingColor = tringColor
-        Descript = tdescript
-        Width = tbuttonRect.Width
-        Height = tbuttonRect.Height
         SFType = tsfType
         People = tpeople
-        TakeBackground(parentBitmap, x, y)
+        Place(tdescript, tbuttonRect.Width, tbuttonRect.Height, parentBitmap, x, y)
     End Sub
 
-    Public Overrides Function Paint() As Bitmap
-        Dim bmp As Bitmap = NewCanvas()
-        Using g As Graphics = Graphics.FromImage(bmp)
-            g.SmoothingMode = SmoothingMode.AntiAlias
-            g.InterpolationMode = InterpolationMode.HighQualityBicubic
-            Using br As New SolidBrush(FillColor)
-                g.FillEllipse(br, 1, 1, Width - 3, Height - 3)
-            End Using
-            Using p As New Pen(If(Hover, ControlPaint.Light(RingColor, 0.8F), RingColor), 2)
-                g.DrawEllipse(p, 1, 1, Width - 3, Height - 3)
-            End Using
-            Dim sprite As Bitmap = BitmapStore.GetBitmap(SpriteId, 0)
-            If Not IsNothing(sprite) AndAlso SpriteRect.Width > 0 AndAlso SpriteRect.Height > 0 Then
-                ' The cell is shrunk when it would not fit inside the disc.
-                Dim inner As Double = Math.Max(1, Math.Min(Width, Height) * 0.72)
-                Dim scale As Double = Math.Min(1.0, Math.Min(inner / SpriteRect.Width, inner / SpriteRect.Height))
-                Dim sw As Integer = CInt(SpriteRect.Width * scale)
-                Dim sh As Integer = CInt(SpriteRect.Height * scale)
-                g.DrawImage(sprite, New Rectangle((Width - sw) \ 2, (Height - sh) \ 2, sw, sh), SpriteRect, GraphicsUnit.Pixel)
-            End If
+    Protected Overrides Sub PaintOn(ByVal g As Graphics)
+        g.SmoothingMode = SmoothingMode.AntiAlias
+        g.InterpolationMode = InterpolationMode.HighQualityBicubic
+        Using br As New SolidBrush(FillColor)
+            g.FillEllipse(br, 1, 1, Width - 3, Height - 3)
         End Using
-        Return bmp
-    End Function
+        Using p As New Pen(If(Hover, ControlPaint.Light(RingColor, 0.8F), RingColor), 2)
+            g.DrawEllipse(p, 1, 1, Width - 3, Height - 3)
+        End Using
+        Dim sprite As Bitmap = BitmapStore.GetBitmap(SpriteId, 0)
+        If Not IsNothing(sprite) AndAlso SpriteRect.Width > 0 AndAlso SpriteRect.Height > 0 Then
+            ' The cell is shrunk when it would not fit inside the disc.
+            Dim inner As Double = Math.Max(1, Math.Min(Width, Height) * 0.72)
+            Dim scale As Double = Math.Min(1.0, Math.Min(inner / SpriteRect.Width, inner / SpriteRect.Height))
+            Dim sw As Integer = CInt(SpriteRect.Width * scale)
+            Dim sh As Integer = CInt(SpriteRect.Height * scale)
+            g.DrawImage(sprite, New Rectangle((Width - sw) \ 2, (Height - sh) \ 2, sw, sh), SpriteRect, GraphicsUnit.Pixel)
+        End If
+    End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
         Return 1

@@ -40,22 +40,12 @@ Public Class HexClass
 
     ''' <summary>Appends unit unr to the hex's UnitList.</summary>
     Public Sub AddUnitList(ByVal unr As Integer)
-        UnitCounter += 1
-        ReDim Preserve UnitList(UnitCounter)
-        UnitList(UnitCounter) = unr
+        AddToList(UnitList, UnitCounter, unr)
     End Sub
 
     ''' <summary>Takes unit unr out of the hex's UnitList (keeping the order of the others).</summary>
     Public Sub RemoveUnitList(ByVal unr As Integer)
-        Dim n As Integer = -1
-        For i As Integer = 0 To UnitCounter
-            If UnitList(i) <> unr Then
-                n += 1
-                UnitList(n) = UnitList(i)
-            End If
-        Next
-        UnitCounter = n
-        If n = -1 Then UnitList = New Integer() {} Else ReDim Preserve UnitList(n)
+        RemoveFromList(UnitList, UnitCounter, unr)
     End Sub
 
     ''' <summary>Sizes the per-regime arrays for regimeCount regimes, keeping the values held.</summary>

@@ -350,8 +350,8 @@ Public Class MapWindowClass2
     ''' Selects hex (x, y) of map: SelectX/SelectY and MapSelected. With keepUnit the caller has put
     ''' the unit into EditObj.UnitSelected already and the map is centred on the hex when it is
     ''' out of view; without, the top unit of the hex becomes UnitSelected (-1 for none).
-    ''' rightSideBarMode: 2 with a unit, 3 without; a click on the already selected unit switches
-    ''' between 2 and 1 (the officer and cards). Returns the flag (this window redrawn) and DoNextAfterUDS messageDOALLCONTENTS (the others).
+    ''' rightSideBarMode: 2 with a unit, 3 without; a click on the already selected unit steps
+    ''' 2 -> 1 (the officer and cards) -> 3 (the hex: attack on a seen enemy) -> 2. Returns the flag (this window redrawn) and DoNextAfterUDS messageDOALLCONTENTS (the others).
     ''' </summary>
     Public Function UdsClickUnit(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal keepUnit As Boolean) As WindowReturnClass
         Dim rv As New WindowReturnClass
@@ -370,7 +370,10 @@ Public Class MapWindowClass2
         Else
             top = game.CustomBitmapObj.TopVisibleUnit(x, y, map)
             If top > -1 And top = game.EditObj.UnitSelected And x = game.SelectX And y = game.SelectY And map = game.EditObj.MapSelected Then
+                ' Unit, officer, then the hex itself (its attack buttons, stats and supply base).
                 If game.EditObj.rightSideBarMode = 1 Then
+                    game.EditObj.rightSideBarMode = 3
+                ElseIf game.EditObj.rightSideBarMode = 3 Then
                     game.EditObj.rightSideBarMode = 2
                 Else
                     game.EditObj.rightSideBarMode = 1

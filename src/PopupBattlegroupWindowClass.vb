@@ -7,7 +7,7 @@
 ''' its subformations go to the chosen unit and the battlegroup is removed (Data.RemoveUnit).
 ''' </summary>
 Public Class PopupBattlegroupWindowClass
-    Inherits WindowClass
+    Inherits PopupWindowClass
 
     Const W As Integer = 600
     Const H As Integer = 460
@@ -16,25 +16,12 @@ Public Class PopupBattlegroupWindowClass
     ' The subformation (SFObj index) and the unit of the hex chosen (-1 = none).
     Public SelSF As Integer = -1
     Public SelTarget As Integer = -1
-    Dim transferId, formId, scrapId, closeId As Integer
+    Dim transferId, formId, scrapId As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByRef tLowerWindow As WindowClass, ByRef tLowerRect As Rectangle)
-        MyBase.New(tGame, W, H, 8, -1, False, 0, True, "", False, Nothing, Math.Max(0, (tGame.ScreenWidth - W) \ 2), Math.Max(0, (tGame.ScreenHeight - H) \ 2), True)
-        LowerWindow = tLowerWindow
-        LowerRect = tLowerRect
+        MyBase.New(tGame, W, H, tLowerWindow, tLowerRect)
         dostuff()
     End Sub
-
-    Public Overrides Sub DoRefresh()
-        dostuff()
-    End Sub
-
-    Private Function Unit() As Integer
-        Dim unr As Integer = game.EditObj.UnitSelected
-        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
-        If game.Data.UnitObj(unr).X < 0 Then Return -1
-        Return unr
-    End Function
 
     ''' <summary>The other units of the unit's hex that can give or take subformations: same regime, not templates.</summary>
     Public Function HexUnits(ByVal unr As Integer) As List(Of Integer)
@@ -57,22 +44,12 @@ Public Class PopupBattlegroupWindowClass
 
     Private Sub AddSF(ByVal unr As Integer, ByVal sf As Integer)
         Dim u As UnitClass = game.Data.UnitObj(unr)
-        u.SFCount += 1
-        ReDim Preserve u.SFList(u.SFCount)
-        u.SFList(u.SFCount) = sf
+        AddToList(u.SFList, u.SFCount, sf)
     End Sub
 
     Private Sub TakeSF(ByVal unr As Integer, ByVal sf As Integer)
         Dim u As UnitClass = game.Data.UnitObj(unr)
-        Dim n As Integer = -1
-        For i As Integer = 0 To u.SFCount
-            If u.SFList(i) <> sf Then
-                n += 1
-                u.SFList(n) = u.SFList(i)
-            End If
-        Next
-        u.SFCount = n
-        If n = -1 Then u.SFList = New Integer() {} Else ReDim Preserve u.SFList(n)
+        RemoveFromList(u.SFList, u.SFCount, sf)
     End Sub
 
     ''' <summary>"" when subformation sf of unit unr can go to unit target, else why not.</summary>
@@ -163,18 +140,15 @@ Public Class PopupBattlegroupWindowClass
         Return target
     End Function
 
-    Public Sub dostuff()
-        NewBackGroundAndClearAll(W, H, -1)
-        ClearMouse()
+    Public Overrides Sub dostuff()
+        ClearPopup()
         transferId = 0 : formId = 0 : scrapId = 0 : closeId = 0
-        Dim unr As Integer = Unit()
+        Dim unr As Integer = SelectedUnit(True)
         Dim whyT As String = "No unit selected."
         Dim whyF As String = whyT
         Dim whyS As String = whyT
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawMod.DrawBlock(g, 0, 0, W, H, 25, 25, 25, 245)
-            DrawMod.DrawRectangle(g, 0, 0, W, H, 160, 150, 120, 255, 2)
-            DrawMod.DrawTextColouredBradatroCenter(g, "BATTLEGROUP, SCRAP OR TRANSFER", game.BradatroFont3, W \ 2, 12, Color.White)
+            DrawFrame(g, "BATTLEGROUP, SCRAP OR TRANSFER")
             If unr > -1 Then
                 Dim u As UnitClass = game.Data.UnitObj(unr)
                 DrawMod.DrawTextColouredBradatroCenter(g, u.Name & If(game.HandyFunctionsObj.CheckIsBattlegroup(unr), " (battlegroup)", ""), game.BradatroFont5, W \ 2, 38, Color.LightGray)
@@ -184,14 +158,14 @@ Public Class PopupBattlegroupWindowClass
                 For i As Integer = 0 To u.SFCount
                     Dim sf As Integer = u.SFList(i)
                     Dim s As String = game.Data.SFObj(sf).Qty.ToString & "x " & game.Data.SFTypeObj(game.Data.SFObj(sf).Type).Name
-                    DrawRow(g, 20, y, 270, s, sf = SelSF)
+                    DrawListRow(g, 20, y, 270, RowH, Left(s, 36), sf = SelSF)
                     AddMouse(New Rectangle(20, y, 270, RowH), "", "Click to select this subformation", 1000 + sf)
                     y += RowH
                     If y > H - 90 Then Exit For
                 Next
                 y = 86
                 For Each o As Integer In HexUnits(unr)
-                    DrawRow(g, 310, y, 270, game.Data.UnitObj(o).Name, o = SelTarget)
+                    DrawListRow(g, 310, y, 270, RowH, Left(game.Data.UnitObj(o).Name, 36), o = SelTarget)
                     AddMouse(New Rectangle(310, y, 270, RowH), "", "Click to select this unit", 1000000 + o)
                     y += RowH
                     If y > H - 90 Then Exit For
@@ -202,73 +176,41 @@ Public Class PopupBattlegroupWindowClass
             End If
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
-        transferId = AddButton("TRANSFER", "Move the selected subformation to the selected unit", whyT, 20)
-        formId = AddButton("FORM BG", "Form a battlegroup of the selected subformation", whyF, 140)
-        scrapId = AddButton("SCRAP", "Scrap this battlegroup: its troops go to the selected unit", whyS, 260)
-        closeId = AddSubPart(New TextButtonPartClass("CLOSE", 100, "Close", OwnBitmap, W - 120, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W - 120, H - 45, 100, 30, 1)
+        transferId = AddTextButton("TRANSFER", 110, "Move the selected subformation to the selected unit", 20, whyT)
+        formId = AddTextButton("FORM BG", 110, "Form a battlegroup of the selected subformation", 140, whyF)
+        scrapId = AddTextButton("SCRAP", 110, "Scrap this battlegroup: its troops go to the selected unit", 260, whyS)
+        closeId = AddTextButton("CLOSE", 100, "Close", W - 120)
     End Sub
 
-    ' An enabled button (its id) when why is "", else a greyed one with why as tooltip (0).
-    Private Function AddButton(ByVal caption As String, ByVal tip As String, ByVal why As String, ByVal x As Integer) As Integer
-        If why = "" Then
-            Return AddSubPart(New TextButtonPartClass(caption, 110, tip, OwnBitmap, x, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), x, H - 45, 110, 30, 1)
+    Protected Overrides Function PartClicked(ByVal id As Integer, ByVal x As Integer, ByVal y As Integer, ByVal b As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        Dim unr As Integer = SelectedUnit(True)
+        If transferId > 0 And id = transferId Then
+            If CanTransfer(unr, SelSF, SelTarget) = "" Then Transfer(unr, SelSF, SelTarget)
+            SelSF = -1
+        ElseIf formId > 0 And id = formId Then
+            If CanForm(unr, SelSF) = "" Then FormBattlegroup(unr, SelSF)
+            SelSF = -1
+        ElseIf scrapId > 0 And id = scrapId Then
+            If CanScrap(unr, SelTarget) = "" Then
+                game.EditObj.UnitSelected = Scrap(unr, SelTarget)
+                ' Unit indexes above the removed one moved down by one.
+                If game.EditObj.OrderUnit = unr Then game.EditObj.OrderUnit = -1 Else If game.EditObj.OrderUnit > unr Then game.EditObj.OrderUnit -= 1
+                If game.EditObj.OldUnit = unr Then game.EditObj.OldUnit = -1 Else If game.EditObj.OldUnit > unr Then game.EditObj.OldUnit -= 1
+            End If
+            SelSF = -1
+            SelTarget = -1
+        Else
+            Return ret
         End If
-        AddSubPart(New TextButtonPartClass(caption, 110, why, OwnBitmap, x, H - 45, True, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), x, H - 45, 110, 30, 0)
-        Return 0
+        Return RedrawReturn(ret, True)
     End Function
 
-    Private Sub DrawRow(ByVal g As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal s As String, ByVal selected As Boolean)
-        If selected Then DrawMod.DrawBlock(g, x, y, w, RowH - 2, 90, 80, 50, 255) Else DrawMod.DrawBlock(g, x, y, w, RowH - 2, 45, 45, 45, 255)
-        DrawMod.DrawTextColouredBradatro(g, Left(s, 36), game.BradatroFont5, x + 4, y + 2, Color.White)
-    End Sub
-
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim ret As New WindowReturnClass
-        ret.NoMouseClickBelow = True
-        Dim unr As Integer = Unit()
-        For i As Integer = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                Dim id As Integer = SubPartID(i)
-                If id = closeId Then
-                    ret.AddCommand(6, 0)
-                    ret.SetFlag(True)
-                    Return ret
-                ElseIf transferId > 0 And id = transferId Then
-                    If CanTransfer(unr, SelSF, SelTarget) = "" Then Transfer(unr, SelSF, SelTarget)
-                    SelSF = -1
-                ElseIf formId > 0 And id = formId Then
-                    If CanForm(unr, SelSF) = "" Then FormBattlegroup(unr, SelSF)
-                    SelSF = -1
-                ElseIf scrapId > 0 And id = scrapId Then
-                    If CanScrap(unr, SelTarget) = "" Then
-                        game.EditObj.UnitSelected = Scrap(unr, SelTarget)
-                        ' Unit indexes above the removed one moved down by one.
-                        If game.EditObj.OrderUnit = unr Then game.EditObj.OrderUnit = -1 Else If game.EditObj.OrderUnit > unr Then game.EditObj.OrderUnit -= 1
-                        If game.EditObj.OldUnit = unr Then game.EditObj.OldUnit = -1 Else If game.EditObj.OldUnit > unr Then game.EditObj.OldUnit -= 1
-                    End If
-                    SelSF = -1
-                    SelTarget = -1
-                Else
-                    Return ret
-                End If
-                dostuff()
-                ret.AddCommand(4, ScreenClass.MapWindowID)
-                ret.SetFlag(True)
-                Return ret
-            End If
-        Next
-        For i As Integer = 0 To MouseCounter
-            If MouseRect(i).Contains(x, y) And MouseData(i) >= 1000 Then
-                If MouseData(i) >= 1000000 Then
-                    SelTarget = MouseData(i) - 1000000
-                Else
-                    SelSF = MouseData(i) - 1000
-                End If
-                dostuff()
-                ret.SetFlag(True)
-                Return ret
-            End If
-        Next
-        Return ret
+    Protected Overrides Function RowClicked(ByVal row As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        If row >= 1000000 Then
+            SelTarget = row - 1000000
+        Else
+            SelSF = row - 1000
+        End If
+        Return RedrawReturn(ret, False)
     End Function
 End Class

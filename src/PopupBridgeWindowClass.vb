@@ -12,7 +12,7 @@
 ''' (35 blow, 36 build) and form3_returnInstruction = True, which its timer reads.
 ''' </summary>
 Public Class PopupBridgeWindowClass
-    Inherits WindowClass
+    Inherits PopupWindowClass
 
     Const W As Integer = 480
     Const H As Integer = 380
@@ -23,26 +23,13 @@ Public Class PopupBridgeWindowClass
     Public BlowMode As Boolean
     ' The hex side (0..5) chosen, -1 = none.
     Public SelSide As Integer = -1
-    Dim okId, closeId As Integer
+    Dim okId As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByRef tLowerWindow As WindowClass, ByRef tLowerRect As Rectangle)
-        MyBase.New(tGame, W, H, 8, -1, False, 0, True, "", False, Nothing, Math.Max(0, (tGame.ScreenWidth - W) \ 2), Math.Max(0, (tGame.ScreenHeight - H) \ 2), True)
-        LowerWindow = tLowerWindow
-        LowerRect = tLowerRect
+        MyBase.New(tGame, W, H, tLowerWindow, tLowerRect)
         BlowMode = (game.EditObj.PopupValue = 32)
         dostuff()
     End Sub
-
-    Public Overrides Sub DoRefresh()
-        dostuff()
-    End Sub
-
-    Private Function Unit() As Integer
-        Dim unr As Integer = game.EditObj.UnitSelected
-        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
-        If game.Data.UnitObj(unr).X < 0 Then Return -1
-        Return unr
-    End Function
 
     Private Function UnitHex(ByVal unr As Integer) As HexClass
         Dim u As UnitClass = game.Data.UnitObj(unr)
@@ -134,22 +121,13 @@ Public Class PopupBridgeWindowClass
         Return res
     End Function
 
-    ' The window that opened this popup and reads the result.
-    Private Function CallingWindow() As WindowClass
-        If Not IsNothing(game.EditObj.form3windowClass) Then Return game.EditObj.form3windowClass
-        Return LowerWindow
-    End Function
-
-    Public Sub dostuff()
-        NewBackGroundAndClearAll(W, H, -1)
-        ClearMouse()
+    Public Overrides Sub dostuff()
+        ClearPopup()
         okId = 0 : closeId = 0
-        Dim unr As Integer = Unit()
+        Dim unr As Integer = SelectedUnit(True)
         Dim why As String = CanDo(unr, SelSide)
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawMod.DrawBlock(g, 0, 0, W, H, 25, 25, 25, 245)
-            DrawMod.DrawRectangle(g, 0, 0, W, H, 160, 150, 120, 255, 2)
-            DrawMod.DrawTextColouredBradatroCenter(g, If(BlowMode, "BLOW BRIDGE", "BUILD BRIDGE"), game.BradatroFont3, W \ 2, 12, Color.White)
+            DrawFrame(g, If(BlowMode, "BLOW BRIDGE", "BUILD BRIDGE"))
             If unr > -1 Then
                 Dim info As String
                 If BlowMode Then
@@ -168,8 +146,7 @@ Public Class PopupBridgeWindowClass
                     Dim rt As Integer = UnitHex(unr).RiverType(d)
                     If rt > -1 And rt <= game.Data.RiverTypeCounter Then s &= " - " & game.Data.RiverTypeObj(rt).Name
                     If Not BlowMode Then s &= " - " & BuildCost(unr, d).ToString & " EP"
-                    If d = SelSide Then DrawMod.DrawBlock(g, 20, y, W - 40, RowH - 2, 90, 80, 50, 255) Else DrawMod.DrawBlock(g, 20, y, W - 40, RowH - 2, 45, 45, 45, 255)
-                    DrawMod.DrawTextColouredBradatro(g, s, game.BradatroFont5, 24, y + 3, Color.White)
+                    DrawListRow(g, 20, y, W - 40, RowH, s, d = SelSide, 3)
                     AddMouse(New Rectangle(20, y, W - 40, RowH), "", "Click to select this side", 1000 + d)
                     y += RowH
                 Next
@@ -177,47 +154,27 @@ Public Class PopupBridgeWindowClass
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
         Dim caption As String = If(BlowMode, "BLOW", "BUILD")
-        If why = "" Then
-            okId = AddSubPart(New TextButtonPartClass(caption, 120, If(BlowMode, "Click to blow the bridge", "Click to build the bridge"), OwnBitmap, W \ 2 - 130, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 - 130, H - 45, 120, 30, 1)
-        Else
-            AddSubPart(New TextButtonPartClass(caption, 120, why, OwnBitmap, W \ 2 - 130, H - 45, True, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 - 130, H - 45, 120, 30, 0)
-        End If
-        closeId = AddSubPart(New TextButtonPartClass("CLOSE", 120, "Close", OwnBitmap, W \ 2 + 10, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 + 10, H - 45, 120, 30, 1)
+        okId = AddTextButton(caption, 120, If(BlowMode, "Click to blow the bridge", "Click to build the bridge"), W \ 2 - 130, why)
+        closeId = AddTextButton("CLOSE", 120, "Close", W \ 2 + 10)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim ret As New WindowReturnClass
-        ret.NoMouseClickBelow = True
-        Dim unr As Integer = Unit()
-        For i As Integer = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                If SubPartID(i) = closeId Then
-                    ret.AddCommand(6, 0)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-                If okId > 0 And SubPartID(i) = okId And CanDo(unr, SelSide) = "" Then
-                    Dim res As OrderResult = DoOrder(unr, SelSide)
-                    Dim wc As WindowClass = CallingWindow()
-                    If Not IsNothing(wc) Then
-                        wc.form3_orderResult = res
-                        wc.form3_data1 = If(BlowMode, 35, 36)
-                        wc.form3_returnInstruction = True
-                    End If
-                    ret.AddCommand(6, 0)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
+    Protected Overrides Function PartClicked(ByVal id As Integer, ByVal x As Integer, ByVal y As Integer, ByVal b As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        Dim unr As Integer = SelectedUnit(True)
+        If okId > 0 AndAlso id = okId AndAlso CanDo(unr, SelSide) = "" Then
+            Dim res As OrderResult = DoOrder(unr, SelSide)
+            Dim wc As WindowClass = CallingWindow()
+            If Not IsNothing(wc) Then
+                wc.form3_orderResult = res
+                wc.form3_data1 = If(BlowMode, 35, 36)
+                wc.form3_returnInstruction = True
             End If
-        Next
-        For i As Integer = 0 To MouseCounter
-            If MouseRect(i).Contains(x, y) And MouseData(i) >= 1000 Then
-                SelSide = MouseData(i) - 1000
-                dostuff()
-                ret.SetFlag(True)
-                Return ret
-            End If
-        Next
+            Return CloseReturn(ret)
+        End If
         Return ret
+    End Function
+
+    Protected Overrides Function RowClicked(ByVal row As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        SelSide = row - 1000
+        Return RedrawReturn(ret, False)
     End Function
 End Class

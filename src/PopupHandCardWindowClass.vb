@@ -8,28 +8,22 @@
 ''' ProcessingObj.PlayCard(card); new messages then open popup 0.
 ''' </summary>
 Public Class PopupHandCardWindowClass
-    Inherits WindowClass
+    Inherits PopupWindowClass
 
     Const W As Integer = 480
     Const H As Integer = 380
 
-    Dim playId, closeId As Integer
+    Dim playId As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByRef tLowerWindow As WindowClass, ByRef tLowerRect As Rectangle)
-        MyBase.New(tGame, W, H, 8, -1, False, 0, True, "", False, Nothing, Math.Max(0, (tGame.ScreenWidth - W) \ 2), Math.Max(0, (tGame.ScreenHeight - H) \ 2), True)
-        LowerWindow = tLowerWindow
-        LowerRect = tLowerRect
-        dostuff()
-    End Sub
-
-    Public Overrides Sub DoRefresh()
+        MyBase.New(tGame, W, H, tLowerWindow, tLowerRect)
         dostuff()
     End Sub
 
     ''' <summary>The historical whose hand holds the card: that of the selected unit (-1 = none).</summary>
     Public Function CardHistorical() As Integer
-        Dim unr As Integer = game.EditObj.UnitSelected
-        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
+        Dim unr As Integer = SelectedUnit()
+        If unr = -1 Then Return -1
         Return game.Data.UnitObj(unr).Historical
     End Function
 
@@ -63,15 +57,12 @@ Public Class PopupHandCardWindowClass
         Return why
     End Function
 
-    Public Sub dostuff()
-        NewBackGroundAndClearAll(W, H, -1)
-        ClearMouse()
+    Public Overrides Sub dostuff()
+        ClearPopup()
         Dim card As Integer = game.EditObj.HandCard
         Dim why As String = WhyNotPlayable()
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawMod.DrawBlock(g, 0, 0, W, H, 25, 25, 25, 245)
-            DrawMod.DrawRectangle(g, 0, 0, W, H, 160, 150, 120, 255, 2)
-            DrawMod.DrawTextColouredBradatroCenter(g, "ACTION CARD", game.BradatroFont3, W \ 2, 12, Color.White)
+            DrawFrame(g, "ACTION CARD")
             If card > -1 And card <= game.Data.ActionCardCounter Then
                 Dim bmp As Bitmap = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.Turn, card, -1, 1, False, 0)
                 DrawMod.DrawSimple(g, bmp, 20, 45)
@@ -85,13 +76,8 @@ Public Class PopupHandCardWindowClass
             End If
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
-        If why = "" Then
-            playId = AddSubPart(New TextButtonPartClass("PLAY", 120, "Click to play this action card", OwnBitmap, W \ 2 - 130, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 - 130, H - 45, 120, 30, 1)
-        Else
-            playId = 0
-            AddSubPart(New TextButtonPartClass("PLAY", 120, why, OwnBitmap, W \ 2 - 130, H - 45, True, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 - 130, H - 45, 120, 30, 0)
-        End If
-        closeId = AddSubPart(New TextButtonPartClass("CLOSE", 120, "Close", OwnBitmap, W \ 2 + 10, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 + 10, H - 45, 120, 30, 1)
+        playId = AddTextButton("PLAY", 120, "Click to play this action card", W \ 2 - 130, why)
+        closeId = AddTextButton("CLOSE", 120, "Close", W \ 2 + 10)
     End Sub
 
     ''' <summary>Takes the card from the historical's hand and plays it (see the class summary).</summary>
@@ -140,21 +126,9 @@ Public Class PopupHandCardWindowClass
         Return ret
     End Function
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim ret As New WindowReturnClass
-        ret.NoMouseClickBelow = True
-        For i As Integer = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                If SubPartOverlay(i) > 0 And playId > 0 And SubPartID(i) = playId Then
-                    Return PlayHandCard()
-                End If
-                If SubPartID(i) = closeId Then
-                    ret.AddCommand(6, 0)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-            End If
-        Next
+    Protected Overrides Function PartClicked(ByVal id As Integer, ByVal x As Integer, ByVal y As Integer, ByVal b As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        ' playId is 0 while PLAY is greyed.
+        If playId > 0 And id = playId Then Return PlayHandCard()
         Return ret
     End Function
 End Class

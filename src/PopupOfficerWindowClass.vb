@@ -6,39 +6,29 @@
 ''' shown as "?". OK closes it.
 ''' </summary>
 Public Class PopupOfficerWindowClass
-    Inherits WindowClass
+    Inherits PopupWindowClass
 
     Const W As Integer = 540
     Const H As Integer = 400
 
-    Dim okId As Integer
-
     Public Sub New(ByRef tGame As GameClass, ByRef tLowerWindow As WindowClass, ByRef tLowerRect As Rectangle)
-        MyBase.New(tGame, W, H, 8, -1, False, 0, True, "", False, Nothing, Math.Max(0, (tGame.ScreenWidth - W) \ 2), Math.Max(0, (tGame.ScreenHeight - H) \ 2), True)
-        LowerWindow = tLowerWindow
-        LowerRect = tLowerRect
-        dostuff()
-    End Sub
-
-    Public Overrides Sub DoRefresh()
+        MyBase.New(tGame, W, H, tLowerWindow, tLowerRect)
         dostuff()
     End Sub
 
     ''' <summary>The unit whose officer is shown: the selected unit, or its HQ when it has no historical.</summary>
     Public Function OfficerUnit() As Integer
-        Dim unr As Integer = game.EditObj.UnitSelected
-        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
+        Dim unr As Integer = SelectedUnit()
+        If unr = -1 Then Return -1
         If game.Data.UnitObj(unr).Historical = -1 And game.Data.UnitObj(unr).HQ > -1 Then unr = game.Data.UnitObj(unr).HQ
         Return unr
     End Function
 
-    Public Sub dostuff()
-        NewBackGroundAndClearAll(W, H, -1)
-        ClearMouse()
+    Public Overrides Sub dostuff()
+        ClearPopup()
         Dim unr As Integer = OfficerUnit()
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawMod.DrawBlock(g, 0, 0, W, H, 25, 25, 25, 245)
-            DrawMod.DrawRectangle(g, 0, 0, W, H, 160, 150, 120, 255, 2)
+            DrawFrame(g, "")
             Dim hist As Integer = -1
             If unr > -1 Then hist = game.Data.UnitObj(unr).Historical
             If hist < 0 Or hist > game.Data.HistoricalUnitCounter Then
@@ -77,26 +67,6 @@ Public Class PopupOfficerWindowClass
             End If
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
-        okId = AddSubPart(New TextButtonPartClass("OK", 120, "Close", OwnBitmap, W \ 2 - 60, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 - 60, H - 45, 120, 30, 1)
+        closeId = AddTextButton("OK", 120, "Close", W \ 2 - 60)
     End Sub
-
-    Private Function Fig(ByVal s As String, ByVal known As Boolean) As String
-        If Not known Then Return "?"
-        Return s
-    End Function
-
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim ret As New WindowReturnClass
-        ret.NoMouseClickBelow = True
-        For i As Integer = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                If SubPartID(i) = okId Then
-                    ret.AddCommand(6, 0)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-            End If
-        Next
-        Return ret
-    End Function
 End Class

@@ -4,7 +4,7 @@
 ''' EditObj.AnswerChosen and closes the popup (6,0); the screen then calls EditObj.MyDelegate.
 ''' </summary>
 Public Class PopupQuestionWindowClass
-    Inherits WindowClass
+    Inherits PopupWindowClass
 
     Const W As Integer = 520
     Const H As Integer = 300
@@ -13,23 +13,14 @@ Public Class PopupQuestionWindowClass
     Dim AnswerId(9) As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByRef tLowerWindow As WindowClass, ByRef tLowerRect As Rectangle)
-        MyBase.New(tGame, W, H, 8, -1, False, 0, True, "", False, Nothing, Math.Max(0, (tGame.ScreenWidth - W) \ 2), Math.Max(0, (tGame.ScreenHeight - H) \ 2), True)
-        LowerWindow = tLowerWindow
-        LowerRect = tLowerRect
+        MyBase.New(tGame, W, H, tLowerWindow, tLowerRect)
         dostuff()
     End Sub
 
-    Public Overrides Sub DoRefresh()
-        dostuff()
-    End Sub
-
-    Public Sub dostuff()
-        NewBackGroundAndClearAll(W, H, -1)
-        ClearMouse()
+    Public Overrides Sub dostuff()
+        ClearPopup()
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawMod.DrawBlock(g, 0, 0, W, H, 25, 25, 25, 245)
-            DrawMod.DrawRectangle(g, 0, 0, W, H, 160, 150, 120, 255, 2)
-            DrawMod.DrawTextColouredBradatroCenter(g, "QUESTION", game.BradatroFont3, W \ 2, 12, Color.White)
+            DrawFrame(g, "QUESTION")
             DrawMod.DrawTextColouredConsoleMultiline(g, game.EditObj.QuestionText, game.BradatroFont5, 20, 50, Color.LightGray, W - 40, H - 110)
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
@@ -49,19 +40,11 @@ Public Class PopupQuestionWindowClass
         Next
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim ret As New WindowReturnClass
-        ret.NoMouseClickBelow = True
-        For i As Integer = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                For a As Integer = 1 To 9
-                    If AnswerId(a) > 0 And SubPartID(i) = AnswerId(a) Then
-                        game.EditObj.AnswerChosen = a
-                        ret.AddCommand(6, 0)
-                        ret.SetFlag(True)
-                        Return ret
-                    End If
-                Next
+    Protected Overrides Function PartClicked(ByVal id As Integer, ByVal x As Integer, ByVal y As Integer, ByVal b As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        For a As Integer = 1 To 9
+            If AnswerId(a) > 0 And id = AnswerId(a) Then
+                game.EditObj.AnswerChosen = a
+                Return CloseReturn(ret)
             End If
         Next
         Return ret

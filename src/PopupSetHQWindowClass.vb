@@ -5,7 +5,7 @@
 ''' in tutorial mode (as the right side bar's HQ button) where it pays what it has.
 ''' </summary>
 Public Class PopupSetHQWindowClass
-    Inherits WindowClass
+    Inherits PopupWindowClass
 
     Const W As Integer = 480
     Const H As Integer = 440
@@ -13,16 +13,10 @@ Public Class PopupSetHQWindowClass
 
     ' The HQ clicked in the list (-1 = none).
     Public SelHQ As Integer = -1
-    Dim setId, closeId As Integer
+    Dim setId As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByRef tLowerWindow As WindowClass, ByRef tLowerRect As Rectangle)
-        MyBase.New(tGame, W, H, 8, -1, False, 0, True, "", False, Nothing, Math.Max(0, (tGame.ScreenWidth - W) \ 2), Math.Max(0, (tGame.ScreenHeight - H) \ 2), True)
-        LowerWindow = tLowerWindow
-        LowerRect = tLowerRect
-        dostuff()
-    End Sub
-
-    Public Overrides Sub DoRefresh()
+        MyBase.New(tGame, W, H, tLowerWindow, tLowerRect)
         dostuff()
     End Sub
 
@@ -59,17 +53,13 @@ Public Class PopupSetHQWindowClass
         game.Data.UnitObj(unr).HQ = hq
     End Sub
 
-    Public Sub dostuff()
-        NewBackGroundAndClearAll(W, H, -1)
-        ClearMouse()
+    Public Overrides Sub dostuff()
+        ClearPopup()
         setId = 0 : closeId = 0
-        Dim unr As Integer = game.EditObj.UnitSelected
-        If unr > game.Data.UnitCounter Then unr = -1
+        Dim unr As Integer = SelectedUnit()
         Dim why As String = "No unit selected."
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawMod.DrawBlock(g, 0, 0, W, H, 25, 25, 25, 245)
-            DrawMod.DrawRectangle(g, 0, 0, W, H, 160, 150, 120, 255, 2)
-            DrawMod.DrawTextColouredBradatroCenter(g, "SET HQ", game.BradatroFont3, W \ 2, 12, Color.White)
+            DrawFrame(g, "SET HQ")
             If unr > -1 Then
                 Dim u As UnitClass = game.Data.UnitObj(unr)
                 Dim cur As String = "none"
@@ -81,8 +71,7 @@ Public Class PopupSetHQWindowClass
                 For Each hq As Integer In PossibleHQs(unr)
                     Dim s As String = game.Data.UnitObj(hq).Name
                     If hq = u.HQ Then s &= " (current)"
-                    If hq = SelHQ Then DrawMod.DrawBlock(g, 20, y, W - 40, RowH - 2, 90, 80, 50, 255) Else DrawMod.DrawBlock(g, 20, y, W - 40, RowH - 2, 45, 45, 45, 255)
-                    DrawMod.DrawTextColouredBradatro(g, Left(s, 50), game.BradatroFont5, 24, y + 2, Color.White)
+                    DrawListRow(g, 20, y, W - 40, RowH, Left(s, 50), hq = SelHQ)
                     AddMouse(New Rectangle(20, y, W - 40, RowH), "", "Click to select this HQ", 1000 + hq)
                     y += RowH
                     If y > H - 90 Then Exit For
@@ -91,41 +80,21 @@ Public Class PopupSetHQWindowClass
             End If
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
-        If why = "" Then
-            setId = AddSubPart(New TextButtonPartClass("SET HQ", 120, "Put the unit under the selected HQ", OwnBitmap, W \ 2 - 130, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 - 130, H - 45, 120, 30, 1)
-        Else
-            AddSubPart(New TextButtonPartClass("SET HQ", 120, why, OwnBitmap, W \ 2 - 130, H - 45, True, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 - 130, H - 45, 120, 30, 0)
-        End If
-        closeId = AddSubPart(New TextButtonPartClass("CLOSE", 120, "Close", OwnBitmap, W \ 2 + 10, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 + 10, H - 45, 120, 30, 1)
+        setId = AddTextButton("SET HQ", 120, "Put the unit under the selected HQ", W \ 2 - 130, why)
+        closeId = AddTextButton("CLOSE", 120, "Close", W \ 2 + 10)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim ret As New WindowReturnClass
-        ret.NoMouseClickBelow = True
-        Dim unr As Integer = game.EditObj.UnitSelected
-        For i As Integer = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                If SubPartID(i) = closeId Then
-                    ret.AddCommand(6, 0)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-                If setId > 0 And SubPartID(i) = setId Then
-                    If CanSwitch(unr, SelHQ) = "" Then SwitchHQ(unr, SelHQ)
-                    ret.AddCommand(6, 0)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-            End If
-        Next
-        For i As Integer = 0 To MouseCounter
-            If MouseRect(i).Contains(x, y) And MouseData(i) >= 1000 Then
-                SelHQ = MouseData(i) - 1000
-                dostuff()
-                ret.SetFlag(True)
-                Return ret
-            End If
-        Next
+    Protected Overrides Function PartClicked(ByVal id As Integer, ByVal x As Integer, ByVal y As Integer, ByVal b As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        If setId > 0 And id = setId Then
+            Dim unr As Integer = game.EditObj.UnitSelected
+            If CanSwitch(unr, SelHQ) = "" Then SwitchHQ(unr, SelHQ)
+            Return CloseReturn(ret)
+        End If
         Return ret
+    End Function
+
+    Protected Overrides Function RowClicked(ByVal row As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        SelHQ = row - 1000
+        Return RedrawReturn(ret, False)
     End Function
 End Class

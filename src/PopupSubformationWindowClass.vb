@@ -4,40 +4,30 @@
 ''' figures. For a unit the side on turn does not fully see (recon below 3) the numbers show "?".
 ''' </summary>
 Public Class PopupSubformationWindowClass
-    Inherits WindowClass
+    Inherits PopupWindowClass
 
     Const W As Integer = 520
     Const H As Integer = 380
 
-    Dim okId As Integer
-
     Public Sub New(ByRef tGame As GameClass, ByRef tLowerWindow As WindowClass, ByRef tLowerRect As Rectangle)
-        MyBase.New(tGame, W, H, 8, -1, False, 0, True, "", False, Nothing, Math.Max(0, (tGame.ScreenWidth - W) \ 2), Math.Max(0, (tGame.ScreenHeight - H) \ 2), True)
-        LowerWindow = tLowerWindow
-        LowerRect = tLowerRect
-        dostuff()
-    End Sub
-
-    Public Overrides Sub DoRefresh()
+        MyBase.New(tGame, W, H, tLowerWindow, tLowerRect)
         dostuff()
     End Sub
 
     ''' <summary>The SFObj index shown, -1 when the selection holds none.</summary>
     Public Function SelectedSF() As Integer
-        Dim unr As Integer = game.EditObj.UnitSelected
-        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
+        Dim unr As Integer = SelectedUnit()
+        If unr = -1 Then Return -1
         Dim slot As Integer = game.EditObj.SFSelected
         If slot < 0 Or slot > game.Data.UnitObj(unr).SFCount Then Return -1
         Return game.Data.UnitObj(unr).SFList(slot)
     End Function
 
-    Public Sub dostuff()
-        NewBackGroundAndClearAll(W, H, -1)
-        ClearMouse()
+    Public Overrides Sub dostuff()
+        ClearPopup()
         Dim sf As Integer = SelectedSF()
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawMod.DrawBlock(g, 0, 0, W, H, 25, 25, 25, 245)
-            DrawMod.DrawRectangle(g, 0, 0, W, H, 160, 150, 120, 255, 2)
+            DrawFrame(g, "")
             If sf = -1 Then
                 DrawMod.DrawTextColouredBradatroCenter(g, "SUBFORMATION", game.BradatroFont3, W \ 2, 12, Color.White)
                 DrawMod.DrawTextColouredBradatro(g, "No subformation selected.", game.BradatroFont5, 20, 60, Color.LightGray)
@@ -78,26 +68,6 @@ Public Class PopupSubformationWindowClass
             End If
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
-        okId = AddSubPart(New TextButtonPartClass("OK", 120, "Close", OwnBitmap, W \ 2 - 60, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 - 60, H - 45, 120, 30, 1)
+        closeId = AddTextButton("OK", 120, "Close", W \ 2 - 60)
     End Sub
-
-    Private Function Fig(ByVal v As Integer, ByVal full As Boolean) As String
-        If Not full Then Return "?"
-        Return v.ToString
-    End Function
-
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim ret As New WindowReturnClass
-        ret.NoMouseClickBelow = True
-        For i As Integer = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                If SubPartID(i) = okId Then
-                    ret.AddCommand(6, 0)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-            End If
-        Next
-        Return ret
-    End Function
 End Class

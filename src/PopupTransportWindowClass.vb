@@ -6,7 +6,7 @@
 ''' weight and the land weight of the units it already carries must hold the new unit's land weight.
 ''' </summary>
 Public Class PopupTransportWindowClass
-    Inherits WindowClass
+    Inherits PopupWindowClass
 
     Const W As Integer = 560
     Const H As Integer = 440
@@ -15,24 +15,12 @@ Public Class PopupTransportWindowClass
     ' The row clicked: a unit of the hex to attach, or a carried unit to detach (-1 = none).
     Public SelAttach As Integer = -1
     Public SelDetach As Integer = -1
-    Dim attachId, detachId, closeId As Integer
+    Dim attachId, detachId As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByRef tLowerWindow As WindowClass, ByRef tLowerRect As Rectangle)
-        MyBase.New(tGame, W, H, 8, -1, False, 0, True, "", False, Nothing, Math.Max(0, (tGame.ScreenWidth - W) \ 2), Math.Max(0, (tGame.ScreenHeight - H) \ 2), True)
-        LowerWindow = tLowerWindow
-        LowerRect = tLowerRect
+        MyBase.New(tGame, W, H, tLowerWindow, tLowerRect)
         dostuff()
     End Sub
-
-    Public Overrides Sub DoRefresh()
-        dostuff()
-    End Sub
-
-    Public Function Carrier() As Integer
-        Dim unr As Integer = game.EditObj.UnitSelected
-        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
-        Return unr
-    End Function
 
     ''' <summary>Land (theater 0) weight of the unit's subformations; with cap True their land carry capacity.</summary>
     Public Function LandFigure(ByVal unr As Integer, ByVal cap As Boolean) As Integer
@@ -85,9 +73,7 @@ Public Class PopupTransportWindowClass
         Dim c As UnitClass = game.Data.UnitObj(car)
         Dim u As UnitClass = game.Data.UnitObj(o)
         game.Data.MapObj(Math.Max(0, u.Map)).HexObj(u.X, u.Y).RemoveUnitList(o)
-        c.TransportCounter += 1
-        ReDim Preserve c.TransportList(c.TransportCounter)
-        c.TransportList(c.TransportCounter) = o
+        AddToList(c.TransportList, c.TransportCounter, o)
         u.OnBoard = car
         u.attachedTo = car
         u.Map = c.Map
@@ -99,15 +85,7 @@ Public Class PopupTransportWindowClass
     Public Sub Detach(ByVal car As Integer, ByVal o As Integer)
         Dim c As UnitClass = game.Data.UnitObj(car)
         Dim u As UnitClass = game.Data.UnitObj(o)
-        Dim n As Integer = -1
-        For i As Integer = 0 To c.TransportCounter
-            If c.TransportList(i) <> o Then
-                n += 1
-                c.TransportList(n) = c.TransportList(i)
-            End If
-        Next
-        c.TransportCounter = n
-        If n = -1 Then c.TransportList = New Integer() {} Else ReDim Preserve c.TransportList(n)
+        RemoveFromList(c.TransportList, c.TransportCounter, o)
         u.OnBoard = -1
         u.attachedTo = -1
         u.Map = c.Map
@@ -116,16 +94,13 @@ Public Class PopupTransportWindowClass
         game.Data.MapObj(Math.Max(0, u.Map)).HexObj(u.X, u.Y).AddUnitList(o)
     End Sub
 
-    Public Sub dostuff()
-        NewBackGroundAndClearAll(W, H, -1)
-        ClearMouse()
+    Public Overrides Sub dostuff()
+        ClearPopup()
         attachId = 0 : detachId = 0 : closeId = 0
-        Dim car As Integer = Carrier()
+        Dim car As Integer = SelectedUnit()
         Dim why As String = "Select a unit to attach."
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawMod.DrawBlock(g, 0, 0, W, H, 25, 25, 25, 245)
-            DrawMod.DrawRectangle(g, 0, 0, W, H, 160, 150, 120, 255, 2)
-            DrawMod.DrawTextColouredBradatroCenter(g, "TRANSPORT", game.BradatroFont3, W \ 2, 12, Color.White)
+            DrawFrame(g, "TRANSPORT")
             If car > -1 Then
                 Dim cap As Integer = LandFigure(car, True) - LandFigure(car, False)
                 DrawMod.DrawTextColouredBradatroCenter(g, game.Data.UnitObj(car).Name & " - carry capacity " & Math.Max(0, cap).ToString & ", left " & Math.Max(0, FreeCapacity(car)).ToString, game.BradatroFont5, W \ 2, 38, Color.LightGray)
@@ -133,7 +108,7 @@ Public Class PopupTransportWindowClass
                 DrawMod.DrawTextColouredBradatro(g, "ATTACHED (weight)", game.BradatroFont8b, 290, 64, Color.White)
                 Dim y As Integer = 86
                 For Each o As Integer In Candidates(car)
-                    DrawRow(g, 20, y, 250, game.Data.UnitObj(o).Name & " (" & LandFigure(o, False).ToString & ")", o = SelAttach)
+                    DrawListRow(g, 20, y, 250, RowH, Left(game.Data.UnitObj(o).Name & " (" & LandFigure(o, False).ToString & ")", 34), o = SelAttach)
                     AddMouse(New Rectangle(20, y, 250, RowH), "", "Click to select this unit for attaching", 1000 + o)
                     y += RowH
                     If y > H - 90 Then Exit For
@@ -141,7 +116,7 @@ Public Class PopupTransportWindowClass
                 y = 86
                 For i As Integer = 0 To game.Data.UnitObj(car).TransportCounter
                     Dim o As Integer = game.Data.UnitObj(car).TransportList(i)
-                    DrawRow(g, 290, y, 250, game.Data.UnitObj(o).Name & " (" & LandFigure(o, False).ToString & ")", o = SelDetach)
+                    DrawListRow(g, 290, y, 250, RowH, Left(game.Data.UnitObj(o).Name & " (" & LandFigure(o, False).ToString & ")", 34), o = SelDetach)
                     AddMouse(New Rectangle(290, y, 250, RowH), "", "Click to select this unit for detaching", 100000 + o)
                     y += RowH
                     If y > H - 90 Then Exit For
@@ -150,65 +125,33 @@ Public Class PopupTransportWindowClass
             End If
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
-        If car > -1 And SelAttach > -1 And why = "" Then
-            attachId = AddSubPart(New TextButtonPartClass("ATTACH", 120, "Attach the selected unit for transport", OwnBitmap, 20, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), 20, H - 45, 120, 30, 1)
-        Else
-            AddSubPart(New TextButtonPartClass("ATTACH", 120, why, OwnBitmap, 20, H - 45, True, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), 20, H - 45, 120, 30, 0)
-        End If
-        If car > -1 And SelDetach > -1 Then
-            detachId = AddSubPart(New TextButtonPartClass("DETACH", 120, "Detach the selected unit", OwnBitmap, 290, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), 290, H - 45, 120, 30, 1)
-        Else
-            AddSubPart(New TextButtonPartClass("DETACH", 120, "Select an attached unit to detach.", OwnBitmap, 290, H - 45, True, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), 290, H - 45, 120, 30, 0)
-        End If
-        closeId = AddSubPart(New TextButtonPartClass("CLOSE", 100, "Close", OwnBitmap, W - 120, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W - 120, H - 45, 100, 30, 1)
+        ' why is "" only when a unit to attach is selected and may be attached.
+        attachId = AddTextButton("ATTACH", 120, "Attach the selected unit for transport", 20, why)
+        detachId = AddTextButton("DETACH", 120, "Detach the selected unit", 290, If(car > -1 And SelDetach > -1, "", "Select an attached unit to detach."))
+        closeId = AddTextButton("CLOSE", 100, "Close", W - 120)
     End Sub
 
-    Private Sub DrawRow(ByVal g As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal s As String, ByVal selected As Boolean)
-        If selected Then DrawMod.DrawBlock(g, x, y, w, RowH - 2, 90, 80, 50, 255) Else DrawMod.DrawBlock(g, x, y, w, RowH - 2, 45, 45, 45, 255)
-        DrawMod.DrawTextColouredBradatro(g, Left(s, 34), game.BradatroFont5, x + 4, y + 2, Color.White)
-    End Sub
-
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim ret As New WindowReturnClass
-        ret.NoMouseClickBelow = True
-        Dim car As Integer = Carrier()
-        For i As Integer = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                If SubPartID(i) = closeId Then
-                    ret.AddCommand(6, 0)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-                If attachId > 0 And SubPartID(i) = attachId Then
-                    If CanAttach(car, SelAttach) = "" Then Attach(car, SelAttach)
-                    SelAttach = -1
-                    dostuff()
-                    ret.AddCommand(4, ScreenClass.MapWindowID)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-                If detachId > 0 And SubPartID(i) = detachId Then
-                    Detach(car, SelDetach)
-                    SelDetach = -1
-                    dostuff()
-                    ret.AddCommand(4, ScreenClass.MapWindowID)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-            End If
-        Next
-        For i As Integer = 0 To MouseCounter
-            If MouseRect(i).Contains(x, y) And MouseData(i) >= 1000 Then
-                If MouseData(i) >= 100000 Then
-                    SelDetach = MouseData(i) - 100000
-                Else
-                    SelAttach = MouseData(i) - 1000
-                End If
-                dostuff()
-                ret.SetFlag(True)
-                Return ret
-            End If
-        Next
+    Protected Overrides Function PartClicked(ByVal id As Integer, ByVal x As Integer, ByVal y As Integer, ByVal b As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        Dim car As Integer = SelectedUnit()
+        If attachId > 0 And id = attachId Then
+            If CanAttach(car, SelAttach) = "" Then Attach(car, SelAttach)
+            SelAttach = -1
+            Return RedrawReturn(ret, True)
+        End If
+        If detachId > 0 And id = detachId Then
+            Detach(car, SelDetach)
+            SelDetach = -1
+            Return RedrawReturn(ret, True)
+        End If
         Return ret
+    End Function
+
+    Protected Overrides Function RowClicked(ByVal row As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        If row >= 100000 Then
+            SelDetach = row - 100000
+        Else
+            SelAttach = row - 1000
+        End If
+        Return RedrawReturn(ret, False)
     End Function
 End Class

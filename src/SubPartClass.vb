@@ -15,9 +15,22 @@ Public Class SubPartClass
     ' True while the mouse is over the part (buttons draw a hover look).
     Public Hover As Boolean
 
+    ' The caption font of a button part (see SetFont).
+    Protected ButFont As Font
+    Private OwnButFont As Boolean
+
+    ''' <summary>The part's picture: its background with PaintOn's drawing over it.</summary>
     Public Overridable Function Paint() As Bitmap
-        Return NewCanvas()
+        Dim bmp As Bitmap = NewCanvas()
+        Using g As Graphics = Graphics.FromImage(bmp)
+            PaintOn(g)
+        End Using
+        Return bmp
     End Function
+
+    ''' <summary>Draws the part over its background (Paint calls it); by default nothing.</summary>
+    Protected Overridable Sub PaintOn(ByVal g As Graphics)
+    End Sub
 
     Public Overridable Function PaintOverlay() As Bitmap
         Return Nothing
@@ -48,10 +61,25 @@ Public Class SubPartClass
     End Sub
 
     Public Overridable Sub Dispose()
+        If OwnButFont Then ButFont.Dispose()
         If Not IsNothing(BackBitmap) Then
             BackBitmap.Dispose()
             BackBitmap = Nothing
         End If
+    End Sub
+
+    ''' <summary>Sets Descript and the size, and takes the background at (x, y) of parentBitmap (when there is one).</summary>
+    Protected Sub Place(ByVal tdescript As String, ByVal w As Integer, ByVal h As Integer, ByVal parentBitmap As Bitmap, ByVal x As Integer, ByVal y As Integer)
+        Descript = tdescript
+        Width = w
+        Height = h
+        TakeBackground(parentBitmap, x, y)
+    End Sub
+
+    ''' <summary>ButFont = tfont, or when that is Nothing a DefaultFont(size, bold) that Dispose disposes.</summary>
+    Protected Sub SetFont(ByVal tfont As Font, ByVal size As Integer, Optional ByVal bold As Boolean = True)
+        OwnButFont = IsNothing(tfont)
+        ButFont = If(OwnButFont, DefaultFont(size, bold), tfont)
     End Sub
 
     ''' <summary>Copies the w x h area at (x, y) of the parent's bitmap as this part's background.</summary>

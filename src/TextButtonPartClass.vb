@@ -12,9 +12,7 @@ Public Class TextButtonPartClass
     Public Inactive As Boolean
     ' True for the buttons the window wants to stand out (the attack buttons).
     Public Marked As Boolean
-    Private ButFont As Font
     Private ButFont2 As Font
-    Private OwnFont As Boolean
     Private Framed As Boolean
     Private Shaded As Boolean
 
@@ -30,70 +28,52 @@ Public Class TextButtonPartClass
                    Optional ByVal unused3 As Integer = 0, Optional ByVal unused4 As Integer = 0, Optional ByVal unused5 As Integer = 0)
         Text = ttext
         Text2 = If(IsNothing(ttext2), "", ttext2)
-        Descript = tdescript
-        Width = twidth
-        Height = theight
         Inactive = tinactive
         Marked = tmarked
         Framed = frame
         Shaded = shade
-        If IsNothing(tfont) Then
-            ButFont = DefaultFont(fontSize, True)
-            OwnFont = True
-        Else
-            ButFont = tfont
-        End If
+        SetFont(tfont, fontSize)
         ButFont2 = If(IsNothing(tfont2), ButFont, tfont2)
-        TakeBackground(parentBitmap, x, y)
+        Place(tdescript, twidth, theight, parentBitmap, x, y)
     End Sub
 
-    Public Overrides Function Paint() As Bitmap
-        Dim bmp As Bitmap = NewCanvas()
-        Using g As Graphics = Graphics.FromImage(bmp)
-            g.SmoothingMode = SmoothingMode.AntiAlias
-            g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
-            Dim top As Color = Color.FromArgb(230, 70, 70, 70)
-            Dim bottom As Color = Color.FromArgb(230, 25, 25, 25)
-            If Marked Then
-                top = Color.FromArgb(230, 120, 40, 30)
-                bottom = Color.FromArgb(230, 60, 15, 10)
-            End If
-            If Hover And Not Inactive Then
-                top = ControlPaint.Light(top, 0.4F)
-                bottom = ControlPaint.Light(bottom, 0.4F)
-            End If
-            If Inactive Then
-                top = Color.FromArgb(200, 50, 50, 50)
-                bottom = top
-            End If
-            If Not Shaded Then bottom = top
-            Dim r As New Rectangle(0, 0, Width - 1, Height - 1)
-            Using br As New LinearGradientBrush(New Rectangle(0, 0, Width, Height + 1), top, bottom, LinearGradientMode.Vertical)
-                g.FillRectangle(br, r)
-            End Using
-            If Framed Then
-                Using p As New Pen(If(Inactive, Color.DimGray, Color.FromArgb(255, 170, 160, 130)))
-                    g.DrawRectangle(p, r)
-                End Using
-            End If
-            Dim col As Color = If(Inactive, Color.Gray, Color.White)
-            If Text2 = "" Then
-                DrawCentred(g, Text, ButFont, col, New RectangleF(0, 0, Width, Height))
-            Else
-                DrawCentred(g, Text, ButFont, col, New RectangleF(0, 0, Width, Height / 2 + 4))
-                DrawCentred(g, Text2, ButFont2, col, New RectangleF(0, Height / 2 - 4, Width, Height / 2 + 4))
-            End If
+    Protected Overrides Sub PaintOn(ByVal g As Graphics)
+        g.SmoothingMode = SmoothingMode.AntiAlias
+        g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
+        Dim top As Color = Color.FromArgb(230, 70, 70, 70)
+        Dim bottom As Color = Color.FromArgb(230, 25, 25, 25)
+        If Marked Then
+            top = Color.FromArgb(230, 120, 40, 30)
+            bottom = Color.FromArgb(230, 60, 15, 10)
+        End If
+        If Hover And Not Inactive Then
+            top = ControlPaint.Light(top, 0.4F)
+            bottom = ControlPaint.Light(bottom, 0.4F)
+        End If
+        If Inactive Then
+            top = Color.FromArgb(200, 50, 50, 50)
+            bottom = top
+        End If
+        If Not Shaded Then bottom = top
+        Dim r As New Rectangle(0, 0, Width - 1, Height - 1)
+        Using br As New LinearGradientBrush(New Rectangle(0, 0, Width, Height + 1), top, bottom, LinearGradientMode.Vertical)
+            g.FillRectangle(br, r)
         End Using
-        Return bmp
-    End Function
+        If Framed Then
+            Using p As New Pen(If(Inactive, Color.DimGray, Color.FromArgb(255, 170, 160, 130)))
+                g.DrawRectangle(p, r)
+            End Using
+        End If
+        Dim col As Color = If(Inactive, Color.Gray, Color.White)
+        If Text2 = "" Then
+            DrawCentred(g, Text, ButFont, col, New RectangleF(0, 0, Width, Height))
+        Else
+            DrawCentred(g, Text, ButFont, col, New RectangleF(0, 0, Width, Height / 2 + 4))
+            DrawCentred(g, Text2, ButFont2, col, New RectangleF(0, Height / 2 - 4, Width, Height / 2 + 4))
+        End If
+    End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
-        If Inactive Then Return 0
-        Return 1
+        Return If(Inactive, 0, 1)
     End Function
-
-    Public Overrides Sub Dispose()
-        If OwnFont Then ButFont.Dispose()
-        MyBase.Dispose()
-    End Sub
 End Class

@@ -11,8 +11,6 @@ Public Class TextButtonPartClass2
     Public Text As String
     Public Inactive As Boolean
     Public Selected As Boolean
-    Private ButFont As Font
-    Private OwnFont As Boolean
 
     Public Sub New(ByVal tstyle As Integer, ByVal ttext As String, ByVal twidth As Integer, ByVal tdescript As String,
                    ByVal parentBitmap As Bitmap, ByVal x As Integer, ByVal y As Integer, ByVal tinactive As Boolean,
@@ -20,50 +18,32 @@ Public Class TextButtonPartClass2
                    Optional ByVal tfont As Font = Nothing)
         Style = tstyle
         Text = ttext
-        Width = twidth
-        Height = theight
-        Descript = tdescript
         Inactive = tinactive
         Selected = tselected
-        If IsNothing(tfont) Then
-            ButFont = DefaultFont(fontSize, Style = 1)
-            OwnFont = True
-        Else
-            ButFont = tfont
-        End If
-        TakeBackground(parentBitmap, x, y)
+        SetFont(tfont, fontSize, Style = 1)
+        Place(tdescript, twidth, theight, parentBitmap, x, y)
     End Sub
 
-    Public Overrides Function Paint() As Bitmap
-        Dim bmp As Bitmap = NewCanvas()
-        Using g As Graphics = Graphics.FromImage(bmp)
-            g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
-            Dim fill As Color = Color.FromArgb(200, 35, 35, 35)
-            If Selected Then fill = Color.FromArgb(230, 90, 80, 55)
-            If Hover And Not Inactive Then fill = ControlPaint.Light(fill, 0.3F)
-            If Inactive Then fill = Color.FromArgb(160, 20, 20, 20)
-            Dim r As New Rectangle(1, 1, Width - 3, Height - 3)
-            Using br As New SolidBrush(fill)
-                g.FillRectangle(br, r)
-            End Using
-            Using p As New Pen(If(Selected, Color.FromArgb(255, 220, 200, 140), Color.FromArgb(255, 90, 90, 90)))
-                g.DrawRectangle(p, r)
-            End Using
-            Dim col As Color = Color.LightGray
-            If Selected Then col = Color.White
-            If Inactive Then col = Color.DimGray
-            DrawCentred(g, Text, ButFont, col, New RectangleF(0, 0, Width, Height))
+    Protected Overrides Sub PaintOn(ByVal g As Graphics)
+        g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
+        Dim fill As Color = Color.FromArgb(200, 35, 35, 35)
+        If Selected Then fill = Color.FromArgb(230, 90, 80, 55)
+        If Hover And Not Inactive Then fill = ControlPaint.Light(fill, 0.3F)
+        If Inactive Then fill = Color.FromArgb(160, 20, 20, 20)
+        Dim r As New Rectangle(1, 1, Width - 3, Height - 3)
+        Using br As New SolidBrush(fill)
+            g.FillRectangle(br, r)
         End Using
-        Return bmp
-    End Function
+        Using p As New Pen(If(Selected, Color.FromArgb(255, 220, 200, 140), Color.FromArgb(255, 90, 90, 90)))
+            g.DrawRectangle(p, r)
+        End Using
+        Dim col As Color = Color.LightGray
+        If Selected Then col = Color.White
+        If Inactive Then col = Color.DimGray
+        DrawCentred(g, Text, ButFont, col, New RectangleF(0, 0, Width, Height))
+    End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
-        If Inactive Then Return 0
-        Return 1
+        Return If(Inactive, 0, 1)
     End Function
-
-    Public Overrides Sub Dispose()
-        If OwnFont Then ButFont.Dispose()
-        MyBase.Dispose()
-    End Sub
 End Class

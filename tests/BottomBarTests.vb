@@ -11,45 +11,17 @@ Public Class BottomBarTests
     ' Clicks the middle of the first sub-part of win whose tooltip contains text, and lets the
     ' screen carry out the result.
     Private Function ClickPart(ByVal game As GameClass, ByVal win As WindowClass, ByVal text As String) As WindowReturnClass
-        For i As Integer = 0 To win.SubPartCounter
-            If win.SubPartList(i).Descript.Contains(text) Then
-                Dim ret As WindowReturnClass = win.HandleMouseClick(win.SubPartX(i) + win.SubPartW(i) \ 2, win.SubPartY(i) + win.SubPartH(i) \ 2, 1)
-                game.FormRef.Screeny.DoCommands(win, ret)
-                Return ret
-            End If
-        Next
-        Throw New Xunit.Sdk.XunitException("no sub-part with tip " & text)
+        Return TestGame.ClickPart(game, win, text, True, False)
     End Function
 
     ' Clicks answer a of the open question popup (its buttons are its sub-parts, in answer order).
     Private Sub ClickAnswer(ByVal game As GameClass, ByVal a As Integer)
-        Dim q As PopupQuestionWindowClass = TestGame.Win(Of PopupQuestionWindowClass)(game)
-        Dim i As Integer = a - 1
-        game.FormRef.Screeny.DoCommands(q, q.HandleMouseClick(q.SubPartX(i) + q.SubPartW(i) \ 2, q.SubPartY(i) + q.SubPartH(i) \ 2, 1))
+        TestGame.ClickSubPart(game, TestGame.Win(Of PopupQuestionWindowClass)(game), a - 1)
     End Sub
-
-    ' Clicks the middle of the first mouse area of win with click code code.
-    Private Function ClickCode(ByVal game As GameClass, ByVal win As WindowClass, ByVal code As Integer) As WindowReturnClass
-        For i As Integer = 0 To win.MouseCounter
-            If win.MouseData(i) = code Then
-                Dim ret As WindowReturnClass = win.HandleMouseClick(win.MouseRect(i).X + win.MouseRect(i).Width \ 2, win.MouseRect(i).Y + win.MouseRect(i).Height \ 2, 1)
-                game.FormRef.Screeny.DoCommands(win, ret)
-                Return ret
-            End If
-        Next
-        Throw New Xunit.Sdk.XunitException("no mouse area with code " & code)
-    End Function
 
     Private Function HasCommand(ByVal ret As WindowReturnClass, ByVal kind As Integer, ByVal value As Integer) As Boolean
         For i As Integer = 0 To ret.CommandCounter
             If ret.Command(i) = kind And ret.Value(i) = value Then Return True
-        Next
-        Return False
-    End Function
-
-    Private Function HasCode(ByVal win As WindowClass, ByVal code As Integer) As Boolean
-        For i As Integer = 0 To win.MouseCounter
-            If win.MouseData(i) = code Then Return True
         Next
         Return False
     End Function
@@ -142,7 +114,7 @@ Public Class BottomBarTests
     Public Sub TheHQNameJumpsToTheHQ()
         Dim game As GameClass = StartWith(2)
         Dim bar As PlayExtraWindowClass2 = TestGame.Win(Of PlayExtraWindowClass2)(game)
-        Dim ret As WindowReturnClass = ClickCode(game, bar, 1)
+        Dim ret As WindowReturnClass = TestGame.ClickArea(game, bar, 1)
         Assert.True(ret.Flag)
         Assert.Equal(0, game.EditObj.UnitSelected)
         Assert.Equal(New Point(3, 4), New Point(game.SelectX, game.SelectY))
@@ -161,7 +133,7 @@ Public Class BottomBarTests
         Using g As Graphics = Graphics.FromImage(bar.OwnBitmap)
             bar.CombatTab1280(g)
         End Using
-        ClickCode(game, bar, 10001)
+        TestGame.ClickArea(game, bar, 10001)
         Assert.Equal(1, game.EditObj.UnitSelected)
         Assert.Equal(New Point(5, 3), New Point(game.SelectX, game.SelectY))
     End Sub
@@ -170,7 +142,7 @@ Public Class BottomBarTests
     Public Sub ATroopTileOpensTheSubformationPopup()
         Dim game As GameClass = StartWith(2)
         Dim bar As PlayExtraWindowClass2 = TestGame.Win(Of PlayExtraWindowClass2)(game)
-        ClickCode(game, bar, 99000 + game.Data.UnitObj(2).SFList(1))
+        TestGame.ClickArea(game, bar, 99000 + game.Data.UnitObj(2).SFList(1))
         Assert.Equal(6, game.EditObj.PopupValue)
         Assert.Equal(1, game.EditObj.SFSelected)
         Dim p As PopupSubformationWindowClass = TestGame.Win(Of PopupSubformationWindowClass)(game)
@@ -202,10 +174,10 @@ Public Class BottomBarTests
         Next
         Assert.Equal(8, tiles)
         ClickPart(game, bar, "Scroll down a page")
-        Assert.True(HasCode(bar, 99000 + 15))
-        Assert.False(HasCode(bar, 99000 + 0))
+        Assert.True(TestGame.FindArea(bar, 99000 + 15) > -1)
+        Assert.Equal(-1, TestGame.FindArea(bar, 99000 + 0))
         ClickPart(game, bar, "Scroll up a page")
-        Assert.True(HasCode(bar, 99000 + 0))
+        Assert.True(TestGame.FindArea(bar, 99000 + 0) > -1)
     End Sub
 
     <Fact>

@@ -17,17 +17,6 @@ Public Class CardsTests
         Return tab
     End Function
 
-    ' Clicks the middle of the first mouse area of win with click code code.
-    Private Sub ClickCode(ByVal game As GameClass, ByVal win As WindowClass, ByVal code As Integer)
-        For i As Integer = 0 To win.MouseCounter
-            If win.MouseData(i) = code Then
-                game.FormRef.Screeny.DoCommands(win, win.HandleMouseClick(win.MouseRect(i).X + win.MouseRect(i).Width \ 2, win.MouseRect(i).Y + win.MouseRect(i).Height \ 2, 1))
-                Return
-            End If
-        Next
-        Throw New Xunit.Sdk.XunitException("no mouse area with code " & code)
-    End Sub
-
     ' The first text button of win with this text, -1 when there is none.
     Private Function Button(ByVal win As WindowClass, ByVal text As String) As Integer
         For i As Integer = 0 To win.SubPartCounter
@@ -39,14 +28,14 @@ Public Class CardsTests
     Private Sub ClickButton(ByVal game As GameClass, ByVal win As WindowClass, ByVal text As String)
         Dim i As Integer = Button(win, text)
         Assert.True(i > -1, "no button " & text)
-        game.FormRef.Screeny.DoCommands(win, win.HandleMouseClick(win.SubPartX(i) + win.SubPartW(i) \ 2, win.SubPartY(i) + win.SubPartH(i) \ 2, 1))
+        TestGame.ClickSubPart(game, win, i)
     End Sub
 
     ' Opens the close-up of card id cardId in the view (choosing its category first) and clicks PLAY CARD.
     Private Sub PlayFromView(ByVal game As GameClass, ByVal tab As TabCardsWindowClass2, ByVal cardId As Integer)
         Dim slot As Integer = Array.IndexOf(game.Data.RegimeObj(0).ActionCard, cardId)
-        ClickCode(game, tab, 1000 + game.Data.ActionCardObj(cardId).Category)
-        ClickCode(game, tab, 100 + slot)
+        TestGame.ClickArea(game, tab, 1000 + game.Data.ActionCardObj(cardId).Category)
+        TestGame.ClickArea(game, tab, 100 + slot)
         ClickButton(game, tab, "PLAY CARD")
     End Sub
 
@@ -56,7 +45,7 @@ Public Class CardsTests
         Dim f As Single = CustomBitmapClass.HexScale(game.EditObj.Zoom)
         Dim px As Integer = CInt(((x - game.CornerX) * 96 + 64) * f)
         Dim py As Integer = CInt(((y - game.CornerY) * 96 + (x Mod 2) * 48 + 48) * f)
-        game.FormRef.Screeny.DoCommands(map, map.HandleMouseClick(px, py, b))
+        TestGame.Click(game, map, px, py, b)
     End Sub
 
     ' The text the open message popup shows.
@@ -148,7 +137,7 @@ Public Class CardsTests
         Assert.Equal(3, game.Data.RegimeObj(0).ActionCardCounter)
         Assert.Equal(-1, game.Data.RegimeObj(0).MessCounter)
 
-        ClickCode(game, tab, 999)
+        TestGame.ClickArea(game, tab, 999)
         Assert.Equal(0, game.EditObj.SetViewMode2)
         Assert.Null(TestGame.Win(Of TabCardsWindowClass2)(game))
     End Sub
@@ -160,7 +149,7 @@ Public Class CardsTests
         ClickHex(game, 3, 4)
         ClickHex(game, 3, 4)
         Assert.Equal(1, game.EditObj.rightSideBarMode)
-        ClickCode(game, TestGame.Win(Of RightSideBar)(game), 5000)
+        TestGame.ClickArea(game, TestGame.Win(Of RightSideBar)(game), 5000)
         Dim p As PopupHandCardWindowClass = TestGame.Win(Of PopupHandCardWindowClass)(game)
         Assert.Equal(3, game.EditObj.HandCard)
 
@@ -182,7 +171,7 @@ Public Class CardsTests
         ' A unit's hand card goes back to its hand.
         ClickHex(game, 3, 4)
         ClickHex(game, 3, 4)
-        ClickCode(game, TestGame.Win(Of RightSideBar)(game), 5001)
+        TestGame.ClickArea(game, TestGame.Win(Of RightSideBar)(game), 5001)
         ClickButton(game, TestGame.Win(Of PopupHandCardWindowClass)(game), "PLAY")
         Assert.Equal(3, game.EditObj.PopupValue)
         Assert.Equal(0, game.Data.HistoricalUnitObj(0).HandCardCounter)

@@ -25,24 +25,10 @@ Public Class PopupTests
         Return bar
     End Function
 
-    ' Clicks the middle of the first clickable sub-part of win whose tooltip is tip; the screen
-    ' carries out the return.
-    Private Function ClickPart(ByVal game As GameClass, ByVal win As WindowClass, ByVal tip As String) As WindowReturnClass
-        For i As Integer = 0 To win.SubPartCounter
-            If win.SubPartList(i).Descript = tip And win.SubPartOverlay(i) > 0 Then
-                Dim ret As WindowReturnClass = win.HandleMouseClick(win.SubPartX(i) + win.SubPartW(i) \ 2, win.SubPartY(i) + win.SubPartH(i) \ 2, 1)
-                game.FormRef.Screeny.DoCommands(win, ret)
-                Return ret
-            End If
-        Next
-        Throw New Xunit.Sdk.XunitException("no clickable sub-part with tip " & tip)
-    End Function
-
-    Private Function HasPart(ByVal win As WindowClass, ByVal tip As String) As Boolean
-        For i As Integer = 0 To win.SubPartCounter
-            If win.SubPartList(i).Descript = tip And win.SubPartOverlay(i) > 0 Then Return True
-        Next
-        Return False
+    ' Selects unit unr, clicks the bar's button with tooltip tip and returns the popup of type T it opens.
+    Private Function OpenPopup(Of T As WindowClass)(ByVal game As GameClass, ByVal unr As Integer, ByVal tip As String) As T
+        TestGame.ClickPart(game, SelectUnit(game, unr), tip)
+        Return TestGame.Win(Of T)(game)
     End Function
 
     ' The tooltips of win's greyed (not clickable) sub-parts, each followed by "|".
@@ -54,17 +40,6 @@ Public Class PopupTests
         Return s
     End Function
 
-    ' Clicks the middle of the first mouse area of win with click code code.
-    Private Sub ClickCode(ByVal game As GameClass, ByVal win As WindowClass, ByVal code As Integer)
-        For i As Integer = 0 To win.MouseCounter
-            If win.MouseData(i) = code Then
-                game.FormRef.Screeny.DoCommands(win, win.HandleMouseClick(win.MouseRect(i).X + win.MouseRect(i).Width \ 2, win.MouseRect(i).Y + win.MouseRect(i).Height \ 2, 1))
-                Exit Sub
-            End If
-        Next
-        Throw New Xunit.Sdk.XunitException("no mouse area with code " & code)
-    End Sub
-
     <Fact>
     Public Sub OfficerPortraitOpensTheCommanderOfTheUnitsHQ()
         Dim game As GameClass = TestGame.Start()
@@ -75,12 +50,12 @@ Public Class PopupTests
         Assert.Equal(1, game.EditObj.rightSideBarMode)
         Dim bar As RightSideBar = TestGame.Win(Of RightSideBar)(game)
         bar.DoRefresh()
-        ClickCode(game, bar, 50)
+        TestGame.ClickArea(game, bar, 50)
         Dim p As PopupOfficerWindowClass = TestGame.Win(Of PopupOfficerWindowClass)(game)
         Assert.NotNull(p)
         Assert.Equal(0, p.OfficerUnit())
         Assert.Equal("Gen. Marek Holm", game.Data.HistoricalUnitObj(game.Data.UnitObj(p.OfficerUnit()).Historical).CommanderName)
-        ClickPart(game, p, "Close")
+        TestGame.ClickPart(game, p, "Close")
         Assert.Null(TestGame.Win(Of PopupOfficerWindowClass)(game))
         Assert.Equal(1, game.EditObj.UnitSelected)
     End Sub
@@ -92,26 +67,24 @@ Public Class PopupTests
         game.Data.SFObj(game.Data.UnitObj(0).SFList(1)).Qty = 10
         Place(game, 1, 3, 4)
         Place(game, 3, 3, 4)
-        Dim bar As RightSideBar = SelectUnit(game, 0)
-        ClickPart(game, bar, "Click to attach Units for Transport")
-        Dim p As PopupTransportWindowClass = TestGame.Win(Of PopupTransportWindowClass)(game)
+        Dim p As PopupTransportWindowClass = OpenPopup(Of PopupTransportWindowClass)(game, 0, "Click to attach Units for Transport")
         Assert.NotNull(p)
 
         ' The rifle division (weight 30 + 18 = 48) fits.
-        ClickCode(game, p, 1000 + 1)
-        ClickPart(game, p, "Attach the selected unit for transport")
+        TestGame.ClickArea(game, p, 1000 + 1)
+        TestGame.ClickPart(game, p, "Attach the selected unit for transport")
         Assert.Equal(-1, game.Data.UnitObj(1).X)
         Assert.Equal(0, game.Data.UnitObj(1).OnBoard)
         Assert.Equal(0, game.Data.UnitObj(0).TransportCounter)
         Assert.Equal(-1, Array.IndexOf(game.Data.MapObj(0).HexObj(3, 4).UnitList, 1))
 
         ' The artillery (weight 72) is more than the 12 left.
-        ClickCode(game, p, 1000 + 3)
-        Assert.False(HasPart(p, "Attach the selected unit for transport"))
+        TestGame.ClickArea(game, p, 1000 + 3)
+        Assert.Equal(-1, TestGame.FindPart(p, "Attach the selected unit for transport"))
         Assert.True(GreyedTips(p).Contains("Weight 72 is more than the 12 carry capacity left."), GreyedTips(p))
 
-        ClickCode(game, p, 100000 + 1)
-        ClickPart(game, p, "Detach the selected unit")
+        TestGame.ClickArea(game, p, 100000 + 1)
+        TestGame.ClickPart(game, p, "Detach the selected unit")
         Assert.Equal(-1, game.Data.UnitObj(0).TransportCounter)
         Assert.Equal(3, game.Data.UnitObj(1).X)
         Assert.Equal(4, game.Data.UnitObj(1).Y)
@@ -127,17 +100,15 @@ Public Class PopupTests
         game.Data.SFTypeObj(1).PowerPts = 20
         Assert.Equal(6, game.HandyFunctionsObj.ExtraHQSwitchPPCost(1))
 
-        Dim bar As RightSideBar = SelectUnit(game, 1)
-        ClickPart(game, bar, "Set Units HQ")
-        Dim p As PopupSetHQWindowClass = TestGame.Win(Of PopupSetHQWindowClass)(game)
+        Dim p As PopupSetHQWindowClass = OpenPopup(Of PopupSetHQWindowClass)(game, 1, "Set Units HQ")
         game.Data.RegimeObj(0).ResPts = 5
-        ClickCode(game, p, 1000 + 3)
-        Assert.False(HasPart(p, "Put the unit under the selected HQ"))
+        TestGame.ClickArea(game, p, 1000 + 3)
+        Assert.Equal(-1, TestGame.FindPart(p, "Put the unit under the selected HQ"))
         Assert.True(GreyedTips(p).Contains("You dont have the required 6 PP"), GreyedTips(p))
 
         game.Data.RegimeObj(0).ResPts = 50
-        ClickCode(game, p, 1000 + 3)
-        ClickPart(game, p, "Put the unit under the selected HQ")
+        TestGame.ClickArea(game, p, 1000 + 3)
+        TestGame.ClickPart(game, p, "Put the unit under the selected HQ")
         Assert.Equal(3, game.Data.UnitObj(1).HQ)
         Assert.Equal(44, game.Data.RegimeObj(0).ResPts)
         Assert.Null(TestGame.Win(Of PopupSetHQWindowClass)(game))
@@ -156,12 +127,11 @@ Public Class PopupTests
     <Fact>
     Public Sub BlowBridgeWritesResultToTheBarWhoseTimerReopensPopup5()
         Dim game As GameClass = EngineerAtBridge()
-        Dim bar As RightSideBar = SelectUnit(game, 2)
-        ClickPart(game, bar, "Click to blow a bridge")
-        Dim p As PopupBridgeWindowClass = TestGame.Win(Of PopupBridgeWindowClass)(game)
+        Dim p As PopupBridgeWindowClass = OpenPopup(Of PopupBridgeWindowClass)(game, 2, "Click to blow a bridge")
+        Dim bar As RightSideBar = TestGame.Win(Of RightSideBar)(game)
         Assert.True(p.BlowMode)
-        ClickCode(game, p, 1000 + 2)
-        ClickPart(game, p, "Click to blow the bridge")
+        TestGame.ClickArea(game, p, 1000 + 2)
+        TestGame.ClickPart(game, p, "Click to blow the bridge")
 
         Assert.Null(TestGame.Win(Of PopupBridgeWindowClass)(game))
         Assert.False(game.Data.MapObj(0).HexObj(6, 5).Bridge(2))
@@ -183,11 +153,9 @@ Public Class PopupTests
     <Fact>
     Public Sub BlowBridgeNeedsEngineersAnd50AP()
         Dim game As GameClass = EngineerAtBridge()
-        Dim bar As RightSideBar = SelectUnit(game, 2)
-        ClickPart(game, bar, "Click to blow a bridge")
-        Dim p As PopupBridgeWindowClass = TestGame.Win(Of PopupBridgeWindowClass)(game)
+        Dim p As PopupBridgeWindowClass = OpenPopup(Of PopupBridgeWindowClass)(game, 2, "Click to blow a bridge")
         game.Data.SFObj(game.Data.UnitObj(2).SFList(0)).Ap = 49
-        ClickCode(game, p, 1000 + 2)
+        TestGame.ClickArea(game, p, 1000 + 2)
         Assert.True(GreyedTips(p).Contains("You need at least 50 Action Pts for an attempt."), GreyedTips(p))
         game.Data.SFObj(game.Data.UnitObj(2).SFList(0)).Ap = 100
         game.Data.SFTypeObj(1).EP = 0
@@ -200,13 +168,12 @@ Public Class PopupTests
     Public Sub BuildBridgeSpendsEPAndReopensPopup5()
         Dim game As GameClass = EngineerAtBridge()
         game.Data.MapObj(0).HexObj(7, 4).Regime = 0
-        Dim bar As RightSideBar = SelectUnit(game, 2)
-        ClickPart(game, bar, "Click to build bridge [R]")
-        Dim p As PopupBridgeWindowClass = TestGame.Win(Of PopupBridgeWindowClass)(game)
+        Dim p As PopupBridgeWindowClass = OpenPopup(Of PopupBridgeWindowClass)(game, 2, "Click to build bridge [R]")
+        Dim bar As RightSideBar = TestGame.Win(Of RightSideBar)(game)
         Assert.False(p.BlowMode)
         ' NE (side 1) leads to (7,4), now own ground; 50 EP of the unit's 60.
-        ClickCode(game, p, 1000 + 1)
-        ClickPart(game, p, "Click to build the bridge")
+        TestGame.ClickArea(game, p, 1000 + 1)
+        TestGame.ClickPart(game, p, "Click to build the bridge")
         Assert.True(game.Data.MapObj(0).HexObj(6, 5).Bridge(1))
         Assert.True(game.Data.MapObj(0).HexObj(7, 4).Bridge(4))
         Assert.Equal(10, game.HandyFunctionsObj.GetUnitEP(2))
@@ -227,13 +194,11 @@ Public Class PopupTests
         game.Data.MapObj(0).HexObj(7, 5).Regime = 1
         game.Data.MapObj(0).HexObj(6, 5).Bridge(2) = False
         game.Data.MapObj(0).HexObj(7, 5).Bridge(5) = False
-        Dim bar As RightSideBar = SelectUnit(game, 2)
-        ClickPart(game, bar, "Click to build bridge [R]")
-        Dim p As PopupBridgeWindowClass = TestGame.Win(Of PopupBridgeWindowClass)(game)
-        ClickCode(game, p, 1000 + 2)
+        Dim p As PopupBridgeWindowClass = OpenPopup(Of PopupBridgeWindowClass)(game, 2, "Click to build bridge [R]")
+        TestGame.ClickArea(game, p, 1000 + 2)
         Assert.True(GreyedTips(p).Contains("The other side of the river is an enemy hex."), GreyedTips(p))
         game.Data.SFObj(game.Data.UnitObj(2).SFList(1)).EP = 40
-        ClickCode(game, p, 1000 + 1)
+        TestGame.ClickArea(game, p, 1000 + 1)
         Assert.True(GreyedTips(p).Contains("Unit does not have the 50 EP required."), GreyedTips(p))
         Assert.False(game.Data.MapObj(0).HexObj(6, 5).Bridge(1))
     End Sub
@@ -241,27 +206,23 @@ Public Class PopupTests
     <Fact>
     Public Sub BattlegroupFormsAndScrapsBack()
         Dim game As GameClass = TestGame.Start()
-        Dim bar As RightSideBar = SelectUnit(game, 1)
-        ClickPart(game, bar, "Click to create Battlegroup, Scrap or Transfer")
-        Dim p As PopupBattlegroupWindowClass = TestGame.Win(Of PopupBattlegroupWindowClass)(game)
-        ClickCode(game, p, 1000 + 3)
-        ClickPart(game, p, "Form a battlegroup of the selected subformation")
+        Dim p As PopupBattlegroupWindowClass = OpenPopup(Of PopupBattlegroupWindowClass)(game, 1, "Click to create Battlegroup, Scrap or Transfer")
+        TestGame.ClickArea(game, p, 1000 + 3)
+        TestGame.ClickPart(game, p, "Form a battlegroup of the selected subformation")
         Assert.Equal(8, game.Data.UnitCounter)
         Assert.True(game.HandyFunctionsObj.CheckIsBattlegroup(8))
         Assert.Equal("3", String.Join(", ", game.Data.UnitObj(8).SFList))
         Assert.Equal("2", String.Join(", ", game.Data.UnitObj(1).SFList))
         Assert.True(Array.IndexOf(game.Data.MapObj(0).HexObj(5, 3).UnitList, 8) > -1)
         ' The division keeps its last subformation.
-        ClickCode(game, p, 1000 + 2)
-        ClickCode(game, p, 1000000 + 8)
+        TestGame.ClickArea(game, p, 1000 + 2)
+        TestGame.ClickArea(game, p, 1000000 + 8)
         Assert.True(GreyedTips(p).Contains("The unit must keep at least one subformation."), GreyedTips(p))
-        ClickPart(game, p, "Close")
+        TestGame.ClickPart(game, p, "Close")
 
-        bar = SelectUnit(game, 8)
-        ClickPart(game, bar, "Click to create Battlegroup, Scrap or Transfer")
-        p = TestGame.Win(Of PopupBattlegroupWindowClass)(game)
-        ClickCode(game, p, 1000000 + 1)
-        ClickPart(game, p, "Scrap this battlegroup: its troops go to the selected unit")
+        p = OpenPopup(Of PopupBattlegroupWindowClass)(game, 8, "Click to create Battlegroup, Scrap or Transfer")
+        TestGame.ClickArea(game, p, 1000000 + 1)
+        TestGame.ClickPart(game, p, "Scrap this battlegroup: its troops go to the selected unit")
         Assert.Equal(7, game.Data.UnitCounter)
         Assert.Equal("2, 3", String.Join(", ", game.Data.UnitObj(1).SFList))
         Assert.Equal(1, game.EditObj.UnitSelected)
@@ -271,12 +232,10 @@ Public Class PopupTests
     Public Sub BattlegroupTransfersASubformationToAUnitOfTheHex()
         Dim game As GameClass = TestGame.Start()
         Place(game, 3, 5, 3)
-        Dim bar As RightSideBar = SelectUnit(game, 1)
-        ClickPart(game, bar, "Click to create Battlegroup, Scrap or Transfer")
-        Dim p As PopupBattlegroupWindowClass = TestGame.Win(Of PopupBattlegroupWindowClass)(game)
-        ClickCode(game, p, 1000 + 3)
-        ClickCode(game, p, 1000000 + 3)
-        ClickPart(game, p, "Move the selected subformation to the selected unit")
+        Dim p As PopupBattlegroupWindowClass = OpenPopup(Of PopupBattlegroupWindowClass)(game, 1, "Click to create Battlegroup, Scrap or Transfer")
+        TestGame.ClickArea(game, p, 1000 + 3)
+        TestGame.ClickArea(game, p, 1000000 + 3)
+        TestGame.ClickPart(game, p, "Move the selected subformation to the selected unit")
         Assert.Equal("2", String.Join(", ", game.Data.UnitObj(1).SFList))
         Assert.Equal("6, 7, 3", String.Join(", ", game.Data.UnitObj(3).SFList))
     End Sub
@@ -286,12 +245,10 @@ Public Class PopupTests
         Dim game As GameClass = TestGame.Start()
         game.Data.UnitObj(1).autoMoveX = 8
         game.Data.UnitObj(1).autoMoveY = 3
-        Dim bar As RightSideBar = SelectUnit(game, 1)
-        ClickPart(game, bar, "Click to go to the auto movement popup")
-        Dim p As PopupAutoMoveWindowClass = TestGame.Win(Of PopupAutoMoveWindowClass)(game)
-        ClickPart(game, p, "Clear the unit's auto-move destination")
+        Dim p As PopupAutoMoveWindowClass = OpenPopup(Of PopupAutoMoveWindowClass)(game, 1, "Click to go to the auto movement popup")
+        TestGame.ClickPart(game, p, "Clear the unit's auto-move destination")
         Assert.Equal(-1, game.Data.UnitObj(1).autoMoveX)
         Assert.Equal(-1, game.Data.UnitObj(1).autoMoveY)
-        Assert.False(HasPart(p, "Clear the unit's auto-move destination"))
+        Assert.Equal(-1, TestGame.FindPart(p, "Clear the unit's auto-move destination"))
     End Sub
 End Class

@@ -5,14 +5,18 @@
 ''' </summary>
 Public Class RightSideBarTests
 
-    ' Sample: unit 0 I Corps HQ (3,4) over units 1 (5,3), 2 (5,6) and 3 (4,5); enemy unit 5 at
-    ' (8,4); supply base Astor Depot (2,5); city Kessel (9,5).
+    ' Sample: unit 0 I Corps HQ over units 1, 2 and 3; enemy unit 5 (unseen at the start);
+    ' supply base Astor Depot (2,5); city Kessel (9,5). Units are found by their X/Y.
 
     ''' <summary>Chooses hex (x, y) on the map as a click does and lets the screen rebuild the windows.</summary>
     Private Function Pick(ByVal game As GameClass, ByVal x As Integer, ByVal y As Integer) As RightSideBar
         Dim map As MapWindowClass2 = TestGame.Win(Of MapWindowClass2)(game)
         game.FormRef.Screeny.DoCommands(map, map.UdsClickUnit(x, y, 0, False))
         Return TestGame.Win(Of RightSideBar)(game)
+    End Function
+
+    Private Function PickUnit(ByVal game As GameClass, ByVal u As Integer) As RightSideBar
+        Return Pick(game, game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y)
     End Function
 
     Private Function Click(ByVal bar As RightSideBar, ByVal i As Integer) As WindowReturnClass
@@ -66,8 +70,8 @@ Public Class RightSideBarTests
     <Fact>
     Public Sub Mode1HandCardOpensTheHandCardPopupForTheHQAndTheReturnRestoresTheUnit()
         Dim game As GameClass = TestGame.Start()
-        Pick(game, 5, 3)
-        Dim bar As RightSideBar = Pick(game, 5, 3)
+        PickUnit(game, 1)
+        Dim bar As RightSideBar = PickUnit(game, 1)
         Assert.Equal(1, game.EditObj.rightSideBarMode)
         Dim ret As WindowReturnClass = ClickMouse(bar, 5001)
         AssertPopup(ret, game, 2)
@@ -82,8 +86,8 @@ Public Class RightSideBarTests
     <Fact>
     Public Sub Mode1PortraitOpensTheOfficerPopupAndShowsItsTooltip()
         Dim game As GameClass = TestGame.Start()
-        Pick(game, 4, 5)
-        Dim bar As RightSideBar = Pick(game, 4, 5)
+        PickUnit(game, 3)
+        Dim bar As RightSideBar = PickUnit(game, 3)
         Dim i As Integer = Array.IndexOf(bar.MouseData, 50)
         bar.HandleToolTip(bar.MouseRect(i).X + 5, bar.MouseRect(i).Y + 5)
         Assert.Equal("Gen. Marek Holm", game.EditObj.TipTitle)
@@ -98,7 +102,7 @@ Public Class RightSideBarTests
     <Fact>
     Public Sub Mode2ActionButtonsOpenTheirPopups()
         Dim game As GameClass = TestGame.Start()
-        Dim bar As RightSideBar = Pick(game, 5, 3)
+        Dim bar As RightSideBar = PickUnit(game, 1)
         Assert.Equal(2, game.EditObj.rightSideBarMode)
         For Each b As Object() In {New Object() {"Micro", 27}, New Object() {"Trnp", 26}, New Object() {"HQ", 31}, New Object() {"A-Move", 35}}
             Dim i As Integer = Button(bar, CStr(b(0)))
@@ -110,7 +114,7 @@ Public Class RightSideBarTests
     <Fact>
     Public Sub Mode2DisabledButtonsGiveTheirReasons()
         Dim game As GameClass = TestGame.Start()
-        Dim bar As RightSideBar = Pick(game, 5, 3)
+        Dim bar As RightSideBar = PickUnit(game, 1)
         Dim i As Integer = Button(bar, "Blow")
         Assert.Equal(0, bar.SubPartOverlay(i))
         Assert.Equal("No bridge is present in this hex.", bar.SubPartList(i).Descript)
@@ -120,7 +124,8 @@ Public Class RightSideBarTests
 
         ' A spotted enemy unit: every button off.
         game.Data.UnitObj(5).Spotted = True
-        bar = Pick(game, 8, 4)
+        bar = PickUnit(game, 5)
+        Assert.Equal(5, game.EditObj.UnitSelected)
         For Each t As String In {"Micro", "Trnp", "HQ", "Blow", "Repair", "A-Move"}
             Assert.Equal(0, bar.SubPartOverlay(Button(bar, t)))
         Next
@@ -128,7 +133,7 @@ Public Class RightSideBarTests
 
         ' The supply layer overrides the rest.
         game.EditObj.LayerSupplyOn = True
-        bar = Pick(game, 5, 6)
+        bar = PickUnit(game, 2)
         Assert.Equal(0, bar.SubPartOverlay(Button(bar, "A-Move")))
         Assert.Equal("Impossible while in supply layer mode", bar.SubPartList(Button(bar, "A-Move")).Descript)
     End Sub
@@ -136,7 +141,7 @@ Public Class RightSideBarTests
     <Fact>
     Public Sub Mode2SectionsFoldOutOneAtATimeAndCollapse()
         Dim game As GameClass = TestGame.Start()
-        Dim bar As RightSideBar = Pick(game, 5, 3)
+        Dim bar As RightSideBar = PickUnit(game, 1)
         Click(bar, Toggle(bar, 0))
         Assert.True(game.EditObj.Dc4_RightWindow_Expand4)
         ' At 800 px there is room for one open section: opening the next closes the first.
@@ -157,7 +162,7 @@ Public Class RightSideBarTests
         Dim game As GameClass = TestGame.Start()
         game.EditObj.Dc4_RightWindow_Expand5 = True
         For Each u As Integer In {0, 1, 2, 3}
-            Pick(game, game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y)
+            PickUnit(game, u)
             Assert.True(game.EditObj.Dc4_RightWindow_Expand5)
         Next
     End Sub
@@ -166,7 +171,7 @@ Public Class RightSideBarTests
     Public Sub RetreatOrderOnAnHQGoesDownItsChain()
         Dim game As GameClass = TestGame.Start()
         game.EditObj.Dc4_RightWindow_Expand7 = True
-        Dim bar As RightSideBar = Pick(game, 3, 4)
+        Dim bar As RightSideBar = PickUnit(game, 0)
         Click(bar, Cell(bar, "75%", "Unit is fighting in"))
         For Each u As Integer In {0, 1, 2, 3}
             Assert.Equal(25, game.Data.UnitObj(u).SODefendPercent)
@@ -182,7 +187,7 @@ Public Class RightSideBarTests
     Public Sub ReplacementSupplyAndInterceptOrdersSetTheSelectedUnitOnly()
         Dim game As GameClass = TestGame.Start()
         game.EditObj.Dc4_RightWindow_Expand7 = True
-        Dim bar As RightSideBar = Pick(game, 3, 4)
+        Dim bar As RightSideBar = PickUnit(game, 0)
         Dim cells As Integer() = (From i In Enumerable.Range(0, bar.SubPartCounter + 1) Where TypeOf bar.SubPartList(i) Is PlainTextButtonPartClass Select i).ToArray()
         ' Columns left to right: RPL, SUP, INTC, RETR.
         Dim cols = cells.GroupBy(Function(i) bar.SubPartX(i)).OrderBy(Function(c) c.Key).Select(Function(c) c.OrderBy(Function(i) bar.SubPartY(i)).ToArray()).ToArray()
@@ -231,22 +236,27 @@ Public Class RightSideBarTests
     <Fact>
     Public Sub Mode3AttackButtonsOpenTheAttackWindowOrder()
         Dim game As GameClass = TestGame.Start()
-        ' An enemy-owned hex with no unit seen: ranged only.
-        Dim bar As RightSideBar = Pick(game, 8, 4)
+        ' The enemy unit's hex, the unit not seen: ranged only (an enemy-owned hex).
+        Dim x As Integer = game.Data.UnitObj(5).X
+        Dim y As Integer = game.Data.UnitObj(5).Y
+        Dim bar As RightSideBar = Pick(game, x, y)
         Assert.Equal(3, game.EditObj.rightSideBarMode)
         Assert.Equal(0, bar.SubPartOverlay(Button(bar, "Attack")))
         Assert.Equal("No enemy unit in hex.", bar.SubPartList(Button(bar, "Attack")).Descript)
         AssertPopup(Click(bar, Button(bar, "Ranged")), game, 22)
         Assert.Equal(11, game.EditObj.OrderType)
-        Assert.Equal(8, game.EditObj.TargetX)
-        Assert.Equal(4, game.EditObj.TargetY)
+        Assert.Equal(x, game.EditObj.TargetX)
+        Assert.Equal(y, game.EditObj.TargetY)
         Assert.Equal(-1, game.EditObj.TempUnitList.Counter)
 
-        ' The enemy spotted (and not selected): land attack.
+        ' The enemy spotted: a click shows the unit, a second its officer, a third the hex, now
+        ' with the land attack.
         game.Data.UnitObj(5).Spotted = True
-        game.EditObj.rightSideBarMode = 3
-        game.EditObj.UnitSelected = -1
-        bar.DoRefresh()
+        For k As Integer = 1 To 3
+            bar = Pick(game, x, y)
+        Next
+        Assert.Equal(3, game.EditObj.rightSideBarMode)
+        Assert.Equal(5, game.EditObj.UnitSelected)
         AssertPopup(Click(bar, Button(bar, "Attack")), game, 22)
         Assert.Equal(2, game.EditObj.OrderType)
     End Sub
@@ -254,7 +264,7 @@ Public Class RightSideBarTests
     <Fact>
     Public Sub PopupReturnArmsTheBattleTimerOnlyWithAttackers()
         Dim game As GameClass = TestGame.Start()
-        Dim bar As RightSideBar = Pick(game, 8, 4)
+        Dim bar As RightSideBar = Pick(game, game.Data.UnitObj(5).X, game.Data.UnitObj(5).Y)
         Click(bar, Button(bar, "Ranged"))
         game.EditObj.MyDelegate.Invoke()
         Assert.False(game.EditObj.BattleTimerActive)
@@ -265,7 +275,7 @@ Public Class RightSideBarTests
         game.EditObj.MyDelegate.Invoke()
         Assert.True(game.EditObj.BattleTimerActive)
         Assert.Equal(11, game.EditObj.OrderType)
-        Assert.Equal(8, game.EditObj.TargetX)
+        Assert.Equal(game.Data.UnitObj(5).X, game.EditObj.TargetX)
         Assert.True(game.EditObj.BattleTimer > Date.Now)
     End Sub
 
@@ -301,19 +311,19 @@ Public Class RightSideBarTests
     <Fact>
     Public Sub Mode3CombatHistoryShowsPastEntriesOfTheHexButNotOurOwnOfThisRound()
         Dim game As GameClass = TestGame.Start()
-        Dim bar As RightSideBar = Pick(game, 7, 5)
+        Dim bar As RightSideBar = Pick(game, 1, 1)
         Click(bar, Toggle(bar, 1))
         Assert.True(game.EditObj.Dc4_RightWindow_Expand2)
         Dim none As Bitmap = CType(bar.OwnBitmap.Clone(), Bitmap)
         Dim sl As StringListClass = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(CInt(game.Data.RuleVar(485))))
 
         ' Our attack of this very round: left out.
-        AddHistory(sl, 0, 7, 5, 0, 1, game.Data.Round, 0, "Attack held 3:1")
+        AddHistory(sl, 0, 1, 1, 0, 1, game.Data.Round, 0, "Attack held 3:1")
         bar.DoRefresh()
         Assert.True(SameBitmap(none, bar.OwnBitmap))
 
         ' The enemy's attack of the round before: shown.
-        AddHistory(sl, 0, 7, 5, 1, 0, game.Data.Round - 1, 1, "Attack won 2:4")
+        AddHistory(sl, 0, 1, 1, 1, 0, game.Data.Round - 1, 1, "Attack won 2:4")
         bar.DoRefresh()
         Assert.False(SameBitmap(none, bar.OwnBitmap))
     End Sub

@@ -10,19 +10,9 @@ Public Class TopBarTests
         Return TestGame.Win(Of ResourceWindowClass2)(game)
     End Function
 
-    ''' <summary>Index of the bar's mouse area with this MouseData (-1 when none).</summary>
-    Private Shared Function Area(ByVal bar As ResourceWindowClass2, ByVal data As Integer) As Integer
-        For i As Integer = 0 To bar.MouseCounter
-            If bar.MouseData(i) = data Then Return i
-        Next
-        Return -1
-    End Function
-
     ''' <summary>Clicks the middle of the bar's mouse area with this MouseData and lets the screen carry out the commands.</summary>
     Private Shared Sub ClickArea(ByVal game As GameClass, ByVal data As Integer)
-        Dim bar As ResourceWindowClass2 = TopBarTests.Bar(game)
-        Dim r As Rectangle = bar.MouseRect(Area(bar, data))
-        game.FormRef.Screeny.DoCommands(bar, bar.HandleMouseClick(r.X + r.Width \ 2, r.Y + r.Height \ 2, 1))
+        TestGame.ClickArea(game, Bar(game), data)
     End Sub
 
     Private Shared Sub Key(ByVal game As GameClass, ByVal nr As Integer)
@@ -40,8 +30,7 @@ Public Class TopBarTests
 
     Private Shared Sub EndTurn(ByVal game As GameClass)
         Dim bar As ResourceWindowClass2 = TopBarTests.Bar(game)
-        Dim i As Integer = EndTurnPart(bar)
-        game.FormRef.Screeny.DoCommands(bar, bar.HandleMouseClick(bar.SubPartX(i) + bar.SubPartW(i) \ 2, bar.SubPartY(i) + bar.SubPartH(i) \ 2, 1))
+        TestGame.ClickSubPart(game, bar, EndTurnPart(bar))
     End Sub
 
     <Fact>
@@ -70,7 +59,7 @@ Public Class TopBarTests
         Assert.Null(TestGame.Win(Of TabCardsWindowClass2)(game))
         ' A click in the top band off every tab closes the view.
         Dim bar As ResourceWindowClass2 = TopBarTests.Bar(game)
-        game.FormRef.Screeny.DoCommands(bar, bar.HandleMouseClick(game.ScreenWidth - 300, 10, 1))
+        TestGame.Click(game, bar, game.ScreenWidth - 300, 10)
         Assert.Equal(0, game.EditObj.SetViewMode2)
     End Sub
 
@@ -82,8 +71,8 @@ Public Class TopBarTests
         game.FormRef.Screeny.BuildPlayScreen()
 
         Dim bar As ResourceWindowClass2 = TopBarTests.Bar(game)
-        Assert.Equal(-1, Area(bar, ViewEnum.Cards))
-        bar.HandleToolTip(bar.MouseRect(Area(bar, ViewEnum.ScreenMap)).X - 40, 40)
+        Assert.Equal(-1, TestGame.FindArea(bar, ViewEnum.Cards))
+        bar.HandleToolTip(bar.MouseRect(TestGame.FindArea(bar, ViewEnum.ScreenMap)).X - 40, 40)
         Assert.Equal("No regime cards available", game.EditObj.TipText)
         Key(game, 117)
         Assert.Equal(0, game.EditObj.SetViewMode2)
@@ -168,16 +157,16 @@ Public Class TopBarTests
         Assert.Equal(0, game.EditObj.SetViewMode2)
         Assert.Null(TestGame.Win(Of TabCardsWindowClass2)(game))
         Dim bar As ResourceWindowClass2 = TopBarTests.Bar(game)
-        Assert.True(Area(bar, 2001) > -1)
-        Assert.Equal(-1, Area(bar, ViewEnum.Cards))
+        Assert.True(TestGame.FindArea(bar, 2001) > -1)
+        Assert.Equal(-1, TestGame.FindArea(bar, ViewEnum.Cards))
         Assert.Equal(-1, EndTurnPart(bar))
-        Assert.True(Area(bar, ViewEnum.MiniMap) > -1)
+        Assert.True(TestGame.FindArea(bar, ViewEnum.MiniMap) > -1)
 
         ClickArea(game, 2001)
         Assert.Equal(OrderEnum.Nothing, game.EditObj.OrderType)
         bar = TopBarTests.Bar(game)
-        Assert.Equal(-1, Area(bar, 2001))
-        Assert.True(Area(bar, ViewEnum.Cards) > -1)
+        Assert.Equal(-1, TestGame.FindArea(bar, 2001))
+        Assert.True(TestGame.FindArea(bar, ViewEnum.Cards) > -1)
         Assert.True(EndTurnPart(bar) > -1)
 
         Key(game, 72)
