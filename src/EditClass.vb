@@ -45,7 +45,7 @@ Public Class EditClass
     Public attackTypeOption As Integer
     Public TempUnitList As UnitList
     Public TempPossibleUnitList As UnitList
-    Public TempCoordList As CoordList
+    Public TempCoordList As New CoordList
     Public TempCoordListLastMove As CoordList
     Public TempValue() As MapMatrix2 = New MapMatrix2(0) {}
     Public TempValue2() As MapMatrix2 = New MapMatrix2(0) {}

@@ -3,7 +3,8 @@
 ''' game.CornerX/CornerY (the top-left hex) through CustomBitmapClass.DrawHex/DrawHexTop, scrolls
 ''' with the arrow keys (and with the mouse resting at the window's edge), and on a left click
 ''' selects the hex (SelectX/SelectY) and its top unit (EditObj.UnitSelected) and sets
-''' EditObj.rightSideBarMode. The map popup modes (EditObj.MapPopupMode) are not handled here.
+''' EditObj.rightSideBarMode. In the map popup modes (EditObj.MapPopupMode: popups 1, 3 and 30) a
+''' click chooses the card's hex or unit, or the attackers (PopupClick).
 ''' Layout: flat-topped hexes in columns 96 px apart at zoom 1 (48 at 0, 24 at -1), hex (x, y)
 ''' at (x * 96, y * 96 + 48 when x is odd) from hex (0, 0), a hex box 128 x 96.
 ''' </summary>
@@ -72,9 +73,9 @@ Public Class MapWindowClass2
             Next
         Next
         If game.EditObj.MapPopupMode Then
-            ' Popup 1: the hexes the card's pre-event marked get a yellow frame; popup 3: the hexes
-            ' holding a unit it marked.
-            If (game.EditObj.PopupValue = 1 And game.EditObj.AreaSlot > -1) Or game.EditObj.PopupValue = 3 Then
+            ' Popup 1: the hexes the card's pre-event marked get a yellow frame; popup 3 (and 30): the
+            ' hexes holding a unit marked TempUnitSelectable.
+            If (game.EditObj.PopupValue = 1 And game.EditObj.AreaSlot > -1) Or game.EditObj.PopupValue = 3 Or game.EditObj.PopupValue = 30 Then
                 Using p As New Pen(Color.Yellow, Math.Max(1, CInt(4 * f)))
                     For x = Math.Max(0, game.CornerX) To Math.Min(game.Data.MapObj(map).MapWidth, game.CornerX + w \ colW + 1)
                         For y = Math.Max(0, game.CornerY - 1) To Math.Min(game.Data.MapObj(map).MapHeight, game.CornerY + h \ rowH + 1)
@@ -266,6 +267,7 @@ Public Class MapWindowClass2
             game.EditObj.MapPopupMode = False
             If game.EditObj.PopupValue = 30 Then
                 game.EditObj.PopupValue = 22
+                dostuff()
                 rv.AddCommand(5, 10)
             Else
                 If game.EditObj.HandCard > -1 Then ReturnHandCard()
