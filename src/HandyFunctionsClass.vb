@@ -418,21 +418,20 @@ Partial Public Class HandyFunctionsClass
     End Function
 
     Public Function GetMaxArtRange(ByVal unr As Integer, Optional ByVal notUsed As Integer = 0) As Integer
-        Dim r As Integer = 0
-        If Not ValidUnit(unr) Then Return 0
-        For i As Integer = 0 To game.Data.UnitObj(unr).SFCount
-            Dim sf As Integer = game.Data.UnitObj(unr).SFList(i)
-            If game.Data.SFObj(sf).Qty > 0 Then r = Math.Max(r, game.Data.SFTypeObj(game.Data.SFObj(sf).Type).ArtRange)
-        Next
-        Return r
+        Return MaxTypeValue(unr, Function(t) game.Data.SFTypeObj(t).ArtRange)
     End Function
 
     Public Function GetMaxDirectRange(ByVal unr As Integer, Optional ByVal notUsed As Integer = 0) As Integer
+        Return MaxTypeValue(unr, Function(t) game.Data.SFTypeObj(t).directRange)
+    End Function
+
+    ' The largest value of the unit's subformation types that still have troops (0 for none).
+    Private Function MaxTypeValue(ByVal unr As Integer, ByVal sel As Func(Of Integer, Integer)) As Integer
         Dim r As Integer = 0
         If Not ValidUnit(unr) Then Return 0
         For i As Integer = 0 To game.Data.UnitObj(unr).SFCount
             Dim sf As Integer = game.Data.UnitObj(unr).SFList(i)
-            If game.Data.SFObj(sf).Qty > 0 Then r = Math.Max(r, game.Data.SFTypeObj(game.Data.SFObj(sf).Type).directRange)
+            If game.Data.SFObj(sf).Qty > 0 Then r = Math.Max(r, sel(game.Data.SFObj(sf).Type))
         Next
         Return r
     End Function

@@ -274,28 +274,22 @@ Public Class ScreenClass
 
     ''' <summary>A key goes to the top popup, else to the windows from the top down until one acts on it.</summary>
     Public Sub HandleKeyPress(ByVal nr As Integer)
-        Dim popupNr As Integer = TopPopupNr()
-        If popupNr > -1 Then
-            DoCommands(WindowList(popupNr), WindowList(popupNr).HandleKeyPress(nr))
-            Exit Sub
-        End If
-        For Each w As WindowClass In Enumerable.Reverse(Snapshot())
-            If WindowNr(w) = -1 Then Continue For
-            Dim ret As WindowReturnClass = w.HandleKeyPress(nr)
-            DoCommands(w, ret)
-            If ret.Flag Or ret.CommandCounter > -1 Then Exit For
-        Next
+        RouteKey(Function(w) w.HandleKeyPress(nr))
     End Sub
 
     Public Sub HandleKeyUp(ByVal nr As Integer)
+        RouteKey(Function(w) w.HandleKeyup(nr))
+    End Sub
+
+    Private Sub RouteKey(ByVal handler As Func(Of WindowClass, WindowReturnClass))
         Dim popupNr As Integer = TopPopupNr()
         If popupNr > -1 Then
-            DoCommands(WindowList(popupNr), WindowList(popupNr).HandleKeyup(nr))
+            DoCommands(WindowList(popupNr), handler(WindowList(popupNr)))
             Exit Sub
         End If
         For Each w As WindowClass In Enumerable.Reverse(Snapshot())
             If WindowNr(w) = -1 Then Continue For
-            Dim ret As WindowReturnClass = w.HandleKeyup(nr)
+            Dim ret As WindowReturnClass = handler(w)
             DoCommands(w, ret)
             If ret.Flag Or ret.CommandCounter > -1 Then Exit For
         Next
