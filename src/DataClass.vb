@@ -162,10 +162,7 @@ Public Class DataClass
             For x As Integer = 0 To MapObj(m).MapWidth
                 For y As Integer = 0 To MapObj(m).MapHeight
                     Dim h As HexClass = MapObj(m).HexObj(x, y)
-                    h.RemoveUnitList(unr)
-                    For i As Integer = 0 To h.UnitCounter
-                        If h.UnitList(i) > unr Then h.UnitList(i) -= 1
-                    Next
+                    h.UnitCounter = ShiftList(h.UnitList, h.UnitCounter, unr)
                 Next
             Next
         Next
