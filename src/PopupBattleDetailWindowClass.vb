@@ -5,7 +5,7 @@
 ''' applies the result.
 ''' </summary>
 Public Class PopupBattleDetailWindowClass
-    Inherits WindowClass
+    Inherits PopupWindowClass
 
     Const W As Integer = 600
     Const H As Integer = 520
@@ -13,13 +13,7 @@ Public Class PopupBattleDetailWindowClass
     Dim okId As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByRef tLowerWindow As WindowClass, ByRef tLowerRect As Rectangle)
-        MyBase.New(tGame, W, H, 8, -1, False, 0, True, "", False, Nothing, Math.Max(0, (tGame.ScreenWidth - W) \ 2), Math.Max(0, (tGame.ScreenHeight - H) \ 2), True)
-        LowerWindow = tLowerWindow
-        LowerRect = tLowerRect
-        dostuff()
-    End Sub
-
-    Public Overrides Sub DoRefresh()
+        MyBase.New(tGame, W, H, tLowerWindow, tLowerRect)
         dostuff()
     End Sub
 
@@ -34,10 +28,7 @@ Public Class PopupBattleDetailWindowClass
         For i As Integer = 0 To c.ICounter
             Dim side As Integer = c.IList(i).IAttacker
             Dim t As Integer = c.IList(i).ISFType
-            Dim nr As Integer = -1
-            For j As Integer = 0 To sl.Counter
-                If sl.Id(j) = t And sl.Data1(j) = side Then nr = j
-            Next
+            Dim nr As Integer = sl.FindNr(t, side)
             If nr = -1 Then
                 sl.Add(t, 0, side, 0, 0, 0, 0, False)
                 nr = sl.Counter
@@ -63,14 +54,11 @@ Public Class PopupBattleDetailWindowClass
         Return "in combat"
     End Function
 
-    Public Sub dostuff()
-        NewBackGroundAndClearAll(W, H, -1)
-        ClearMouse()
+    Public Overrides Sub dostuff()
+        ClearPopup()
         Dim c As CombatClass = game.TempCombat
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawMod.DrawBlock(g, 0, 0, W, H, 25, 25, 25, 245)
-            DrawMod.DrawRectangle(g, 0, 0, W, H, 160, 150, 120, 255, 2)
-            DrawMod.DrawTextColouredBradatroCenter(g, "BATTLE DETAIL", game.BradatroFont3, W \ 2, 12, Color.White)
+            DrawFrame(g, "BATTLE DETAIL")
             If IsNothing(c) Then
                 DrawMod.DrawTextColouredBradatro(g, "No battle.", game.BradatroFont5, 20, 50, Color.LightGray)
             Else
@@ -126,24 +114,17 @@ Public Class PopupBattleDetailWindowClass
             End If
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
-        okId = AddSubPart(New TextButtonPartClass("OK", 120, "Back to the battle", OwnBitmap, W \ 2 - 60, H - 45, False, False, 30, 13, game.BradatroFont4, True, True, "", Nothing, False, 0, 0, 0, 0), W \ 2 - 60, H - 45, 120, 30, 1)
+        okId = AddTextButton("OK", 120, "Back to the battle", W \ 2 - 60)
     End Sub
 
-    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
-        Dim ret As New WindowReturnClass
-        ret.NoMouseClickBelow = True
-        For i As Integer = 0 To SubPartCounter
-            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
-                If SubPartID(i) = okId Then
-                    ' The DETAIL button replaced the battle window (5,14); reopen it the same way,
-                    ' so that its OK still applies the result.
-                    game.EditObj.PopupValue = 7
-                    ret.AddCommand(5, 14)
-                    ret.SetFlag(True)
-                    Return ret
-                End If
-            End If
-        Next
+    Protected Overrides Function PartClicked(ByVal id As Integer, ByVal x As Integer, ByVal y As Integer, ByVal b As Integer, ByVal ret As WindowReturnClass) As WindowReturnClass
+        If id = okId Then
+            ' The DETAIL button replaced the battle window (5,14); reopen it the same way, so that
+            ' its OK still applies the result.
+            game.EditObj.PopupValue = 7
+            ret.AddCommand(5, 14)
+            ret.SetFlag(True)
+        End If
         Return ret
     End Function
 End Class
