@@ -5,7 +5,7 @@ Imports System.Drawing.Imaging
 ''' The sprites by id. The program ships no art files, so each sprite is a placeholder bitmap of
 ''' the size its callers expect: AddSprite registers an id with its size at variant 0 (variant 1 is
 ''' twice as large, variant -1 half, as the hex zoom levels 128 x 96 / 64 x 48 / 32 x 24) and a
-''' style (a light-grey box with a thin border, transparent, or a white hex mask). Ids nobody
+''' style (a light-grey box with a thin border, transparent, a white hex mask, or white counter frames). Ids nobody
 ''' registered (the scenario's symbols and pictures) get a blank 38 x 38 (counter-sized) one. The bitmaps are made once and
 ''' cached. simpleByteCacheSet/simpleByteCacheObj hold the pixel caches CustomBitmapClass builds.
 ''' </summary>
@@ -13,6 +13,7 @@ Public Module BitmapStore
     Public Const StyleBox As Integer = 0
     Public Const StyleTransparent As Integer = 1
     Public Const StyleWhiteHex As Integer = 2
+    Public Const StyleFrame As Integer = 3
 
     Public simpleByteCacheSet(9999) As Boolean
     Public simpleByteCacheObj(9999) As SimpleByteCache
@@ -89,6 +90,15 @@ Public Module BitmapStore
                 Dim q As Single = w / 4.0F
                 Dim pts() As PointF = {New PointF(q, 0), New PointF(w - q, 0), New PointF(w, h / 2.0F), New PointF(w - q, h), New PointF(q, h), New PointF(0, h / 2.0F)}
                 g.FillPolygon(Brushes.White, pts)
+            ElseIf style = StyleFrame Then
+                ' A counter sheet: two square white frames of the sheet's half height at its left,
+                ' for the tint of a unit's HQ colour; the rest transparent.
+                Dim c As Integer = h \ 2
+                Dim t As Integer = Math.Max(2, c \ 12)
+                Using p As New Pen(Color.White, t)
+                    g.DrawRectangle(p, t \ 2, t \ 2, c - t, c - t)
+                    g.DrawRectangle(p, c + t \ 2, t \ 2, c - t, c - t)
+                End Using
             End If
         End Using
         Return bmp

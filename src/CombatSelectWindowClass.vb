@@ -1333,6 +1333,7 @@ Public Class CombatSelectWindowClass
                     tempdata3 = game.Data.SFObj(tempdata1).Type
                     tempSfTotEx = game.Data.SFObj(tempdata1).Qty * game.Data.SFTypeObj(tempdata3).Ratio
                     tempdata2 = game.Data.SFTypeObj(tempdata3).UnitGroup
+                    tempSfTotInc = game.Data.SFObj(tempdata1).Qty
 
                     c = game.HandyFunctionsObj.GetReconMinusHide(uid, game.Data.Turn, False)
 

@@ -114,7 +114,7 @@ Partial Public Class CustomBitmapClass
     ''' <summary>
     ''' The top layer of hex (cx, cy) at (tx, ty) on g, which may reach over the neighbours (a map
     ''' draws it after all ground layers): the location name (ShowName, zoom 0 and 1), the
-    ''' selection frame (Highlight), the top unit of the stack UnitList(UnitCounter) through the
+    ''' selection frame (Highlight), the top unit of the stack (TopVisibleUnit) through the
     ''' counter routine of the zoom (DrawUnitBig 76 px at 1, DrawUnit 38 px at 0, DrawUnitSmall
     ''' 17 px at -1; they hand over to DrawUnit_DC4 themselves), highlighted when it is
     ''' EditObj.UnitSelected, unless EditObj.HideUnit = 0, and the stack size (ShowStackCount).
@@ -209,12 +209,12 @@ Partial Public Class CustomBitmapClass
     End Function
 
     ''' <summary>
-    ''' The top unit of hex (cx, cy) that the regime on turn can see (under fog of war an enemy
-    ''' unit at recon level 0 stays hidden), -1 for none.
+    ''' The top unit of hex (cx, cy): the first of UnitList(0), UnitList(1), ... that the regime on
+    ''' turn can see (under fog of war an enemy unit at recon level 0 stays hidden), -1 for none.
     ''' </summary>
     Public Function TopVisibleUnit(ByVal cx As Integer, ByVal cy As Integer, ByVal cmap As Integer) As Integer
         With game.Data.MapObj(cmap).HexObj(cx, cy)
-            For i As Integer = .UnitCounter To 0 Step -1
+            For i As Integer = 0 To .UnitCounter
                 If Not game.Data.FOWOn Or game.Data.Turn < 0 Then Return .UnitList(i)
                 If game.HandyFunctionsObj.CanWeSeeUnit(.UnitList(i), game.Data.Turn) > 0 Then Return .UnitList(i)
             Next

@@ -1,5 +1,3 @@
-Imports System.Drawing.Text
-
 ''' <summary>
 ''' The graphics part of the game: fonts, colours, the sprite ids (placeholder sprites of the sizes
 ''' their callers use), the sheet tables (NATO, SHEETX/SHEETY, SPRITE64) and display flags.
@@ -13,8 +11,8 @@ Partial Public Class GameClass
     Public SuperAdminRights As Boolean = False
 
     ' Fonts. FontCol holds the installed fonts used in place of the program's own font files:
-    ' Families(0) the regular face, Families(1) a second (condensed or mono) face.
-    Public FontCol As PrivateFontCollection
+    ' Families(0) DejaVu Sans, Families(1) DejaVu Sans Condensed.
+    Public FontCol As FontCollectionClass
     Public BradatroFont1, BradatroFont2, BradatroFont3, BradatroFont4, BradatroFont5, BradatroFont6 As Font
     Public BradatroFont7, BradatroFont8, BradatroFont8b, BradatroFont8c, BradatroFont9, BradatroFont10 As Font
     Public BradatroFont11, BradatroFont11b, BradatroFont12, BradatroFont13, BradatroFont15, BradatroFont16 As Font
@@ -102,7 +100,7 @@ Partial Public Class GameClass
         BUTTONTRANSFER = BitmapStore.AddSprite(29, 29)
         ' Counter sheet: at variant 0 two 38 px frames then 8 px markers from x 76; variant 1 doubles
         ' it (76 px frames, 17 px markers from x 153).
-        DC4COUNTER = BitmapStore.AddSprite(188, 76, T)
+        DC4COUNTER = BitmapStore.AddSprite(188, 76, BitmapStore.StyleFrame)
         DC4_ARROW1 = BitmapStore.AddSprite(54, 39)
         DC4_COLLAPSE1 = BitmapStore.AddSprite(29, 29)
         DC4_COLLAPSE2 = BitmapStore.AddSprite(29, 29)
@@ -186,15 +184,7 @@ Partial Public Class GameClass
     End Sub
 
     Private Sub InitFonts()
-        FontCol = New PrivateFontCollection
-        Dim dir As String = "/usr/share/fonts/truetype/dejavu/"
-        For Each f As String In {"DejaVuSans.ttf", "DejaVuSans-Bold.ttf", "DejaVuSansCondensed.ttf", "DejaVuSansCondensed-Bold.ttf"}
-            AddFontFile(dir & f)
-        Next
-        If FontCol.Families.Length < 2 Then
-            AddFontFile(dir & "DejaVuSansMono.ttf")
-            AddFontFile(dir & "DejaVuSansMono-Bold.ttf")
-        End If
+        FontCol = New FontCollectionClass("DejaVu Sans", "DejaVu Sans Condensed")
 
         BradatroFont1 = MakeFont(0, 24, FontStyle.Bold)
         BradatroFont2 = MakeFont(0, 20, FontStyle.Bold)
@@ -230,27 +220,9 @@ Partial Public Class GameClass
         introFont2 = MakeFont(0, 18, FontStyle.Regular)
     End Sub
 
-    Private Sub AddFontFile(ByVal path As String)
-        If IO.File.Exists(path) Then
-            Try
-                FontCol.AddFontFile(path)
-            Catch
-            End Try
-        End If
-    End Sub
-
-    ''' <summary>
-    ''' A pixel-sized font: family nr 0 the installed DejaVu Sans, 1 DejaVu Sans Condensed, else the
-    ''' generic sans serif. (Installed families, not FontCol's: Mono cannot give the line height of
-    ''' fonts made from a PrivateFontCollection.)
-    ''' </summary>
+    ''' <summary>A pixel-sized font of FontCol's family nr (0 or 1).</summary>
     Private Function MakeFont(ByVal nr As Integer, ByVal size As Single, ByVal style As FontStyle) As Font
-        Dim fam As FontFamily
-        Try
-            fam = New FontFamily(If(nr = 1, "DejaVu Sans Condensed", "DejaVu Sans"))
-        Catch
-            fam = FontFamily.GenericSansSerif
-        End Try
+        Dim fam As FontFamily = FontCol.Families(nr)
         If Not fam.IsStyleAvailable(style) Then style = FontStyle.Regular
         Return New Font(fam, size, style, GraphicsUnit.Pixel)
     End Function

@@ -3,7 +3,8 @@
 ''' game.CornerX/CornerY (the top-left hex) through CustomBitmapClass.DrawHex/DrawHexTop, scrolls
 ''' with the arrow keys (and with the mouse resting at the window's edge), and on a left click
 ''' selects the hex (SelectX/SelectY) and its top unit (EditObj.UnitSelected) and sets
-''' EditObj.rightSideBarMode. In the map popup modes (EditObj.MapPopupMode: popups 1, 3 and 30) a
+''' EditObj.rightSideBarMode; a right click brings the next unit of a stack to the top. Escape
+''' leaves history mode. In the map popup modes (EditObj.MapPopupMode: popups 1, 3 and 30) a
 ''' click chooses the card's hex or unit, or the attackers (PopupClick).
 ''' Layout: flat-topped hexes in columns 96 px apart at zoom 1 (48 at 0, 24 at -1), hex (x, y)
 ''' at (x * 96, y * 96 + 48 when x is odd) from hex (0, 0), a hex box 128 x 96.
@@ -183,6 +184,14 @@ Public Class MapWindowClass2
         Dim rv As New WindowReturnClass
         Dim ox As Integer = game.CornerX
         Dim oy As Integer = game.CornerY
+        If nr = Keys.Escape And game.EditObj.OrderType = OrderEnum.StartingUp Then
+            ' Leaves history mode as the top bar's MAP tab does.
+            game.EditObj.TempCoordList = New CoordList
+            game.EditObj.OrderType = OrderEnum.Nothing
+            rv.AddCommand(WindowCommandEnum.fromWindowClassSetBuildStep, BuildStepEnum.SetViewMode)
+            rv.SetFlag(True)
+            Return rv
+        End If
         If nr = Keys.Left Then game.CornerX -= 1
         If nr = Keys.Right Then game.CornerX += 1
         If nr = Keys.Up Then game.CornerY -= 1
@@ -238,9 +247,34 @@ Public Class MapWindowClass2
         Dim rv As New WindowReturnClass
         Dim c As Coordinate = ScreenToHex(x, y)
         If game.EditObj.MapPopupMode Then Return PopupClick(c, b)
-        If b <> 1 Then Return rv
         If Not c.onmap Then Return rv
+        If b = 2 Then Return NextUnitOnTop(c.x, c.y, c.map)
+        If b <> 1 Then Return rv
         Return UdsClickUnit(c.x, c.y, c.map, False)
+    End Function
+
+    ''' <summary>
+    ''' A right click on a hex of more than one visible unit: its unit list is rotated as the jump to
+    ''' HQ does (the last unit to UnitList(0)) until another visible unit is on top, which is selected.
+    ''' </summary>
+    Private Function NextUnitOnTop(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer) As WindowReturnClass
+        Dim top As Integer = game.CustomBitmapObj.TopVisibleUnit(x, y, map)
+        Dim newtop As Integer = top
+        Dim tempunit, i, k As Integer
+        With game.Data.MapObj(map).HexObj(x, y)
+            For i = 1 To .UnitCounter + 1
+                tempunit = .UnitList(.UnitCounter)
+                For k = .UnitCounter To 1 Step -1
+                    .UnitList(k) = .UnitList(k - 1)
+                Next
+                .UnitList(0) = tempunit
+                newtop = game.CustomBitmapObj.TopVisibleUnit(x, y, map)
+                If newtop <> top Then Exit For
+            Next
+        End With
+        If newtop = top Then Return New WindowReturnClass
+        game.EditObj.UnitSelected = newtop
+        Return UdsClickUnit(x, y, map, True)
     End Function
 
     ''' <summary>
@@ -255,7 +289,7 @@ Public Class MapWindowClass2
         Dim unr As Integer = -1
         If c.onmap Then
             With game.Data.MapObj(c.map).HexObj(c.x, c.y)
-                For i As Integer = .UnitCounter To 0 Step -1
+                For i As Integer = 0 To .UnitCounter
                     If game.Data.UnitObj(.UnitList(i)).TempUnitSelectable Then
                         unr = .UnitList(i)
                         Exit For
