@@ -169,25 +169,32 @@ Public Class CombatClass
         End If
 
         ' Attackers (a copy of the list: the attack window may change it meanwhile), then defenders.
-        Dim att As New List(Of Integer)
+        Dim attCounter As Integer = -1
+        Dim att() As Integer = New Integer() {}
         Dim tl As UnitList = game.EditObj.TempUnitList
         If Not IsNothing(tl) Then
             For i As Integer = 0 To tl.counter
-                att.Add(tl.unr(i))
+                attCounter += 1
+                ReDim Preserve att(attCounter)
+                att(attCounter) = tl.unr(i)
             Next
         End If
         Dim sideCount(1) As Integer
-        For Each unr As Integer In att
-            If unr < 0 Or unr > d.UnitCounter Then Continue For
-            If d.UnitObj(unr).Regime <> AttackerRegime Then Continue For
-            If sideCount(1) > 99 Then Exit For
-            If AddUnit(unr, 1) Then sideCount(1) += 1
+        For i As Integer = 0 To attCounter
+            Dim unr As Integer = att(i)
+            If unr >= 0 And unr <= d.UnitCounter Then
+                If d.UnitObj(unr).Regime = AttackerRegime Then
+                    If sideCount(1) > 99 Then Exit For
+                    If AddUnit(unr, 1) Then sideCount(1) += 1
+                End If
+            End If
         Next
         For i As Integer = 0 To hx.UnitCounter
             Dim unr As Integer = hx.UnitList(i)
-            If Not IsEnemy(d.UnitObj(unr).Regime) Then Continue For
-            If sideCount(0) > 99 Then Exit For
-            If AddUnit(unr, 0) Then sideCount(0) += 1
+            If IsEnemy(d.UnitObj(unr).Regime) Then
+                If sideCount(0) > 99 Then Exit For
+                If AddUnit(unr, 0) Then sideCount(0) += 1
+            End If
         Next
 
         If d.UncertaintyOn Then
@@ -221,21 +228,33 @@ Public Class CombatClass
         Dim d As DataClass = game.Data
         Dim u As UnitClass = d.UnitObj(unr)
         Dim dist As Integer = game.HandyFunctionsObj.Distance(TargetX, TargetY, TargetMap, u.X, u.Y, TargetMap)
-        Dim sfs As New List(Of Integer)
+        Dim sfsCounter As Integer = -1
+        Dim sfs() As Integer = New Integer() {}
         Dim lowAp As Integer = Integer.MaxValue
         For i As Integer = 0 To u.SFCount
             Dim sf As Integer = u.SFList(i)
             Dim t As Integer = d.SFObj(sf).Type
-            If d.SFObj(sf).Qty < 1 Then Continue For
-            If side = 1 Then
-                If d.SFObj(sf).Ap < 1 Then Continue For
-                If CombatType = 1 And d.SFTypeObj(t).Theater <> 0 Then Continue For
-                If CombatType = 3 And d.SFTypeObj(t).ArtRange < dist And d.SFTypeObj(t).directRange < dist Then Continue For
-                lowAp = Math.Min(lowAp, d.SFObj(sf).Ap)
+            If d.SFObj(sf).Qty >= 1 Then
+                Dim takes As Boolean = True
+                If side = 1 Then
+                    If d.SFObj(sf).Ap < 1 Then
+                        takes = False
+                    ElseIf CombatType = 1 And d.SFTypeObj(t).Theater <> 0 Then
+                        takes = False
+                    ElseIf CombatType = 3 And d.SFTypeObj(t).ArtRange < dist And d.SFTypeObj(t).directRange < dist Then
+                        takes = False
+                    Else
+                        lowAp = Math.Min(lowAp, d.SFObj(sf).Ap)
+                    End If
+                End If
+                If takes Then
+                    sfsCounter += 1
+                    ReDim Preserve sfs(sfsCounter)
+                    sfs(sfsCounter) = sf
+                End If
             End If
-            sfs.Add(sf)
         Next
-        If sfs.Count = 0 Then Return False
+        If sfsCounter = -1 Then Return False
 
         UCounter += 1
         ReDim Preserve UList(UCounter)
@@ -261,7 +280,8 @@ Public Class CombatClass
         Dim bonus As Integer = 0
         If Hooks() Then bonus = CustomCalls.UnitAirBridgeBonus(game, unr)
 
-        For Each sf As Integer In sfs
+        For j As Integer = 0 To sfsCounter
+            Dim sf As Integer = sfs(j)
             Dim s As SFClass = d.SFObj(sf)
             For q As Integer = 1 To s.Qty
                 ICounter += 1
@@ -333,16 +353,23 @@ Public Class CombatClass
     ' (the first always goes); returns the frontage used.
     Private Function SelectFront(ByVal side As Integer) As Integer
         Dim limit As Integer = FrontLimit(side)
-        Dim c As New List(Of Integer)
+        Dim cCounter As Integer = -1
+        Dim c() As Integer = New Integer() {}
         For i As Integer = 0 To ICounter
-            If IList(i).IAttacker <> side Then Continue For
-            IList(i).IFront = False
-            If Fighting(i) Then c.Add(i)
+            If IList(i).IAttacker = side Then
+                IList(i).IFront = False
+                If Fighting(i) Then
+                    cCounter += 1
+                    ReDim Preserve c(cCounter)
+                    c(cCounter) = i
+                End If
+            End If
         Next
-        Shuffle(c)
+        Shuffle(c, cCounter)
         Dim used As Integer = 0
         Dim n As Integer = 0
-        For Each i As Integer In c
+        For k As Integer = 0 To cCounter
+            Dim i As Integer = c(k)
             Dim f As Integer = Math.Max(0, game.Data.SFTypeObj(IList(i).ISFType).Frontage)
             If limit < 0 Or n = 0 Or f = 0 Or used + f <= limit Then
                 IList(i).IFront = True
@@ -353,8 +380,9 @@ Public Class CombatClass
         Return used
     End Function
 
-    Private Sub Shuffle(ByVal c As List(Of Integer))
-        For i As Integer = c.Count - 1 To 1 Step -1
+    ' Shuffles c(0) .. c(cCounter) in place.
+    Private Sub Shuffle(ByVal c() As Integer, ByVal cCounter As Integer)
+        For i As Integer = cCounter To 1 Step -1
             Dim j As Integer = rand.Next(0, i + 1)
             Dim t As Integer = c(i)
             c(i) = c(j)
@@ -375,24 +403,35 @@ Public Class CombatClass
 
         StackPtsUsed = Math.Max(StackPtsUsed, SelectFront(1))
         SelectFront(0)
-        Dim targets(1) As List(Of Integer)
-        Dim firers As New List(Of Integer)
-        targets(0) = New List(Of Integer)
-        targets(1) = New List(Of Integer)
+        ' targets(side, 0 .. targetsCounter(side)): the side's individuals at the front.
+        Dim targets(1, ICounter) As Integer
+        Dim targetsCounter(1) As Integer
+        targetsCounter(0) = -1
+        targetsCounter(1) = -1
+        Dim firersCounter As Integer = -1
+        Dim firers() As Integer = New Integer() {}
         For i As Integer = 0 To ICounter
             IList(i).ILastAttackDone = 0
             If IList(i).IFront Then
-                targets(IList(i).IAttacker).Add(i)
-                If IList(i).IAttacker = 1 Or CombatType = 1 Then firers.Add(i)
+                Dim side As Integer = IList(i).IAttacker
+                targetsCounter(side) += 1
+                targets(side, targetsCounter(side)) = i
+                If IList(i).IAttacker = 1 Or CombatType = 1 Then
+                    firersCounter += 1
+                    ReDim Preserve firers(firersCounter)
+                    firers(firersCounter) = i
+                End If
             End If
         Next
-        Shuffle(firers)
+        Shuffle(firers, firersCounter)
         Dim lostNow(UCounter) As Integer
-        For Each a As Integer In firers
-            Dim enemy As List(Of Integer) = targets(1 - IList(a).IAttacker)
-            If enemy.Count = 0 Then Continue For
-            Dim t As Integer = enemy(rand.Next(0, enemy.Count))
-            If Fire(a, t) Then lostNow(IList(t).IUlistNr) += 1
+        For k As Integer = 0 To firersCounter
+            Dim a As Integer = firers(k)
+            Dim enemy As Integer = 1 - IList(a).IAttacker
+            If targetsCounter(enemy) > -1 Then
+                Dim t As Integer = targets(enemy, rand.Next(0, targetsCounter(enemy) + 1))
+                If Fire(a, t) Then lostNow(IList(t).IUlistNr) += 1
+            End If
         Next
 
         For u As Integer = 0 To UCounter
@@ -427,12 +466,21 @@ Public Class CombatClass
     ' When the battle ends: the attackers' fighting subformations pay the AP spent (UApSpend), so the
     ' battle window's end view shows the AP left.
     Private Sub PayAp()
-        Dim paid As New HashSet(Of Integer)
+        Dim paidCounter As Integer = -1
+        Dim paid() As Integer = New Integer() {}
         For i As Integer = 0 To ICounter
-            If IList(i).IAttacker = 1 AndAlso Not paid.Contains(IList(i).ISFNr) Then
-                paid.Add(IList(i).ISFNr)
-                Dim s As SFClass = game.Data.SFObj(IList(i).ISFNr)
-                s.Ap = Math.Max(0, s.Ap - UList(IList(i).IUlistNr).UApSpend)
+            If IList(i).IAttacker = 1 Then
+                Dim done As Boolean = False
+                For j As Integer = 0 To paidCounter
+                    If paid(j) = IList(i).ISFNr Then done = True
+                Next
+                If Not done Then
+                    paidCounter += 1
+                    ReDim Preserve paid(paidCounter)
+                    paid(paidCounter) = IList(i).ISFNr
+                    Dim s As SFClass = game.Data.SFObj(IList(i).ISFNr)
+                    s.Ap = Math.Max(0, s.Ap - UList(IList(i).IUlistNr).UApSpend)
+                End If
             End If
         Next
     End Sub
@@ -495,9 +543,19 @@ Public Class CombatClass
         LastMods(0) = (50 + ia.IRdn / 2.0!) / 100
         LastMods(1) = 1 + ia.IXp / 200.0!
         If ia.IAttacker = 1 Then LastMods(2) = AttackerAttMod
-        Dim help As Integer = If(ia.IAttacker = 1, AttackerHelp, DefenderHelp)
+        Dim help As Integer
+        If ia.IAttacker = 1 Then
+            help = AttackerHelp
+        Else
+            help = DefenderHelp
+        End If
         If d.UncertaintyOn Then
-            Dim side As Integer = If(ia.IAttacker = 1, AttackerDice, DefenderDice)
+            Dim side As Integer
+            If ia.IAttacker = 1 Then
+                side = AttackerDice
+            Else
+                side = DefenderDice
+            End If
             LastMods(9) = 1 + (UList(ia.IUlistNr).UDice + side - 7) * 0.05!
         End If
         If ia.IAttacker = 1 And CombatType = 1 And CombatRound = 1 Then
@@ -553,8 +611,16 @@ Public Class CombatClass
                 Dim dv As Single = defval
                 attval = CustomCalls.IndividualCombatCall_AttValModder(m, Me, game, a, t, isCounter, attval, s9)
                 defval = CustomCalls.IndividualCombatCall_DefValModder(m, Me, game, a, t, isCounter, defval, s9)
-                LastCustomMods(m * 2) = If(av > 0, attval / av, 1)
-                LastCustomMods(m * 2 + 1) = If(dv > 0, defval / dv, 1)
+                If av > 0 Then
+                    LastCustomMods(m * 2) = attval / av
+                Else
+                    LastCustomMods(m * 2) = 1
+                End If
+                If dv > 0 Then
+                    LastCustomMods(m * 2 + 1) = defval / dv
+                Else
+                    LastCustomMods(m * 2 + 1) = 1
+                End If
             Next
         End If
         If attval < 0 Then attval = 0
@@ -662,7 +728,10 @@ Public Class CombatClass
         Next
 
         ' Losses, kills and the survivors' figures, per subformation.
-        Dim kills As New Dictionary(Of Long, Integer)
+        ' Kills per key killer regime * 100000 + SF type, in the order first met.
+        Dim killsCounter As Integer = -1
+        Dim killsKey() As Long = New Long() {}
+        Dim killsQty() As Integer = New Integer() {}
         Dim lost(d.SFCounter), alive(d.SFCounter), rdn(d.SFCounter), xp(d.SFCounter), mor(d.SFCounter) As Integer
         Dim lostQty(1) As Integer
         For i = 0 To ICounter
@@ -672,14 +741,31 @@ Public Class CombatClass
                 Dim pp As Integer = d.SFTypeObj(ind.ISFType).PowerPts
                 lostQty(ind.IAttacker) += 1
                 Dim own As Integer = d.UnitObj(ind.IUnr).Regime
-                Dim killer As Integer = If(ind.IAttacker = 1, DefenderRegime, AttackerRegime)
+                Dim killer As Integer
+                If ind.IAttacker = 1 Then
+                    killer = DefenderRegime
+                Else
+                    killer = AttackerRegime
+                End If
                 If ind.IKilledBy > -1 Then
                     killer = d.UnitObj(IList(ind.IKilledBy).IUnr).Regime
                     d.UnitObj(IList(ind.IKilledBy).IUnr).Kills += pp
                 End If
                 If killer > -1 Then
                     Dim key As Long = CLng(killer) * 100000 + ind.ISFType
-                    If kills.ContainsKey(key) Then kills(key) += 1 Else kills(key) = 1
+                    Dim k As Integer = -1
+                    For j As Integer = 0 To killsCounter
+                        If killsKey(j) = key Then k = j
+                    Next
+                    If k = -1 Then
+                        killsCounter += 1
+                        ReDim Preserve killsKey(killsCounter)
+                        ReDim Preserve killsQty(killsCounter)
+                        killsKey(killsCounter) = key
+                        killsQty(killsCounter) = 1
+                    Else
+                        killsQty(k) += 1
+                    End If
                     If killer <= hx.PowerPointsKilled.GetUpperBound(0) Then hx.PowerPointsKilled(killer) += pp
                 End If
                 If own > -1 And own <= hx.PowerPointsLost.GetUpperBound(0) Then hx.PowerPointsLost(own) += pp
@@ -690,8 +776,8 @@ Public Class CombatClass
                 mor(ind.ISFNr) += ind.IMor
             End If
         Next
-        For Each kv As KeyValuePair(Of Long, Integer) In kills
-            game.EventRelatedObj.AddRegimeKill(CInt(kv.Key \ 100000), CInt(kv.Key Mod 100000), kv.Value)
+        For j As Integer = 0 To killsCounter
+            game.EventRelatedObj.AddRegimeKill(CInt(killsKey(j) \ 100000), CInt(killsKey(j) Mod 100000), killsQty(j))
         Next
         For s As Integer = 0 To d.SFCounter
             If lost(s) > 0 Then d.SFObj(s).Qty = Math.Max(0, d.SFObj(s).Qty - lost(s))
@@ -748,13 +834,16 @@ Public Class CombatClass
 
         ' Emptied units are destroyed, emptied subformations dropped (highest index first: removal
         ' shifts the indexes above it).
-        Dim units As New List(Of Integer)
+        Dim unitsCounter As Integer = -1
+        Dim units() As Integer = New Integer() {}
         For u = 0 To UCounter
-            units.Add(UList(u).UNr)
+            unitsCounter += 1
+            ReDim Preserve units(unitsCounter)
+            units(unitsCounter) = UList(u).UNr
         Next
-        units.Sort()
-        units.Reverse()
-        For Each unr As Integer In units
+        Array.Sort(units)
+        For k As Integer = unitsCounter To 0 Step -1
+            Dim unr As Integer = units(k)
             If UnitEmpty(unr) Then
                 For u = 0 To UCounter
                     If UList(u).UNr = unr Then UList(u).UDead = 1
@@ -793,25 +882,29 @@ Public Class CombatClass
         Dim bestScore As Integer = -1
         For dir As Integer = 1 To 6
             Dim c As Coordinate = game.HandyFunctionsObj.HexNeighbour(TargetX, TargetY, TargetMap, dir)
-            If Not c.onmap Then Continue For
-            Dim h As HexClass = d.MapObj(TargetMap).HexObj(c.x, c.y)
-            If d.LandscapeTypeObj(h.LandscapeType).IsSea Then Continue For
-            If Not game.HandyFunctionsObj.IsAlliedOrSelf(reg, h.Regime) Then Continue For
-            Dim free As Boolean = True
-            For i As Integer = 0 To h.UnitCounter
-                If Not game.HandyFunctionsObj.IsAlliedOrSelf(reg, d.UnitObj(h.UnitList(i)).Regime) Then free = False
-            Next
-            If Not free Then Continue For
-            Dim score As Integer = 0
-            For u As Integer = 0 To UCounter
-                If UList(u).Uattacker = 1 Then
-                    Dim au As UnitClass = d.UnitObj(UList(u).UNr)
-                    score += game.HandyFunctionsObj.Distance(c.x, c.y, TargetMap, au.X, au.Y, TargetMap)
+            If c.onmap Then
+                Dim h As HexClass = d.MapObj(TargetMap).HexObj(c.x, c.y)
+                If Not d.LandscapeTypeObj(h.LandscapeType).IsSea Then
+                    If game.HandyFunctionsObj.IsAlliedOrSelf(reg, h.Regime) Then
+                        Dim free As Boolean = True
+                        For i As Integer = 0 To h.UnitCounter
+                            If Not game.HandyFunctionsObj.IsAlliedOrSelf(reg, d.UnitObj(h.UnitList(i)).Regime) Then free = False
+                        Next
+                        If free Then
+                            Dim score As Integer = 0
+                            For u As Integer = 0 To UCounter
+                                If UList(u).Uattacker = 1 Then
+                                    Dim au As UnitClass = d.UnitObj(UList(u).UNr)
+                                    score += game.HandyFunctionsObj.Distance(c.x, c.y, TargetMap, au.X, au.Y, TargetMap)
+                                End If
+                            Next
+                            If score > bestScore Then
+                                bestScore = score
+                                best = c
+                            End If
+                        End If
+                    End If
                 End If
-            Next
-            If score > bestScore Then
-                bestScore = score
-                best = c
             End If
         Next
         Return best
@@ -859,7 +952,11 @@ Public Class CombatClass
             sl.Data(r, 0) = v.ToString
             sl.Data(r, 1) = TargetX.ToString
             sl.Data(r, 2) = TargetY.ToString
-            sl.Data(r, 3) = If(CombatType = 3, "2", "1")
+            If CombatType = 3 Then
+                sl.Data(r, 3) = "2"
+            Else
+                sl.Data(r, 3) = "1"
+            End If
             sl.Data(r, 4) = AttackerRegime.ToString
             sl.Data(r, 5) = DefenderRegime.ToString
             sl.Data(r, 6) = BattleEnded.ToString

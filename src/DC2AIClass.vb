@@ -84,12 +84,12 @@ Public Class DC2AIClass
     End Sub
 
     Private Function OwnUnit(ByVal u As Integer) As Boolean
-        Dim un = game.Data.UnitObj(u)
+        Dim un As UnitClass = game.Data.UnitObj(u)
         Return un.Regime = RegimeNr AndAlso un.PreDef = -1 AndAlso un.X > -1 AndAlso un.Map = 0
     End Function
 
     Private Function EnemyUnit(ByVal u As Integer) As Boolean
-        Dim un = game.Data.UnitObj(u)
+        Dim un As UnitClass = game.Data.UnitObj(u)
         If un.PreDef > -1 Or un.X < 0 Or un.Map <> 0 Then Return False
         If un.Regime < 0 Or un.Regime > EnemyRegime.GetUpperBound(0) Then Return False
         Return EnemyRegime(un.Regime)
@@ -113,7 +113,7 @@ Public Class DC2AIClass
     Private Sub SetUnits()
         ReDim UnitPower(Math.Max(game.Data.UnitCounter, 0))
         For u As Integer = 0 To game.Data.UnitCounter
-            Dim un = game.Data.UnitObj(u)
+            Dim un As UnitClass = game.Data.UnitObj(u)
             If un.Regime = RegimeNr AndAlso un.PreDef = -1 Then
                 If un.IsHQ Then un.TempCategory = 2 Else un.TempCategory = 1
                 un.TempTopUnit = un.IsHQ AndAlso un.HQ = -1
@@ -163,7 +163,7 @@ Public Class DC2AIClass
     ''' troops. A front without own troops is kept only when the hook says no units are needed.
     ''' </summary>
     Private Sub InitFrontlines()
-        Dim m = game.Data.MapObj(0)
+        Dim m As MapClass = game.Data.MapObj(0)
         FrontLines = New AIMatrix(m.MapWidth, m.MapHeight)
         Fronts = New AIFrontList
         If hooks Then CustomCalls.CustomRuleInitFrontlines_ResetMatrixes()
@@ -172,30 +172,33 @@ Public Class DC2AIClass
         Dim counted As New AIMatrix(m.MapWidth, m.MapHeight)
         For x As Integer = 0 To m.MapWidth
             For y As Integer = 0 To m.MapHeight
-                If m.HexObj(x, y).Regime <> RegimeNr Then Continue For
-                For d As Integer = 1 To 6
-                    Dim c As Coordinate = game.HandyFunctionsObj.HexNeighbour(x, y, 0, d)
-                    If Not c.onmap Then Continue For
-                    Dim r2 As Integer = m.HexObj(c.x, c.y).Regime
-                    If r2 < 0 OrElse r2 > EnemyRegime.GetUpperBound(0) OrElse Not EnemyRegime(r2) Then Continue For
-                    Dim f As Integer = Fronts.FindEnemy(r2)
-                    If f = -1 Then
-                        Dim nf As New AIFront
-                        nf.EnemyRegime = r2
-                        Fronts.Add(nf)
-                        f = Fronts.Counter
-                    End If
-                    If FrontLines.Value(x, y) = 0 Then
-                        FrontLines.Value(x, y) = f + 1
-                        Fronts.Front(f).HexCount += 1
-                    End If
-                    If counted.Value(c.x, c.y) = 0 Then
-                        counted.Value(c.x, c.y) = 1
-                        Dim troops As Single = HexTroops(c.x, c.y, False)
-                        If hooks Then troops += CustomCalls.CustomRuleWorld_ExtraTroopsOnHex(c.x, c.y, CInt(troops))
-                        Fronts.Front(f).EnemyTroops += troops
-                    End If
-                Next
+                If m.HexObj(x, y).Regime = RegimeNr Then
+                    For d As Integer = 1 To 6
+                        Dim c As Coordinate = game.HandyFunctionsObj.HexNeighbour(x, y, 0, d)
+                        If c.onmap Then
+                            Dim r2 As Integer = m.HexObj(c.x, c.y).Regime
+                            If r2 >= 0 AndAlso r2 <= EnemyRegime.GetUpperBound(0) AndAlso EnemyRegime(r2) Then
+                                Dim f As Integer = Fronts.FindEnemy(r2)
+                                If f = -1 Then
+                                    Dim nf As New AIFront
+                                    nf.EnemyRegime = r2
+                                    Fronts.Add(nf)
+                                    f = Fronts.Counter
+                                End If
+                                If FrontLines.Value(x, y) = 0 Then
+                                    FrontLines.Value(x, y) = f + 1
+                                    Fronts.Front(f).HexCount += 1
+                                End If
+                                If counted.Value(c.x, c.y) = 0 Then
+                                    counted.Value(c.x, c.y) = 1
+                                    Dim troops As Single = HexTroops(c.x, c.y, False)
+                                    If hooks Then troops += CustomCalls.CustomRuleWorld_ExtraTroopsOnHex(c.x, c.y, CInt(troops))
+                                    Fronts.Front(f).EnemyTroops += troops
+                                End If
+                            End If
+                        End If
+                    Next
+                End If
             Next
         Next
 
@@ -230,7 +233,7 @@ Public Class DC2AIClass
 
     ''' <summary>Power of the own (or enemy) units on the hex; own units times the ratio weight hook.</summary>
     Private Function HexTroops(ByVal x As Integer, ByVal y As Integer, ByVal ownSide As Boolean) As Single
-        Dim h = game.Data.MapObj(0).HexObj(x, y)
+        Dim h As HexClass = game.Data.MapObj(0).HexObj(x, y)
         Dim t As Single = 0
         For i As Integer = 0 To h.UnitCounter
             Dim u As Integer = h.UnitList(i)
@@ -279,24 +282,27 @@ Public Class DC2AIClass
         Next
         For i As Integer = 0 To HQList.Counter
             Dim hq As Integer = HQList.Unr(i)
-            Dim un = game.Data.UnitObj(hq)
+            Dim un As UnitClass = game.Data.UnitObj(hq)
             Dim bestF As Integer = -1
             Dim bestScore As Integer = Integer.MinValue
             For f As Integer = 0 To Fronts.Counter
                 Dim fr As AIFront = Fronts.Front(f)
+                Dim full As Boolean = False
                 If VAR_ZONES_TYPE > 0 AndAlso hooks Then
                     Dim cap As Integer = CustomCalls.CustomRuleHQtoFrontAssign_howmanySSHQperDefensiveZone(f)
-                    If cap > 0 AndAlso fr.HQs.Counter + 1 >= cap Then Continue For
+                    If cap > 0 AndAlso fr.HQs.Counter + 1 >= cap Then full = True
                 End If
-                Dim s1 As Single = fr.HexCount
-                If hooks Then s1 *= CustomCalls.CustomRuleHQtoFrontAssign_ModifyScore1(FrontLines, fr, hq, un.HQ, fr.EnemyRegime, f)
-                Dim s2 As Single = 100.0F / (1 + FrontDistance(un.X, un.Y, f))
-                Dim s3 As Single = fr.EnemyTroops / (fr.OwnTroops + 1)
-                Dim total As Integer = CInt(s1 + s2 + s3)
-                If hooks Then total = CustomCalls.CustomRuleHQToFrontAssign_SetScore(total, s1, s2, s3)
-                If total > bestScore Then
-                    bestScore = total
-                    bestF = f
+                If Not full Then
+                    Dim s1 As Single = fr.HexCount
+                    If hooks Then s1 *= CustomCalls.CustomRuleHQtoFrontAssign_ModifyScore1(FrontLines, fr, hq, un.HQ, fr.EnemyRegime, f)
+                    Dim s2 As Single = 100.0F / (1 + FrontDistance(un.X, un.Y, f))
+                    Dim s3 As Single = fr.EnemyTroops / (fr.OwnTroops + 1)
+                    Dim total As Integer = CInt(s1 + s2 + s3)
+                    If hooks Then total = CustomCalls.CustomRuleHQToFrontAssign_SetScore(total, s1, s2, s3)
+                    If total > bestScore Then
+                        bestScore = total
+                        bestF = f
+                    End If
                 End If
             Next
             If bestF > -1 Then
@@ -307,21 +313,21 @@ Public Class DC2AIClass
 
         Dim noHQGroups As Boolean = hooks AndAlso CustomCalls.CustomRuleHQtoFrontAssign_AllowHQGroupsWithoutHQ()
         For u As Integer = 0 To game.Data.UnitCounter
-            If Not OwnUnit(u) OrElse game.Data.UnitObj(u).IsHQ Then Continue For
-            Dim hq As Integer = game.Data.UnitObj(u).HQ
-            Dim f As Integer = -1
-            If hq > -1 Then
-                f = hqFront(hq)
-                If f = -1 AndAlso game.Data.UnitObj(hq).HQ > -1 Then
-                    If Not (hooks AndAlso CustomCalls.CustomRuleHQtoFrontAssign_UnitInCorrectFront_SeeSSHQasSeperateHQ(u)) Then f = hqFront(game.Data.UnitObj(hq).HQ)
+            If OwnUnit(u) AndAlso Not game.Data.UnitObj(u).IsHQ Then
+                Dim hq As Integer = game.Data.UnitObj(u).HQ
+                Dim f As Integer = -1
+                If hq > -1 Then
+                    f = hqFront(hq)
+                    If f = -1 AndAlso game.Data.UnitObj(hq).HQ > -1 Then
+                        If Not (hooks AndAlso CustomCalls.CustomRuleHQtoFrontAssign_UnitInCorrectFront_SeeSSHQasSeperateHQ(u)) Then f = hqFront(game.Data.UnitObj(hq).HQ)
+                    End If
+                    If f > -1 AndAlso FrontLines.Value(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y) <> f + 1 Then
+                        Fronts.Front(f).UnitsOutOfPlace += 1
+                    End If
+                ElseIf noHQGroups OrElse (hooks AndAlso CustomCalls.CustomRuleHQtoFrontAssign_AllowHQGroupsWithoutHQ(u)) Then
+                    f = FrontLines.Value(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y) - 1
+                    If f > -1 Then Fronts.Front(f).HQs.Add(u, UnitPower(u))
                 End If
-            ElseIf noHQGroups OrElse (hooks AndAlso CustomCalls.CustomRuleHQtoFrontAssign_AllowHQGroupsWithoutHQ(u)) Then
-                f = FrontLines.Value(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y) - 1
-                If f > -1 Then Fronts.Front(f).HQs.Add(u, UnitPower(u))
-                Continue For
-            End If
-            If f > -1 AndAlso FrontLines.Value(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y) <> f + 1 Then
-                Fronts.Front(f).UnitsOutOfPlace += 1
             End If
         Next
     End Sub
@@ -332,35 +338,37 @@ Public Class DC2AIClass
     ''' times the minimal-attack hook against the power on it.
     ''' </summary>
     Private Sub SetTheater()
-        Dim m = game.Data.MapObj(0)
+        Dim m As MapClass = game.Data.MapObj(0)
         TheaterValue = New AIMatrix(m.MapWidth, m.MapHeight)
         AttackTargetCounter = -1
         ReDim AttackTarget(-1)
         If hooks AndAlso Not CustomCalls.CustomDoStrategicIterations() Then Return
         For x As Integer = 0 To m.MapWidth
             For y As Integer = 0 To m.MapHeight
-                Dim h = m.HexObj(x, y)
-                If h.VP <= 0 Then Continue For
-                Dim vm As Single = 1
-                If hooks Then vm = CustomCalls.CustomRuleTheaterModifiers_VpModifier(x, y)
-                TheaterValue.Value(x, y) = CInt(h.VP * vm)
-                If h.Regime < 0 OrElse h.Regime > EnemyRegime.GetUpperBound(0) OrElse Not EnemyRegime(h.Regime) Then Continue For
-                Dim own As Single = 0
-                For d As Integer = 1 To 6
-                    Dim c As Coordinate = game.HandyFunctionsObj.HexNeighbour(x, y, 0, d)
-                    If c.onmap Then own += HexTroops(c.x, c.y, True)
-                Next
-                Dim help As Integer = CInt(own)
-                If hooks Then help = CustomCalls.CustomHelpCombatModifier(help, RegimeNr)
-                Dim minimal As Single = VAR_MINIMAL_ATTACK_ODDS
-                If hooks Then minimal *= CustomCalls.CustomRuleTheater_MinimalAttackModifier(x, y, VAR_MINIMAL_ATTACK_ODDS)
-                If help > 0 AndAlso help >= minimal * Math.Max(HexTroops(x, y, False), 1) Then
-                    AttackTargetCounter += 1
-                    ReDim Preserve AttackTarget(AttackTargetCounter)
-                    AttackTarget(AttackTargetCounter).x = x
-                    AttackTarget(AttackTargetCounter).y = y
-                    AttackTarget(AttackTargetCounter).map = 0
-                    AttackTarget(AttackTargetCounter).onmap = True
+                Dim h As HexClass = m.HexObj(x, y)
+                If h.VP > 0 Then
+                    Dim vm As Single = 1
+                    If hooks Then vm = CustomCalls.CustomRuleTheaterModifiers_VpModifier(x, y)
+                    TheaterValue.Value(x, y) = CInt(h.VP * vm)
+                    If h.Regime >= 0 AndAlso h.Regime <= EnemyRegime.GetUpperBound(0) AndAlso EnemyRegime(h.Regime) Then
+                        Dim own As Single = 0
+                        For d As Integer = 1 To 6
+                            Dim c As Coordinate = game.HandyFunctionsObj.HexNeighbour(x, y, 0, d)
+                            If c.onmap Then own += HexTroops(c.x, c.y, True)
+                        Next
+                        Dim help As Integer = CInt(own)
+                        If hooks Then help = CustomCalls.CustomHelpCombatModifier(help, RegimeNr)
+                        Dim minimal As Single = VAR_MINIMAL_ATTACK_ODDS
+                        If hooks Then minimal *= CustomCalls.CustomRuleTheater_MinimalAttackModifier(x, y, VAR_MINIMAL_ATTACK_ODDS)
+                        If help > 0 AndAlso help >= minimal * Math.Max(HexTroops(x, y, False), 1) Then
+                            AttackTargetCounter += 1
+                            ReDim Preserve AttackTarget(AttackTargetCounter)
+                            AttackTarget(AttackTargetCounter).x = x
+                            AttackTarget(AttackTargetCounter).y = y
+                            AttackTarget(AttackTargetCounter).map = 0
+                            AttackTarget(AttackTargetCounter).onmap = True
+                        End If
+                    End If
                 End If
             Next
         Next
@@ -371,19 +379,20 @@ Public Class DC2AIClass
     ''' distance), 2 rule 2, 3 VP always garrisoned, 4 fortress.
     ''' </summary>
     Private Sub SetGarrisons()
-        Dim m = game.Data.MapObj(0)
+        Dim m As MapClass = game.Data.MapObj(0)
         GarrisonHexes = New AIMatrix(m.MapWidth, m.MapHeight)
         For x As Integer = 0 To m.MapWidth
             For y As Integer = 0 To m.MapHeight
-                Dim h = m.HexObj(x, y)
-                If h.Regime <> RegimeNr OrElse h.VP <= 0 Then Continue For
-                Dim dist As Integer = EnemyDistance(x, y)
-                Dim g As Integer = 0
-                If VAR_GARRISON_RULE1_MIN_VP > 0 AndAlso h.VP >= VAR_GARRISON_RULE1_MIN_VP AndAlso dist <= VAR_GARRISON_RULE1_MAX_ENEMY_DISTANCE Then g = 1
-                If g = 0 AndAlso VAR_GARRISON_RULE2_MIN_VP > 0 AndAlso h.VP >= VAR_GARRISON_RULE2_MIN_VP AndAlso dist <= VAR_GARRISON_RULE2_MAX_ENEMY_DISTANCE Then g = 2
-                If g = 0 AndAlso VAR_GARRISON_MIN_VP_ALWAYS > 0 AndAlso h.VP >= VAR_GARRISON_MIN_VP_ALWAYS Then g = 3
-                If VAR_FORTRESSMODE_MIN_VP > 0 AndAlso h.VP >= VAR_FORTRESSMODE_MIN_VP Then g = 4
-                GarrisonHexes.Value(x, y) = g
+                Dim h As HexClass = m.HexObj(x, y)
+                If h.Regime = RegimeNr AndAlso h.VP > 0 Then
+                    Dim dist As Integer = EnemyDistance(x, y)
+                    Dim g As Integer = 0
+                    If VAR_GARRISON_RULE1_MIN_VP > 0 AndAlso h.VP >= VAR_GARRISON_RULE1_MIN_VP AndAlso dist <= VAR_GARRISON_RULE1_MAX_ENEMY_DISTANCE Then g = 1
+                    If g = 0 AndAlso VAR_GARRISON_RULE2_MIN_VP > 0 AndAlso h.VP >= VAR_GARRISON_RULE2_MIN_VP AndAlso dist <= VAR_GARRISON_RULE2_MAX_ENEMY_DISTANCE Then g = 2
+                    If g = 0 AndAlso VAR_GARRISON_MIN_VP_ALWAYS > 0 AndAlso h.VP >= VAR_GARRISON_MIN_VP_ALWAYS Then g = 3
+                    If VAR_FORTRESSMODE_MIN_VP > 0 AndAlso h.VP >= VAR_FORTRESSMODE_MIN_VP Then g = 4
+                    GarrisonHexes.Value(x, y) = g
+                End If
             Next
         Next
     End Sub

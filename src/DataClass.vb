@@ -208,7 +208,11 @@ Public Class DataClass
         For i As Integer = 0 To counter
             If list(i) <> removed Then
                 n += 1
-                list(n) = If(list(i) > removed, list(i) - 1, list(i))
+                If list(i) > removed Then
+                    list(n) = list(i) - 1
+                Else
+                    list(n) = list(i)
+                End If
             End If
         Next
         If n = -1 Then list = New Integer() {} Else ReDim Preserve list(n)
@@ -253,9 +257,12 @@ Public Class DataClass
 
     Private Shared Function JoinPlainArray(ByVal m As Match) As String
         If m.Value.StartsWith("""") Then Return m.Value
-        Dim items As New List(Of String)
+        Dim itemsCounter As Integer = -1
+        Dim items() As String = New String() {}
         For Each v As Match In PlainItem.Matches(m.Value)
-            items.Add(v.Value)
+            itemsCounter += 1
+            ReDim Preserve items(itemsCounter)
+            items(itemsCounter) = v.Value
         Next
         Return "[" & String.Join(", ", items) & "]"
     End Function

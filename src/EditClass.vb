@@ -148,16 +148,18 @@ Public Class EditClass
         If String.IsNullOrEmpty(settingsFile) OrElse Not File.Exists(settingsFile) Then Exit Sub
         For Each line As String In File.ReadAllLines(settingsFile)
             Dim eq As Integer = line.IndexOf("="c)
-            If eq < 1 Then Continue For
-            Dim f As FieldInfo = GetType(EditClass).GetField(line.Substring(0, eq).Trim(), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
-            If f Is Nothing Then Continue For
-            Dim v As String = line.Substring(eq + 1).Trim()
-            Select Case f.FieldType
-                Case GetType(Integer) : f.SetValue(Me, CInt(Val(v)))
-                Case GetType(Single) : f.SetValue(Me, CSng(Val(v)))
-                Case GetType(Boolean) : f.SetValue(Me, v.ToLower() = "true" Or v = "1")
-                Case GetType(String) : f.SetValue(Me, v)
-            End Select
+            If eq >= 1 Then
+                Dim f As FieldInfo = GetType(EditClass).GetField(line.Substring(0, eq).Trim(), BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
+                If Not IsNothing(f) Then
+                    Dim v As String = line.Substring(eq + 1).Trim()
+                    Select Case f.FieldType
+                        Case GetType(Integer) : f.SetValue(Me, CInt(Val(v)))
+                        Case GetType(Single) : f.SetValue(Me, CSng(Val(v)))
+                        Case GetType(Boolean) : f.SetValue(Me, v.ToLower() = "true" Or v = "1")
+                        Case GetType(String) : f.SetValue(Me, v)
+                    End Select
+                End If
+            End If
         Next
     End Sub
 End Class

@@ -34,7 +34,7 @@ Public Class EventRelatedClass
     ''' <summary>Runs the events whose Trigger is tType (and whose Regime is the one on turn, or -1).</summary>
     Public Sub DoCheckEvents(ByVal tType As EventsEnum)
         For i As Integer = 0 To game.Data.EventCounter
-            Dim ev = game.Data.EventObj(i)
+            Dim ev As EventClass = game.Data.EventObj(i)
             If ev.Trigger = tType AndAlso (ev.Regime = -1 OrElse ev.Regime = game.Data.Turn) Then
                 RunEvent(ev.Id, game.Data.Turn, -1, -1, -1, -1)
             End If
@@ -50,7 +50,7 @@ Public Class EventRelatedClass
         LastKeys = ""
         Dim e As Integer = FindEvent(id)
         If e = -1 Then Return
-        Dim ev = game.Data.EventObj(e)
+        Dim ev As EventClass = game.Data.EventObj(e)
         LastKeys = ev.Keys
         If Len(ev.PopupText) > 0 Then game.EditObj.UDSpopupText = ev.PopupText
         game.EditObj.UDSbottomText = ev.BottomText
@@ -60,7 +60,7 @@ Public Class EventRelatedClass
 
         Dim unitName As String = ""
         If unr > -1 And unr <= game.Data.UnitCounter Then unitName = game.Data.UnitObj(unr).Name
-        Dim reg = game.Data.RegimeObj(regnr)
+        Dim reg As RegimeClass = game.Data.RegimeObj(regnr)
         For i As Integer = 0 To ev.MessCounter
             Dim s As String = ev.MessText(i)
             s = s.Replace("%X", x.ToString).Replace("%Y", y.ToString).Replace("%UNIT", unitName)
@@ -80,15 +80,15 @@ Public Class EventRelatedClass
     ''' first). With no target the event's Feedback becomes the card's select feedback.
     ''' </summary>
     Private Sub MarkTargets(ByVal ev As EventClass, ByVal regnr As Integer, ByVal cardId As Integer)
-        Dim card = game.Data.ActionCardObj(cardId)
+        Dim card As ActionCardClass = game.Data.ActionCardObj(cardId)
         Dim count As Integer = 0
         Dim mode As Integer = ev.TargetMode
         If mode = 1 Or mode = 2 Then
             If card.AreaSlot < 0 Then Return
-            Dim m = game.Data.MapObj(0)
+            Dim m As MapClass = game.Data.MapObj(0)
             For hx As Integer = 0 To m.MapWidth
                 For hy As Integer = 0 To m.MapHeight
-                    Dim h = m.HexObj(hx, hy)
+                    Dim h As HexClass = m.HexObj(hx, hy)
                     h.AreaCode(card.AreaSlot) = 0
                     Dim hit As Boolean
                     If mode = 1 Then
@@ -104,7 +104,7 @@ Public Class EventRelatedClass
             Next
         ElseIf mode = 3 Or mode = 4 Then
             For u As Integer = 0 To game.Data.UnitCounter
-                Dim un = game.Data.UnitObj(u)
+                Dim un As UnitClass = game.Data.UnitObj(u)
                 un.TempUnitSelectable = False
                 If un.X > -1 And un.PreDef = -1 Then
                     If (mode = 3 And un.Regime = regnr) OrElse (mode = 4 AndAlso game.HandyFunctionsObj.IsHostileNotSelf(regnr, un.Regime)) Then
@@ -140,7 +140,7 @@ Public Class EventRelatedClass
     ''' <summary>Combat records that killerRegime killed qty troops of SF type sfType.</summary>
     Public Sub AddRegimeKill(ByVal killerRegime As Integer, ByVal sfType As Integer, ByVal qty As Integer)
         If killerRegime < 0 Or killerRegime > game.Data.RegimeCounter Or sfType < 0 Then Return
-        Dim reg = game.Data.RegimeObj(killerRegime)
+        Dim reg As RegimeClass = game.Data.RegimeObj(killerRegime)
         If sfType > reg.KillCounter Then
             reg.KillCounter = sfType
             ReDim Preserve reg.KillQty(sfType)
@@ -155,7 +155,7 @@ Public Class EventRelatedClass
     ''' </summary>
     Public Function CheckRegimeKills(ByVal regnr As Integer, ByVal sfType As Integer, ByVal v2 As Integer, ByVal mode As Integer) As Integer
         If regnr < 0 Or regnr > game.Data.RegimeCounter Then Return 0
-        Dim reg = game.Data.RegimeObj(regnr)
+        Dim reg As RegimeClass = game.Data.RegimeObj(regnr)
         Dim total As Integer = 0
         For t As Integer = 0 To reg.KillCounter
             If sfType = -1 Or sfType = t Then total += reg.KillQty(t)

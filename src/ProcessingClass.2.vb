@@ -24,7 +24,7 @@ Partial Public Class ProcessingClass
 
     Private Sub RunPreEvent(ByVal regnr As Integer, ByVal cardId As Integer)
         If cardId < 0 Or cardId > game.Data.ActionCardCounter Then Return
-        Dim card = game.Data.ActionCardObj(cardId)
+        Dim card As ActionCardClass = game.Data.ActionCardObj(cardId)
         If card.PreExecuteEvent < 0 Then Return
         game.EventRelatedObj.RunEvent(card.PreExecuteEvent, regnr, cardId, -1, -1, -1)
     End Sub
@@ -40,7 +40,7 @@ Partial Public Class ProcessingClass
     ''' </summary>
     Public Sub PlayCard(ByVal regnr As Integer, ByVal slot As Integer, Optional ByVal flag As Boolean = False)
         If regnr < 0 Or regnr > game.Data.RegimeCounter Then Return
-        Dim reg = game.Data.RegimeObj(regnr)
+        Dim reg As RegimeClass = game.Data.RegimeObj(regnr)
         If slot < 0 Or slot > reg.ActionCardCounter Then Return
         Dim cardId As Integer = reg.ActionCard(slot)
         For i As Integer = slot To reg.ActionCardCounter - 1
@@ -67,10 +67,10 @@ Partial Public Class ProcessingClass
 
     ''' <summary>Pays the card's costs, runs its event on the chosen target and clears the target marks.</summary>
     Private Sub ExecuteCard(ByVal regnr As Integer, ByVal cardId As Integer, ByVal hist As Integer)
-        Dim card = game.Data.ActionCardObj(cardId)
+        Dim card As ActionCardClass = game.Data.ActionCardObj(cardId)
         game.Data.RegimeObj(regnr).ResPts -= card.PPCost
         If card.HisVarCostType > -1 And hist > -1 Then
-            Dim h = game.Data.HistoricalUnitObj(hist)
+            Dim h As HistoricalUnitClass = game.Data.HistoricalUnitObj(hist)
             For i As Integer = 0 To h.HisVarCount
                 If h.HisVarType(i) = card.HisVarCostType Then
                     h.HisVarValue(i) = Math.Max(0, h.HisVarValue(i) - card.HisVarCostQty)
@@ -100,7 +100,7 @@ Partial Public Class ProcessingClass
         game.EventRelatedObj.RunEvent(card.ExecuteEvent, regnr, -1, unr, x, y)
 
         If card.AreaSlot > -1 Then
-            Dim m = game.Data.MapObj(0)
+            Dim m As MapClass = game.Data.MapObj(0)
             For hx As Integer = 0 To m.MapWidth
                 For hy As Integer = 0 To m.MapHeight
                     m.HexObj(hx, hy).AreaCode(card.AreaSlot) = 0
@@ -159,7 +159,7 @@ Partial Public Class ProcessingClass
         For m As Integer = 0 To d.MapCounter
             For x As Integer = 0 To d.MapObj(m).MapWidth
                 For y As Integer = 0 To d.MapObj(m).MapHeight
-                    Dim h = d.MapObj(m).HexObj(x, y)
+                    Dim h As HexClass = d.MapObj(m).HexObj(x, y)
                     Array.Clear(h.BattleStack, 0, h.BattleStack.Length)
                     Array.Clear(h.BattleStackArt, 0, h.BattleStackArt.Length)
                     Array.Clear(h.BattleStackAir, 0, h.BattleStackAir.Length)

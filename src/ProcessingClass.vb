@@ -18,7 +18,7 @@ Partial Public Class ProcessingClass
     ''' </summary>
     Public Sub GoToMarchMode(ByVal unr As Integer)
         If unr < 0 Or unr > game.Data.UnitCounter Then Return
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         If u.moveMode = 1 Then Return
         If game.HandyFunctionsObj.GetLowestAp(unr) < MarchModeApCost Then Return
         For i As Integer = 0 To u.SFCount
@@ -36,7 +36,7 @@ Partial Public Class ProcessingClass
     ''' </summary>
     Public Sub LocationProductionPrognosis()
         For i As Integer = 0 To game.Data.LocCounter
-            Dim l = game.Data.LocObj(i)
+            Dim l As LocationClass = game.Data.LocObj(i)
             Dim owned As Boolean = False
             If l.X >= 0 And l.Y >= 0 AndAlso l.X <= game.Data.MapObj(0).MapWidth AndAlso l.Y <= game.Data.MapObj(0).MapHeight Then
                 owned = game.Data.MapObj(0).HexObj(l.X, l.Y).Regime = game.Data.Turn
@@ -45,7 +45,7 @@ Partial Public Class ProcessingClass
             Dim pts As Single = 0
             Dim lines As Integer = 0
             If owned Then
-                Dim lt = game.Data.LocTypeObj(l.Type)
+                Dim lt As LocationTypeClass = game.Data.LocTypeObj(l.Type)
                 pts = lt.ProdPts
                 If lt.StructuralPts > 0 Then pts = pts * Math.Max(0, Math.Min(1, l.StructuralPts / lt.StructuralPts))
                 For s As Integer = 0 To l.Production.GetUpperBound(0)
