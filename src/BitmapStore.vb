@@ -21,7 +21,11 @@ Public Module BitmapStore
     Private SpriteWidth(0) As Integer
     Private SpriteHeight(0) As Integer
     Private SpriteStyle(0) As Integer
-    Private Cache As New Dictionary(Of Long, Bitmap)
+    ' The bitmaps made so far, each under its key (id and variant); CacheCounter is the last index.
+    Private CacheCounter As Integer = -1
+    Private CacheKey(0) As Long
+    Private Cache(0) As Bitmap
+    Private CacheLock As New Object
 
     ''' <summary>Registers a placeholder sprite; returns its id (1, 2, ...).</summary>
     Public Function AddSprite(ByVal w As Integer, ByVal h As Integer, Optional ByVal style As Integer = StyleBox) As Integer
@@ -40,13 +44,19 @@ Public Module BitmapStore
         If tvariant < -1 Then tvariant = -1
         Dim key As Long = CLng(id) * 4 + tvariant + 1
         Dim bmp As Bitmap = Nothing
-        SyncLock Cache
-            If Cache.TryGetValue(key, bmp) Then Return bmp
+        SyncLock CacheLock
+            For i As Integer = 0 To CacheCounter
+                If CacheKey(i) = key Then Return Cache(i)
+            Next
             Dim size As Size = SpriteSize(id, tvariant)
             Dim style As Integer = StyleTransparent
             If id > 0 And id <= SpriteCounter Then style = SpriteStyle(id)
             bmp = MakePlaceholder(size.Width, size.Height, style)
-            Cache(key) = bmp
+            CacheCounter += 1
+            ReDim Preserve CacheKey(CacheCounter)
+            ReDim Preserve Cache(CacheCounter)
+            CacheKey(CacheCounter) = key
+            Cache(CacheCounter) = bmp
         End SyncLock
         Return bmp
     End Function

@@ -25,19 +25,42 @@ Public Class BradatroButtonFlexPartClass
         g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
         If Width > Height Then
             ' The caption area shares the button's frame.
-            Using br As New SolidBrush(Color.FromArgb(If(Hover And State = 0, 230, 200), 30, 30, 30))
+            Dim alpha As Integer
+            If Hover And State = 0 Then
+                alpha = 230
+            Else
+                alpha = 200
+            End If
+            Using br As New SolidBrush(Color.FromArgb(alpha, 30, 30, 30))
                 g.FillRectangle(br, Height, 0, Width - Height - 1, Height - 1)
             End Using
-            Using p As New Pen(If(Style = 2, Color.FromArgb(255, 170, 50, 40), Color.FromArgb(255, 110, 110, 100)))
+            Dim edge As Color
+            If Style = 2 Then
+                edge = Color.FromArgb(255, 170, 50, 40)
+            Else
+                edge = Color.FromArgb(255, 110, 110, 100)
+            End If
+            Using p As New Pen(edge)
                 g.DrawRectangle(p, 0, 0, Width - 1, Height - 1)
             End Using
-            Dim col As Color = If(State = 1, Color.DimGray, If(Hover, Color.White, Color.LightGray))
+            Dim col As Color
+            If State = 1 Then
+                col = Color.DimGray
+            ElseIf Hover Then
+                col = Color.White
+            Else
+                col = Color.LightGray
+            End If
             DrawCentred(g, Text, ButFont, col, New RectangleF(Height, 0, Width - Height, Height))
         End If
         BradatroButtonPartClass.DrawSpriteButton(g, SpriteId, New Rectangle(0, 0, Height, Height), State, Style, Hover)
     End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
-        Return If(State = 1, 0, 1)
+        If State = 1 Then
+            Return 0
+        Else
+            Return 1
+        End If
     End Function
 End Class

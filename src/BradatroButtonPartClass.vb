@@ -26,7 +26,11 @@ Public Class BradatroButtonPartClass
     End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
-        Return If(State = 1, 0, 1)
+        If State = 1 Then
+            Return 0
+        Else
+            Return 1
+        End If
     End Function
 
     ''' <summary>Draws a framed sprite button into r (shared with BradatroButtonFlexPartClass).</summary>

@@ -34,7 +34,13 @@ Public Class CircleButtonPartClass
         Using br As New SolidBrush(FillColor)
             g.FillEllipse(br, 1, 1, Width - 3, Height - 3)
         End Using
-        Using p As New Pen(If(Hover, ControlPaint.Light(RingColor, 0.8F), RingColor), 2)
+        Dim ring As Color
+        If Hover Then
+            ring = ControlPaint.Light(RingColor, 0.8F)
+        Else
+            ring = RingColor
+        End If
+        Using p As New Pen(ring, 2)
             g.DrawEllipse(p, 1, 1, Width - 3, Height - 3)
         End Using
         Dim sprite As Bitmap = BitmapStore.GetBitmap(SpriteId, 0)

@@ -221,7 +221,12 @@ Public Module DrawMod
     Public Function DrawBackTab(ByVal g As Graphics, ByVal w As Integer, ByVal h As Integer, ByVal title As String, ByVal nr As Integer) As Rectangle
         DrawBlockGradient2(g, 0, 0, w, h, Color.FromArgb(255, 40, 38, 34), Color.FromArgb(255, 16, 15, 13))
         DrawRectangle(g, 0, 0, w - 1, h - 1, 150, 140, 120, 255)
-        Dim f As Font = If(TGame IsNot Nothing AndAlso TGame.BradatroFont4 IsNot Nothing, TGame.BradatroFont4, SystemFonts.DefaultFont)
+        Dim f As Font
+        If TGame IsNot Nothing AndAlso TGame.BradatroFont4 IsNot Nothing Then
+            f = TGame.BradatroFont4
+        Else
+            f = SystemFonts.DefaultFont
+        End If
         DrawTextColouredBradatro(g, title, f, 12, 8, Color.White, True)
         Dim close As New Rectangle(w - 40, 4, 32, 26)
         DrawBlock(g, close.X, close.Y, close.Width, close.Height, 90, 30, 30, 255)

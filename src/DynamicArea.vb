@@ -35,7 +35,11 @@ Public Class DynamicArea
         game = tgame
         Width = twidth
         Height = theight
-        Markup = If(IsNothing(tmarkup), "", tmarkup)
+        If IsNothing(tmarkup) Then
+            Markup = ""
+        Else
+            Markup = tmarkup
+        End If
         Parse()
         TakeBackground(parentBitmap, x, y)
     End Sub
@@ -106,7 +110,11 @@ Public Class DynamicArea
         End If
         ElementText(i) = GetTag(s, "text")
         Dim ev As String = GetTag(s, "event")
-        ElementEvent(i) = If(ev.Trim() = "", -1, CInt(Val(ev)))
+        If ev.Trim() = "" Then
+            ElementEvent(i) = -1
+        Else
+            ElementEvent(i) = CInt(Val(ev))
+        End If
         ElementTopLine(i) = 0
     End Sub
 
@@ -122,7 +130,13 @@ Public Class DynamicArea
         ElseIf name.Contains("times") Or (name.Contains("serif") And Not name.Contains("sans")) Then
             family = FontFamily.GenericSerif
         End If
-        Return New Font(family, ElementFontSize(i), If(ElementType(i) = "button", FontStyle.Bold, FontStyle.Regular), GraphicsUnit.Pixel)
+        Dim style As FontStyle
+        If ElementType(i) = "button" Then
+            style = FontStyle.Bold
+        Else
+            style = FontStyle.Regular
+        End If
+        Return New Font(family, ElementFontSize(i), style, GraphicsUnit.Pixel)
     End Function
 
     Private Function ElementLines(ByVal g As Graphics, ByVal i As Integer, ByVal f As Font) As String()
@@ -172,22 +186,23 @@ Public Class DynamicArea
         ' The last element drawn is the top one, so it is asked first.
         For i As Integer = ElementCounter To 0 Step -1
             Dim r As Rectangle = ElementRect(i)
-            If Not r.Contains(x, y) Then Continue For
-            If ElementEvent(i) > -1 Then Return ElementEvent(i)
-            If ElementScroll(i) And ElementType(i) = "text" Then
-                Using tmp As New Bitmap(1, 1), g As Graphics = Graphics.FromImage(tmp), f As Font = MakeFont(i)
-                    Dim count As Integer = ElementLines(g, i, f).Length
-                    Dim shown As Integer = Math.Max(1, r.Height \ ElementLineHeight(i))
-                    If count > shown Then
-                        If y < r.Y + r.Height \ 2 Then
-                            ElementTopLine(i) = Math.Max(0, ElementTopLine(i) - (shown - 1))
-                        Else
-                            ElementTopLine(i) = Math.Min(count - shown, ElementTopLine(i) + Math.Max(1, shown - 1))
+            If r.Contains(x, y) Then
+                If ElementEvent(i) > -1 Then Return ElementEvent(i)
+                If ElementScroll(i) And ElementType(i) = "text" Then
+                    Using tmp As New Bitmap(1, 1), g As Graphics = Graphics.FromImage(tmp), f As Font = MakeFont(i)
+                        Dim count As Integer = ElementLines(g, i, f).Length
+                        Dim shown As Integer = Math.Max(1, r.Height \ ElementLineHeight(i))
+                        If count > shown Then
+                            If y < r.Y + r.Height \ 2 Then
+                                ElementTopLine(i) = Math.Max(0, ElementTopLine(i) - (shown - 1))
+                            Else
+                                ElementTopLine(i) = Math.Min(count - shown, ElementTopLine(i) + Math.Max(1, shown - 1))
+                            End If
                         End If
-                    End If
-                End Using
+                    End Using
+                End If
+                Return -1
             End If
-            Return -1
         Next
         Return -1
     End Function

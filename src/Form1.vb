@@ -49,7 +49,11 @@ Public Class Form1
         Location = New Point(0, 0)
         ClientSize = New Size(Math.Max(1280, Screen.PrimaryScreen.WorkingArea.Width), Math.Max(768, Screen.PrimaryScreen.WorkingArea.Height))
         Dim args() As String = Environment.GetCommandLineArgs()
-        StartGame(If(args.Length > 1, args(1), ""))
+        If args.Length > 1 Then
+            StartGame(args(1))
+        Else
+            StartGame("")
+        End If
         Invalidate()
     End Sub
 

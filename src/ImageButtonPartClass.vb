@@ -38,6 +38,10 @@ Public Class ImageButtonPartClass
     End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
-        Return If(Disabled, 0, 1)
+        If Disabled Then
+            Return 0
+        Else
+            Return 1
+        End If
     End Function
 End Class

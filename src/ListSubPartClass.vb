@@ -29,7 +29,11 @@ Public Class ListSubPartClass
                    Optional ByVal tcolWidth As Integer = 0, Optional ByVal unused4 As Boolean = False,
                    Optional ByVal parentBitmap As Bitmap = Nothing, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0,
                    Optional ByVal unused5 As Boolean = True, Optional ByVal tfont As Font = Nothing, Optional ByVal trowHeight As Integer = 16)
-        ListObj = If(IsNothing(tlist), New ListClass, tlist)
+        If IsNothing(tlist) Then
+            ListObj = New ListClass
+        Else
+            ListObj = tlist
+        End If
         Rows = Math.Max(1, trows)
         Width = twidth
         RowHeight = Math.Max(8, trowHeight)
@@ -73,7 +77,12 @@ Public Class ListSubPartClass
             If ListObj.ListData3(i) & "" <> "" Then cols = Math.Max(cols, 3)
             If ListObj.ListData4(i) & "" <> "" Then cols = Math.Max(cols, 4)
         Next
-        Dim colArea As Integer = If(ShowColumns And cols > 0, Math.Min(ColWidth, listW - 20), 0)
+        Dim colArea As Integer
+        If ShowColumns And cols > 0 Then
+            colArea = Math.Min(ColWidth, listW - 20)
+        Else
+            colArea = 0
+        End If
         Dim nameW As Integer = listW - colArea
         Using g As Graphics = Graphics.FromImage(bmp)
             g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
@@ -84,7 +93,12 @@ Public Class ListSubPartClass
                 For r As Integer = 0 To Rows - 1
                     Dim i As Integer = TopItem + r
                     Dim ry As Integer = r * RowHeight
-                    Dim shade As Color = If(r Mod 2 = 0, Color.FromArgb(90, 0, 0, 0), Color.FromArgb(50, 0, 0, 0))
+                    Dim shade As Color
+                    If r Mod 2 = 0 Then
+                        shade = Color.FromArgb(90, 0, 0, 0)
+                    Else
+                        shade = Color.FromArgb(50, 0, 0, 0)
+                    End If
                     If i <= ListObj.ListCounter Then
                         If i = SelectedItem And HighLight Then
                             shade = Color.FromArgb(170, 120, 100, 50)
@@ -95,22 +109,23 @@ Public Class ListSubPartClass
                     Using br As New SolidBrush(shade)
                         g.FillRectangle(br, 0, ry, listW, RowHeight)
                     End Using
-                    If i > ListObj.ListCounter Then Continue For
-                    Dim tx As Integer = 3
-                    Dim icon As Bitmap = ListObj.ListBitmap(i)
-                    If Not IsNothing(icon) Then
-                        Dim ih As Integer = RowHeight - 2
-                        Dim iw As Integer = CInt(icon.Width * ih / Math.Max(1, icon.Height))
-                        g.DrawImage(icon, New Rectangle(tx, ry + 1, iw, ih))
-                        tx += iw + 3
-                    End If
-                    g.DrawString(ListObj.ListName(i) & "", ListFont, textBr, New RectangleF(tx, ry, nameW - tx, RowHeight), sf)
-                    If colArea > 0 Then
-                        Dim cw As Integer = colArea \ cols
-                        Dim values() As String = {ListObj.ListData(i), ListObj.ListData2(i), ListObj.ListData3(i), ListObj.ListData4(i)}
-                        For c As Integer = 0 To cols - 1
-                            g.DrawString(values(c) & "", ListFont, dimBr, New RectangleF(nameW + c * cw + 2, ry, cw - 2, RowHeight), sf)
-                        Next
+                    If i <= ListObj.ListCounter Then
+                        Dim tx As Integer = 3
+                        Dim icon As Bitmap = ListObj.ListBitmap(i)
+                        If Not IsNothing(icon) Then
+                            Dim ih As Integer = RowHeight - 2
+                            Dim iw As Integer = CInt(icon.Width * ih / Math.Max(1, icon.Height))
+                            g.DrawImage(icon, New Rectangle(tx, ry + 1, iw, ih))
+                            tx += iw + 3
+                        End If
+                        g.DrawString(ListObj.ListName(i) & "", ListFont, textBr, New RectangleF(tx, ry, nameW - tx, RowHeight), sf)
+                        If colArea > 0 Then
+                            Dim cw As Integer = colArea \ cols
+                            Dim values() As String = {ListObj.ListData(i), ListObj.ListData2(i), ListObj.ListData3(i), ListObj.ListData4(i)}
+                            For c As Integer = 0 To cols - 1
+                                g.DrawString(values(c) & "", ListFont, dimBr, New RectangleF(nameW + c * cw + 2, ry, cw - 2, RowHeight), sf)
+                            Next
+                        End If
                     End If
                 Next
             End Using
@@ -149,7 +164,13 @@ Public Class ListSubPartClass
 
     Public Overrides Function MouseMove(ByVal x As Integer, ByVal y As Integer) As Boolean
         Dim row As Integer = -1
-        If x >= 0 And y >= 0 And y < Height And x < Width - If(NeedsScroll(), ScrollWidth, 0) Then
+        Dim scrollW As Integer
+        If NeedsScroll() Then
+            scrollW = ScrollWidth
+        Else
+            scrollW = 0
+        End If
+        If x >= 0 And y >= 0 And y < Height And x < Width - scrollW Then
             row = TopItem + y \ RowHeight
             If row > ListObj.ListCounter Then row = -1
         End If

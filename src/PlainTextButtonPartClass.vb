@@ -20,7 +20,13 @@ Public Class PlainTextButtonPartClass
 
     Protected Overrides Sub PaintOn(ByVal g As Graphics)
         g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
-        DrawCentred(g, Text, ButFont, If(Hover, HoverColor, TextColor), New RectangleF(0, 0, Width, Height))
+        Dim col As Color
+        If Hover Then
+            col = HoverColor
+        Else
+            col = TextColor
+        End If
+        DrawCentred(g, Text, ButFont, col, New RectangleF(0, 0, Width, Height))
     End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer

@@ -159,10 +159,10 @@ Public Class ScreenClass
         Next
     End Sub
 
-    Private Function Snapshot() As List(Of WindowClass)
-        Dim l As New List(Of WindowClass)
+    Private Function Snapshot() As WindowClass()
+        Dim l(WindowCounter) As WindowClass
         For i As Integer = 0 To WindowCounter
-            l.Add(WindowList(i))
+            l(i) = WindowList(i)
         Next
         Return l
     End Function
@@ -188,13 +188,27 @@ Public Class ScreenClass
 
     Private Sub PaintToolTip(ByVal g As Graphics)
         If game.EditObj Is Nothing Or MouseX < 0 Then Exit Sub
-        Dim title As String = If(game.EditObj.TipTitle, "")
-        Dim text As String = If(game.EditObj.TipText, "")
+        Dim title As String = game.EditObj.TipTitle
+        If IsNothing(title) Then title = ""
+        Dim text As String = game.EditObj.TipText
+        If IsNothing(text) Then text = ""
         If title = "" And text = "" Then Exit Sub
-        Dim fTitle As Font = If(game.BradatroFont4, SystemFonts.DefaultFont)
-        Dim fText As Font = If(game.BradatroFont5, SystemFonts.DefaultFont)
-        Dim sTitle As SizeF = If(title = "", New SizeF(0, 0), g.MeasureString(title, fTitle))
-        Dim sText As SizeF = If(text = "", New SizeF(0, 0), g.MeasureString(text, fText, 360))
+        Dim fTitle As Font = game.BradatroFont4
+        If IsNothing(fTitle) Then fTitle = SystemFonts.DefaultFont
+        Dim fText As Font = game.BradatroFont5
+        If IsNothing(fText) Then fText = SystemFonts.DefaultFont
+        Dim sTitle As SizeF
+        If title = "" Then
+            sTitle = New SizeF(0, 0)
+        Else
+            sTitle = g.MeasureString(title, fTitle)
+        End If
+        Dim sText As SizeF
+        If text = "" Then
+            sText = New SizeF(0, 0)
+        Else
+            sText = g.MeasureString(text, fText, 360)
+        End If
         Dim w As Integer = CInt(Math.Max(sTitle.Width, sText.Width)) + 12
         Dim h As Integer = CInt(sTitle.Height + sText.Height) + 10
         Dim x As Integer = Math.Max(0, Math.Min(MouseX + 16, game.ScreenWidth - w - 1))
@@ -226,7 +240,9 @@ Public Class ScreenClass
             End If
             Exit Sub
         End If
-        For Each w As WindowClass In Enumerable.Reverse(Snapshot())
+        Dim snap() As WindowClass = Snapshot()
+        For k As Integer = UBound(snap) To 0 Step -1
+            Dim w As WindowClass = snap(k)
             Dim nr As Integer = WindowNr(w)
             If nr > -1 AndAlso WindowRect(nr).Contains(x, y) Then
                 Dim ret As WindowReturnClass = w.HandleMouseClick(x - WindowRect(nr).X, y - WindowRect(nr).Y, b)
@@ -247,18 +263,21 @@ Public Class ScreenClass
         Dim popupNr As Integer = TopPopupNr()
         Dim routing As Boolean = True
         Dim tipWindow As Integer = -1
-        For Each w As WindowClass In Enumerable.Reverse(Snapshot())
+        Dim snap() As WindowClass = Snapshot()
+        For k As Integer = UBound(snap) To 0 Step -1
+            Dim w As WindowClass = snap(k)
             Dim nr As Integer = WindowNr(w)
-            If nr = -1 Then Continue For
-            Dim inside As Boolean = WindowRect(nr).Contains(x, y) And (popupNr = -1 Or nr = popupNr)
-            Dim wasInside As Boolean = w.MouseInThisWindow
-            w.MouseInThisWindow = inside And routing
-            If (inside And routing) Or wasInside Then
-                Dim ret As WindowReturnClass = w.HandleMouseMove(x - WindowRect(nr).X, y - WindowRect(nr).Y)
-                DoCommands(w, ret)
-                If inside And routing Then
-                    If tipWindow = -1 Then tipWindow = WindowNr(w)
-                    If Not ret.allowOtherMouseOverWindow Then routing = False
+            If nr > -1 Then
+                Dim inside As Boolean = WindowRect(nr).Contains(x, y) And (popupNr = -1 Or nr = popupNr)
+                Dim wasInside As Boolean = w.MouseInThisWindow
+                w.MouseInThisWindow = inside And routing
+                If (inside And routing) Or wasInside Then
+                    Dim ret As WindowReturnClass = w.HandleMouseMove(x - WindowRect(nr).X, y - WindowRect(nr).Y)
+                    DoCommands(w, ret)
+                    If inside And routing Then
+                        If tipWindow = -1 Then tipWindow = WindowNr(w)
+                        If Not ret.allowOtherMouseOverWindow Then routing = False
+                    End If
                 End If
             End If
         Next
@@ -274,24 +293,36 @@ Public Class ScreenClass
 
     ''' <summary>A key goes to the top popup, else to the windows from the top down until one acts on it.</summary>
     Public Sub HandleKeyPress(ByVal nr As Integer)
-        RouteKey(Function(w) w.HandleKeyPress(nr))
+        RouteKey(nr, False)
     End Sub
 
     Public Sub HandleKeyUp(ByVal nr As Integer)
-        RouteKey(Function(w) w.HandleKeyup(nr))
+        RouteKey(nr, True)
     End Sub
 
-    Private Sub RouteKey(ByVal handler As Func(Of WindowClass, WindowReturnClass))
+    ''' <summary>The key to one window: its HandleKeyup when keyUp, else its HandleKeyPress.</summary>
+    Private Function SendKey(ByVal w As WindowClass, ByVal nr As Integer, ByVal keyUp As Boolean) As WindowReturnClass
+        If keyUp Then
+            Return w.HandleKeyup(nr)
+        Else
+            Return w.HandleKeyPress(nr)
+        End If
+    End Function
+
+    Private Sub RouteKey(ByVal nr As Integer, ByVal keyUp As Boolean)
         Dim popupNr As Integer = TopPopupNr()
         If popupNr > -1 Then
-            DoCommands(WindowList(popupNr), handler(WindowList(popupNr)))
+            DoCommands(WindowList(popupNr), SendKey(WindowList(popupNr), nr, keyUp))
             Exit Sub
         End If
-        For Each w As WindowClass In Enumerable.Reverse(Snapshot())
-            If WindowNr(w) = -1 Then Continue For
-            Dim ret As WindowReturnClass = handler(w)
-            DoCommands(w, ret)
-            If ret.Flag Or ret.CommandCounter > -1 Then Exit For
+        Dim snap() As WindowClass = Snapshot()
+        For k As Integer = UBound(snap) To 0 Step -1
+            Dim w As WindowClass = snap(k)
+            If WindowNr(w) > -1 Then
+                Dim ret As WindowReturnClass = SendKey(w, nr, keyUp)
+                DoCommands(w, ret)
+                If ret.Flag Or ret.CommandCounter > -1 Then Exit For
+            End If
         Next
     End Sub
 
@@ -299,8 +330,9 @@ Public Class ScreenClass
     Public Sub HandleTimer()
         If game.EditObj.BattleTimerActive AndAlso Now >= game.EditObj.BattleTimer Then StartBattle()
         For Each w As WindowClass In Snapshot()
-            If WindowNr(w) = -1 Then Continue For
-            DoCommands(w, w.handleTimer())
+            If WindowNr(w) > -1 Then
+                DoCommands(w, w.handleTimer())
+            End If
         Next
     End Sub
 
@@ -352,7 +384,11 @@ Public Class ScreenClass
     Private Sub DoUDSCommand(ByVal sender As WindowClass, ByVal code As Integer, ByVal refreshSender As Boolean)
         Select Case code
             Case Enums.UDScode.UDS_popup, Enums.UDScode.UDS_popupShowWithClickHere
-                OpenPopup(If(refreshSender, sender, Nothing), sender)
+                If refreshSender Then
+                    OpenPopup(sender, sender)
+                Else
+                    OpenPopup(Nothing, sender)
+                End If
             Case Enums.UDScode.messageDOALLCONTENTS, Enums.UDScode.messageUNITACTIONOK
                 RefreshAll(sender)
             Case Enums.UDScode.messageSETVIEWEXTRAMODE

@@ -8,7 +8,19 @@ Public Class SimpleList
     ''' <summary>As Add; matchData2 also requires the same Data2 for a merge.</summary>
     Public Sub AddWeight(ByVal tid As Integer, ByVal tweight As Integer, ByVal d1 As Integer, ByVal d2 As Integer, ByVal d3 As Integer, ByVal d4 As Integer, ByVal d5 As Integer, Optional ByVal checkExisting As Boolean = True, Optional ByVal matchData1 As Boolean = False, Optional ByVal matchData2 As Boolean = False)
         If checkExisting Then
-            Dim i As Integer = FindNr(tid, If(matchData1, d1, -1), If(matchData2, d2, -1), -1, -1, -1)
+            Dim m1 As Integer
+            If matchData1 Then
+                m1 = d1
+            Else
+                m1 = -1
+            End If
+            Dim m2 As Integer
+            If matchData2 Then
+                m2 = d2
+            Else
+                m2 = -1
+            End If
+            Dim i As Integer = FindNr(tid, m1, m2, -1, -1, -1)
             If i > -1 Then
                 Weight(i) += tweight
                 Exit Sub

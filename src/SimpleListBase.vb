@@ -29,7 +29,13 @@ Public Class SimpleListBase(Of T)
     ''' </summary>
     Public Sub Add(ByVal tid As T, ByVal tweight As Integer, Optional ByVal d1 As Integer = 0, Optional ByVal d2 As Integer = 0, Optional ByVal d3 As Integer = 0, Optional ByVal d4 As Integer = 0, Optional ByVal d5 As Integer = 0, Optional ByVal checkExisting As Boolean = True, Optional ByVal matchData1 As Boolean = False)
         If checkExisting Then
-            Dim i As Integer = FindNr(tid, If(matchData1, d1, -1), -1, -1, -1, -1)
+            Dim m1 As Integer
+            If matchData1 Then
+                m1 = d1
+            Else
+                m1 = -1
+            End If
+            Dim i As Integer = FindNr(tid, m1, -1, -1, -1, -1)
             If i > -1 Then
                 Weight(i) += tweight
                 Exit Sub
@@ -69,19 +75,45 @@ Public Class SimpleListBase(Of T)
 
     Protected Sub SortByWeight(ByVal descending As Boolean)
         If Counter < 1 Then Exit Sub
-        Dim order As Integer() = Enumerable.Range(0, Counter + 1).ToArray()
+        Dim order(Counter) As Integer
+        For i As Integer = 0 To Counter
+            order(i) = i
+        Next
         Dim w As Integer() = CType(Weight.Clone(), Integer())
-        If descending Then
-            order = order.OrderByDescending(Function(k) w(k)).ToArray()
-        Else
-            order = order.OrderBy(Function(k) w(k)).ToArray()
-        End If
-        Id = order.Select(Function(k) Id(k)).ToArray()
-        Weight = order.Select(Function(k) w(k)).ToArray()
-        Data1 = order.Select(Function(k) Data1(k)).ToArray()
-        Data2 = order.Select(Function(k) Data2(k)).ToArray()
-        Data3 = order.Select(Function(k) Data3(k)).ToArray()
-        Data4 = order.Select(Function(k) Data4(k)).ToArray()
-        Data5 = order.Select(Function(k) Data5(k)).ToArray()
+        ' Insertion sort: an entry only moves past entries it must go before, so equal weights keep their order.
+        For i As Integer = 1 To Counter
+            Dim k As Integer = order(i)
+            Dim j As Integer = i - 1
+            If descending Then
+                Do While j >= 0 AndAlso w(order(j)) < w(k)
+                    order(j + 1) = order(j)
+                    j -= 1
+                Loop
+            Else
+                Do While j >= 0 AndAlso w(order(j)) > w(k)
+                    order(j + 1) = order(j)
+                    j -= 1
+                Loop
+            End If
+            order(j + 1) = k
+        Next
+        Dim newId(Counter) As T
+        Dim newWeight(Counter), newData1(Counter), newData2(Counter), newData3(Counter), newData4(Counter), newData5(Counter) As Integer
+        For i As Integer = 0 To Counter
+            newId(i) = Id(order(i))
+            newWeight(i) = w(order(i))
+            newData1(i) = Data1(order(i))
+            newData2(i) = Data2(order(i))
+            newData3(i) = Data3(order(i))
+            newData4(i) = Data4(order(i))
+            newData5(i) = Data5(order(i))
+        Next
+        Id = newId
+        Weight = newWeight
+        Data1 = newData1
+        Data2 = newData2
+        Data3 = newData3
+        Data4 = newData4
+        Data5 = newData5
     End Sub
 End Class

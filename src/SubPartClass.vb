@@ -79,7 +79,11 @@ Public Class SubPartClass
     ''' <summary>ButFont = tfont, or when that is Nothing a DefaultFont(size, bold) that Dispose disposes.</summary>
     Protected Sub SetFont(ByVal tfont As Font, ByVal size As Integer, Optional ByVal bold As Boolean = True)
         OwnButFont = IsNothing(tfont)
-        ButFont = If(OwnButFont, DefaultFont(size, bold), tfont)
+        If OwnButFont Then
+            ButFont = DefaultFont(size, bold)
+        Else
+            ButFont = tfont
+        End If
     End Sub
 
     ''' <summary>Copies the w x h area at (x, y) of the parent's bitmap as this part's background.</summary>
@@ -110,12 +114,19 @@ Public Class SubPartClass
     ''' <summary>A pixel-sized sans serif font, for parts that get no font from their caller.</summary>
     Public Shared Function DefaultFont(ByVal size As Integer, Optional ByVal bold As Boolean = False) As Font
         If size < 6 Then size = 11
-        Return New Font(FontFamily.GenericSansSerif, size, If(bold, FontStyle.Bold, FontStyle.Regular), GraphicsUnit.Pixel)
+        Dim style As FontStyle
+        If bold Then
+            style = FontStyle.Bold
+        Else
+            style = FontStyle.Regular
+        End If
+        Return New Font(FontFamily.GenericSansSerif, size, style, GraphicsUnit.Pixel)
     End Function
 
     ''' <summary>Breaks text into lines no wider than maxWidth (line breaks in the text are kept).</summary>
     Public Shared Function WrapText(ByVal g As Graphics, ByVal text As String, ByVal font As Font, ByVal maxWidth As Integer) As String()
-        Dim result As New List(Of String)
+        Dim resultCounter As Integer = -1
+        Dim result() As String
         If IsNothing(text) Then text = ""
         Dim paragraphs() As String = text.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(vbLf(0))
         For Each para As String In paragraphs
@@ -124,18 +135,27 @@ Public Class SubPartClass
             Dim first As Boolean = True
             For Each word As String In words
                 ' Runs of spaces (table columns) are kept: empty words still add their space.
-                Dim tryLine As String = If(first, word, line & " " & word)
+                Dim tryLine As String
+                If first Then
+                    tryLine = word
+                Else
+                    tryLine = line & " " & word
+                End If
                 If Not first And line.Trim() <> "" And g.MeasureString(tryLine, font).Width > maxWidth Then
-                    result.Add(line)
+                    resultCounter += 1
+                    ReDim Preserve result(resultCounter)
+                    result(resultCounter) = line
                     line = word
                 Else
                     line = tryLine
                 End If
                 first = False
             Next
-            result.Add(line)
+            resultCounter += 1
+            ReDim Preserve result(resultCounter)
+            result(resultCounter) = line
         Next
-        Return result.ToArray()
+        Return result
     End Function
 
     ''' <summary>Text drawn centred in a rectangle.</summary>

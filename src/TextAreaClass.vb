@@ -43,7 +43,11 @@ Public Class TextAreaClass
             TextFont = DefaultFont(Math.Max(8, trowHeight - 2))
             OwnFont = True
         End If
-        Text = If(IsNothing(ttext), "", ttext)
+        If IsNothing(ttext) Then
+            Text = ""
+        Else
+            Text = ttext
+        End If
         TextColor = tcolor
         TopLine = Math.Max(0, ttopLine)
         RowHeight = Math.Max(1, trowHeight)

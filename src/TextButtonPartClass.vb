@@ -27,13 +27,21 @@ Public Class TextButtonPartClass
                    Optional ByVal unused1 As Boolean = False, Optional ByVal unused2 As Integer = 0,
                    Optional ByVal unused3 As Integer = 0, Optional ByVal unused4 As Integer = 0, Optional ByVal unused5 As Integer = 0)
         Text = ttext
-        Text2 = If(IsNothing(ttext2), "", ttext2)
+        If IsNothing(ttext2) Then
+            Text2 = ""
+        Else
+            Text2 = ttext2
+        End If
         Inactive = tinactive
         Marked = tmarked
         Framed = frame
         Shaded = shade
         SetFont(tfont, fontSize)
-        ButFont2 = If(IsNothing(tfont2), ButFont, tfont2)
+        If IsNothing(tfont2) Then
+            ButFont2 = ButFont
+        Else
+            ButFont2 = tfont2
+        End If
         Place(tdescript, twidth, theight, parentBitmap, x, y)
     End Sub
 
@@ -60,11 +68,22 @@ Public Class TextButtonPartClass
             g.FillRectangle(br, r)
         End Using
         If Framed Then
-            Using p As New Pen(If(Inactive, Color.DimGray, Color.FromArgb(255, 170, 160, 130)))
+            Dim edge As Color
+            If Inactive Then
+                edge = Color.DimGray
+            Else
+                edge = Color.FromArgb(255, 170, 160, 130)
+            End If
+            Using p As New Pen(edge)
                 g.DrawRectangle(p, r)
             End Using
         End If
-        Dim col As Color = If(Inactive, Color.Gray, Color.White)
+        Dim col As Color
+        If Inactive Then
+            col = Color.Gray
+        Else
+            col = Color.White
+        End If
         If Text2 = "" Then
             DrawCentred(g, Text, ButFont, col, New RectangleF(0, 0, Width, Height))
         Else
@@ -74,6 +93,10 @@ Public Class TextButtonPartClass
     End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
-        Return If(Inactive, 0, 1)
+        If Inactive Then
+            Return 0
+        Else
+            Return 1
+        End If
     End Function
 End Class

@@ -34,7 +34,13 @@ Public Class TextButtonPartClass2
         Using br As New SolidBrush(fill)
             g.FillRectangle(br, r)
         End Using
-        Using p As New Pen(If(Selected, Color.FromArgb(255, 220, 200, 140), Color.FromArgb(255, 90, 90, 90)))
+        Dim edge As Color
+        If Selected Then
+            edge = Color.FromArgb(255, 220, 200, 140)
+        Else
+            edge = Color.FromArgb(255, 90, 90, 90)
+        End If
+        Using p As New Pen(edge)
             g.DrawRectangle(p, r)
         End Using
         Dim col As Color = Color.LightGray
@@ -44,6 +50,10 @@ Public Class TextButtonPartClass2
     End Sub
 
     Public Overrides Function Click(ByVal x As Integer, ByVal y As Integer, Optional ByVal b As Integer = 1) As Integer
-        Return If(Inactive, 0, 1)
+        If Inactive Then
+            Return 0
+        Else
+            Return 1
+        End If
     End Function
 End Class
