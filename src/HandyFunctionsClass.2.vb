@@ -23,12 +23,15 @@ Partial Public Class HandyFunctionsClass
         cc.CombatRound = 1
 
         ' One representative individual per subformation (all of an SF start alike), with its count.
-        Dim rep(1) As List(Of Integer)
-        Dim cnt(1) As List(Of Integer)
-        rep(0) = New List(Of Integer)
-        rep(1) = New List(Of Integer)
-        cnt(0) = New List(Of Integer)
-        cnt(1) = New List(Of Integer)
+        Dim rep(1)() As Integer
+        Dim cnt(1)() As Integer
+        Dim repCounter(1) As Integer
+        rep(0) = New Integer() {}
+        rep(1) = New Integer() {}
+        cnt(0) = New Integer() {}
+        cnt(1) = New Integer() {}
+        repCounter(0) = -1
+        repCounter(1) = -1
         Dim hidden As Boolean = False
         Dim fow As Boolean = game.Data.FOWOn And game.Data.Round > 0
         Dim lastSf As Integer = -1
@@ -36,17 +39,26 @@ Partial Public Class HandyFunctionsClass
             Dim ind As CombatClass.IndividualClass = cc.IList(i)
             If ind.IAttacker = 0 And fow AndAlso CanWeSeeUnit(ind.IUnr, game.Data.Turn) <= 0 Then
                 hidden = True
-                Continue For
+            Else
+                If ind.ISFNr <> lastSf Then
+                    repCounter(ind.IAttacker) += 1
+                    ReDim Preserve rep(ind.IAttacker)(repCounter(ind.IAttacker))
+                    ReDim Preserve cnt(ind.IAttacker)(repCounter(ind.IAttacker))
+                    rep(ind.IAttacker)(repCounter(ind.IAttacker)) = i
+                    cnt(ind.IAttacker)(repCounter(ind.IAttacker)) = 0
+                    lastSf = ind.ISFNr
+                End If
+                cnt(ind.IAttacker)(repCounter(ind.IAttacker)) += 1
             End If
-            If ind.ISFNr <> lastSf Then
-                rep(ind.IAttacker).Add(i)
-                cnt(ind.IAttacker).Add(0)
-                lastSf = ind.ISFNr
-            End If
-            cnt(ind.IAttacker)(cnt(ind.IAttacker).Count - 1) += 1
         Next
-        Dim nAtt As Integer = cnt(1).Sum()
-        Dim nDef As Integer = cnt(0).Sum()
+        Dim nAtt As Integer = 0
+        For j As Integer = 0 To repCounter(1)
+            nAtt += cnt(1)(j)
+        Next
+        Dim nDef As Integer = 0
+        For j As Integer = 0 To repCounter(0)
+            nDef += cnt(0)(j)
+        Next
         If nAtt = 0 Then Return res
         AddPreview(res, "Attacking troops#Men, guns and vehicles that join the attack.", 25, nAtt, 1)
         If nDef > 0 Then AddPreview(res, "Defending troops#Men, guns and vehicles seen on the hex.", 27, nDef, 0)
@@ -60,8 +72,8 @@ Partial Public Class HandyFunctionsClass
         Dim cusM(nMods * 2) As Double
         Dim s9 As String = ""
         Dim av, dv As Single
-        For a As Integer = 0 To rep(1).Count - 1
-            For t As Integer = 0 To rep(0).Count - 1
+        For a As Integer = 0 To repCounter(1)
+            For t As Integer = 0 To repCounter(0)
                 w = CDbl(cnt(1)(a)) * cnt(0)(t)
                 cc.ShotValues(rep(1)(a), rep(0)(t), False, False, av, dv, s9)
                 attTot += w * av / nDef

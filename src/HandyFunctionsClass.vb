@@ -43,31 +43,137 @@ Partial Public Class HandyFunctionsClass
         Return OnMap(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, UnitMap(unr))
     End Function
 
-    ''' <summary>Sum over the unit's subformations of Qty times the value the selector gives for the SF type.</summary>
-    Private Function SumSF(ByVal unr As Integer, ByVal sel As Func(Of Integer, Single), Optional ByVal theater As Integer = -1, Optional ByVal notTheater As Integer = -1) As Single
+    ''' <summary>Sum over the unit's subformations of Qty times the SF type's value number what (see TypeValue).</summary>
+    Private Function SumSF(ByVal unr As Integer, ByVal what As Integer, Optional ByVal theater As Integer = -1, Optional ByVal notTheater As Integer = -1) As Single
         Dim total As Single = 0
         If Not ValidUnit(unr) Then Return 0
         For i As Integer = 0 To game.Data.UnitObj(unr).SFCount
             Dim sf As Integer = game.Data.UnitObj(unr).SFList(i)
             Dim t As Integer = game.Data.SFObj(sf).Type
-            If theater > -1 AndAlso game.Data.SFTypeObj(t).Theater <> theater Then Continue For
-            If notTheater > -1 AndAlso game.Data.SFTypeObj(t).Theater = notTheater Then Continue For
-            total += game.Data.SFObj(sf).Qty * sel(t)
+            If theater <= -1 OrElse game.Data.SFTypeObj(t).Theater = theater Then
+                If notTheater <= -1 OrElse game.Data.SFTypeObj(t).Theater <> notTheater Then
+                    total += game.Data.SFObj(sf).Qty * TypeValue(t, what)
+                End If
+            End If
         Next
         Return total
     End Function
 
-    ''' <summary>Quantity-weighted average of a subformation value; 0 for a unit without troops.</summary>
-    Private Function AverageSF(ByVal unr As Integer, ByVal sel As Func(Of Integer, Single)) As Integer
+    ''' <summary>
+    ''' Value number what of SF type t (for SumSF): 1 PowerPts, 2 Ratio (1 when not above 0), 3 PowerPts of
+    ''' artillery, 4 ReconPts, 5 ZOCPts, 6 StackPts, 7 Weight, 8 CarryCap, 9 FuelForMove, 10 SupplyUse,
+    ''' 11 SupplyCarry, 12 FuelCarry, 13 all fuel use, 14 SupplyForAttack of artillery, 15 SupplyCarry of
+    ''' artillery, 16 SupplyForAttack, 17 FuelForAttack, 18 SupplyForAttackDef, 19 FuelForAttackDef,
+    ''' 20 StaffPts, 21 PowerPts of non-staff, 22 PowerPts (at least 1) of engineers. Artillery: ArtRange &gt; 0.
+    ''' </summary>
+    Private Function TypeValue(ByVal t As Integer, ByVal what As Integer) As Single
+        Select Case what
+            Case 1
+                Return game.Data.SFTypeObj(t).PowerPts
+            Case 2
+                If game.Data.SFTypeObj(t).Ratio > 0 Then
+                    Return game.Data.SFTypeObj(t).Ratio
+                Else
+                    Return 1
+                End If
+            Case 3
+                If game.Data.SFTypeObj(t).ArtRange > 0 Then
+                    Return game.Data.SFTypeObj(t).PowerPts
+                Else
+                    Return 0
+                End If
+            Case 4
+                Return game.Data.SFTypeObj(t).ReconPts
+            Case 5
+                Return game.Data.SFTypeObj(t).ZOCPts
+            Case 6
+                Return game.Data.SFTypeObj(t).StackPts
+            Case 7
+                Return game.Data.SFTypeObj(t).Weight
+            Case 8
+                Return game.Data.SFTypeObj(t).CarryCap
+            Case 9
+                Return game.Data.SFTypeObj(t).FuelForMove
+            Case 10
+                Return game.Data.SFTypeObj(t).SupplyUse
+            Case 11
+                Return game.Data.SFTypeObj(t).SupplyCarry
+            Case 12
+                Return game.Data.SFTypeObj(t).FuelCarry
+            Case 13
+                Return game.Data.SFTypeObj(t).FuelForMove + game.Data.SFTypeObj(t).FuelForAttack + game.Data.SFTypeObj(t).FuelForAttackDef
+            Case 14
+                If game.Data.SFTypeObj(t).ArtRange > 0 Then
+                    Return game.Data.SFTypeObj(t).SupplyForAttack
+                Else
+                    Return 0
+                End If
+            Case 15
+                If game.Data.SFTypeObj(t).ArtRange > 0 Then
+                    Return game.Data.SFTypeObj(t).SupplyCarry
+                Else
+                    Return 0
+                End If
+            Case 16
+                Return game.Data.SFTypeObj(t).SupplyForAttack
+            Case 17
+                Return game.Data.SFTypeObj(t).FuelForAttack
+            Case 18
+                Return game.Data.SFTypeObj(t).SupplyForAttackDef
+            Case 19
+                Return game.Data.SFTypeObj(t).FuelForAttackDef
+            Case 20
+                Return game.Data.SFTypeObj(t).StaffPts
+            Case 21
+                If game.Data.SFTypeObj(t).StaffPts > 0 Then
+                    Return 0
+                Else
+                    Return game.Data.SFTypeObj(t).PowerPts
+                End If
+            Case 22
+                If game.Data.SFTypeObj(t).EP > 0 Then
+                    Return Math.Max(1, game.Data.SFTypeObj(t).PowerPts)
+                Else
+                    Return 0
+                End If
+        End Select
+        Return 0
+    End Function
+
+    ''' <summary>Quantity-weighted average of subformation value number what (see SFValue); 0 for a unit without troops.</summary>
+    Private Function AverageSF(ByVal unr As Integer, ByVal what As Integer) As Integer
         Dim total, qty As Single
         If Not ValidUnit(unr) Then Return 0
         For i As Integer = 0 To game.Data.UnitObj(unr).SFCount
             Dim sf As Integer = game.Data.UnitObj(unr).SFList(i)
-            total += game.Data.SFObj(sf).Qty * sel(sf)
+            total += game.Data.SFObj(sf).Qty * SFValue(sf, what)
             qty += game.Data.SFObj(sf).Qty
         Next
         If qty <= 0 Then Return 0
         Return CInt(total / qty)
+    End Function
+
+    ''' <summary>Value number what of subformation sf (for AverageSF): 1 Rdn, 2 Xp, 3 Mor, 4 BaseMorale of its people (0 without), 5 CurrentEntrench, 6 Vigor.</summary>
+    Private Function SFValue(ByVal sf As Integer, ByVal what As Integer) As Single
+        Select Case what
+            Case 1
+                Return game.Data.SFObj(sf).Rdn
+            Case 2
+                Return game.Data.SFObj(sf).Xp
+            Case 3
+                Return game.Data.SFObj(sf).Mor
+            Case 4
+                If game.Data.SFObj(sf).People >= 0 And game.Data.SFObj(sf).People <= game.Data.PeopleCounter Then
+                    Return game.Data.PeopleObj(game.Data.SFObj(sf).People).BaseMorale
+                Else
+                    Return 0
+                End If
+            Case 5
+                Return game.Data.SFObj(sf).CurrentEntrench
+            Case 6
+                Return game.Data.SFObj(sf).Vigor
+        End Select
+        Return 0
     End Function
 
     ' ---------------------------------------------------------------------------------------
@@ -186,24 +292,27 @@ Partial Public Class HandyFunctionsClass
         For tx As Integer = Math.Max(0, x - range) To Math.Min(w, x + range)
             For ty As Integer = Math.Max(0, y - range - 1) To Math.Min(h, y + range + 1)
                 Dim dist As Integer = Distance(x, y, map, tx, ty, map)
-                If dist > range Then Continue For
-                Dim visible As Boolean = True
-                If dist > 1 Then
-                    Dim h1 As Integer = game.Data.MapObj(map).HexObj(tx, ty).HeightLevel
-                    Dim steps As Integer = dist * 3
-                    For s As Integer = 1 To steps - 1
-                        Dim f As Single = s / steps
-                        Dim c As Coordinate = HexAtPoint(HexCentreX(x) + f * (HexCentreX(tx) - HexCentreX(x)), HexCentreY(x, y) + f * (HexCentreY(tx, ty) - HexCentreY(x, y)))
-                        If (c.x = x And c.y = y) Or (c.x = tx And c.y = ty) Then Continue For
-                        If Not OnMap(c.x, c.y, map) Then Continue For
-                        Dim hx = game.Data.MapObj(map).HexObj(c.x, c.y)
-                        If game.Data.LandscapeTypeObj(hx.LandscapeType).Obstruction > 0 Or (hx.HeightLevel > h0 And hx.HeightLevel > h1) Then
-                            visible = False
-                            Exit For
-                        End If
-                    Next
+                If dist <= range Then
+                    Dim visible As Boolean = True
+                    If dist > 1 Then
+                        Dim h1 As Integer = game.Data.MapObj(map).HexObj(tx, ty).HeightLevel
+                        Dim steps As Integer = dist * 3
+                        For s As Integer = 1 To steps - 1
+                            Dim f As Single = s / steps
+                            Dim c As Coordinate = HexAtPoint(HexCentreX(x) + f * (HexCentreX(tx) - HexCentreX(x)), HexCentreY(x, y) + f * (HexCentreY(tx, ty) - HexCentreY(x, y)))
+                            If (c.x <> x Or c.y <> y) And (c.x <> tx Or c.y <> ty) Then
+                                If OnMap(c.x, c.y, map) Then
+                                    Dim hx As HexClass = game.Data.MapObj(map).HexObj(c.x, c.y)
+                                    If game.Data.LandscapeTypeObj(hx.LandscapeType).Obstruction > 0 Or (hx.HeightLevel > h0 And hx.HeightLevel > h1) Then
+                                        visible = False
+                                        Exit For
+                                    End If
+                                End If
+                            End If
+                        Next
+                    End If
+                    If visible Then game.EditObj.TempLos(map).Value(tx, ty) = Math.Max(1, range - dist + 1)
                 End If
-                If visible Then game.EditObj.TempLos(map).Value(tx, ty) = Math.Max(1, range - dist + 1)
             Next
         Next
     End Sub
@@ -229,15 +338,16 @@ Partial Public Class HandyFunctionsClass
     ''' on turn) and the recon its own and allied units on the hex or next to it give (GetUnitRecon).
     ''' </summary>
     Private Function HexReconFor(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal regime As Integer) As Integer
-        Dim hx = game.Data.MapObj(map).HexObj(x, y)
+        Dim hx As HexClass = game.Data.MapObj(map).HexObj(x, y)
         Dim pts As Integer = 0
         If regime > -1 AndAlso Not IsNothing(hx.ReconPts) AndAlso regime <= hx.ReconPts.GetUpperBound(0) Then pts = hx.ReconPts(regime)
         If regime = game.Data.Turn Then pts = Math.Max(pts, hx.MaxRecon)
         Dim live As Integer = 0
         For u As Integer = 0 To game.Data.UnitCounter
-            Dim uo = game.Data.UnitObj(u)
-            If uo.PreDef > -1 OrElse Not IsAlliedOrSelf(regime, uo.Regime) OrElse Not UnitOnMap(u) OrElse UnitMap(u) <> map Then Continue For
-            If Distance(x, y, map, uo.X, uo.Y, map) <= 1 Then live += GetUnitRecon(u)
+            Dim uo As UnitClass = game.Data.UnitObj(u)
+            If uo.PreDef <= -1 AndAlso IsAlliedOrSelf(regime, uo.Regime) AndAlso UnitOnMap(u) AndAlso UnitMap(u) = map Then
+                If Distance(x, y, map, uo.X, uo.Y, map) <= 1 Then live += GetUnitRecon(u)
+            End If
         Next
         Return Math.Max(pts, live)
     End Function
@@ -256,7 +366,7 @@ Partial Public Class HandyFunctionsClass
         Dim span As Integer = CInt(Math.Max(0, full - spot))
         c.x = 0 : c.y = 0
         If Not ValidUnit(unr) Then Return c
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         If Not game.Data.FOWOn Or game.Data.Round = 0 Or IsAlliedOrSelf(regime, u.Regime) Then
             c.x = 3 : c.y = span
             Return c
@@ -290,7 +400,7 @@ Partial Public Class HandyFunctionsClass
     ''' <summary>A unit hostile to the regime stands in the hex and the regime can see it.</summary>
     Public Function VisibleEnemyUnitsInHex(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal regime As Integer, Optional ByVal b1 As Boolean = False, Optional ByVal b2 As Boolean = False, Optional ByVal b3 As Boolean = False) As Boolean
         If Not OnMap(x, y, map) Then Return False
-        Dim hx = game.Data.MapObj(map).HexObj(x, y)
+        Dim hx As HexClass = game.Data.MapObj(map).HexObj(x, y)
         For i As Integer = 0 To hx.UnitCounter
             Dim u As Integer = hx.UnitList(i)
             If IsHostileNotSelf(regime, game.Data.UnitObj(u).Regime) AndAlso CanWeSeeUnit(u, regime) > 0 Then Return True
@@ -323,7 +433,7 @@ Partial Public Class HandyFunctionsClass
     ''' <summary>Lowest action points among the unit's subformations (0 without troops).</summary>
     Public Function GetLowestAp(ByVal unr As Integer, Optional ByVal notUsed As Boolean = False) As Integer
         If Not ValidUnit(unr) Then Return 0
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         If u.SFCount < 0 Then Return 0
         Dim low As Integer = Integer.MaxValue
         For i As Integer = 0 To u.SFCount
@@ -334,7 +444,7 @@ Partial Public Class HandyFunctionsClass
 
     ''' <summary>Power points: Qty x PowerPts of the type, over all subformations.</summary>
     Public Function GetPowerPtsAbsolute(ByVal unr As Integer, Optional ByVal b1 As Boolean = False, Optional ByVal b2 As Boolean = False) As Integer
-        Return CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).PowerPts))
+        Return CInt(SumSF(unr, 1)) ' PowerPts
     End Function
 
     ''' <summary>
@@ -348,7 +458,7 @@ Partial Public Class HandyFunctionsClass
         If usePowerPts Then
             value = GetPowerPtsAbsolute(unr)
         Else
-            value = SumSF(unr, Function(t) If(game.Data.SFTypeObj(t).Ratio > 0, game.Data.SFTypeObj(t).Ratio, 1))
+            value = SumSF(unr, 2) ' Ratio
         End If
         Dim own As Boolean = IsAlliedOrSelf(regime, game.Data.UnitObj(unr).Regime) Or Not game.Data.FOWOn Or game.Data.Round = 0
         If own Or fullRecon Then Return CInt(value)
@@ -368,9 +478,9 @@ Partial Public Class HandyFunctionsClass
     ''' <summary>Start strength: the power of the unit's predefined template (TOE) when it has one, else its current power.</summary>
     Public Function GetStartPower(ByVal unr As Integer) As Integer
         If Not ValidUnit(unr) Then Return 0
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         If u.Historical > -1 AndAlso u.HistoricalSubPart > -1 Then
-            Dim hu = game.Data.HistoricalUnitObj(u.Historical)
+            Dim hu As HistoricalUnitClass = game.Data.HistoricalUnitObj(u.Historical)
             If Not IsNothing(hu.SubParts) AndAlso u.HistoricalSubPart <= hu.SubParts.GetUpperBound(0) Then
                 Dim t As Integer = GetPreDef(hu.SubParts(u.HistoricalSubPart))
                 If t > -1 And t <> unr Then Return GetPowerPtsAbsolute(t)
@@ -394,44 +504,50 @@ Partial Public Class HandyFunctionsClass
     End Function
 
     Public Function GetAverageRdn(ByVal unr As Integer) As Integer
-        Return AverageSF(unr, Function(sf) game.Data.SFObj(sf).Rdn)
+        Return AverageSF(unr, 1) ' Rdn
     End Function
 
     Public Function GetAverageXp(ByVal unr As Integer) As Integer
-        Return AverageSF(unr, Function(sf) game.Data.SFObj(sf).Xp)
+        Return AverageSF(unr, 2) ' Xp
     End Function
 
     Public Function GetAverageMor(ByVal unr As Integer) As Integer
-        Return AverageSF(unr, Function(sf) game.Data.SFObj(sf).Mor)
+        Return AverageSF(unr, 3) ' Mor
     End Function
 
     Public Function GetAverageBaseMor(ByVal unr As Integer) As Integer
-        Return AverageSF(unr, Function(sf) If(game.Data.SFObj(sf).People >= 0 And game.Data.SFObj(sf).People <= game.Data.PeopleCounter, game.Data.PeopleObj(game.Data.SFObj(sf).People).BaseMorale, 0))
+        Return AverageSF(unr, 4) ' BaseMorale
     End Function
 
     Public Function GetAverageEntrench(ByVal unr As Integer) As Integer
-        Return AverageSF(unr, Function(sf) game.Data.SFObj(sf).CurrentEntrench)
+        Return AverageSF(unr, 5) ' CurrentEntrench
     End Function
 
     Public Function GetAverageVigor(ByVal unr As Integer) As Integer
-        Return AverageSF(unr, Function(sf) game.Data.SFObj(sf).Vigor)
+        Return AverageSF(unr, 6) ' Vigor
     End Function
 
     Public Function GetMaxArtRange(ByVal unr As Integer, Optional ByVal notUsed As Integer = 0) As Integer
-        Return MaxTypeValue(unr, Function(t) game.Data.SFTypeObj(t).ArtRange)
+        Return MaxTypeValue(unr, False)
     End Function
 
     Public Function GetMaxDirectRange(ByVal unr As Integer, Optional ByVal notUsed As Integer = 0) As Integer
-        Return MaxTypeValue(unr, Function(t) game.Data.SFTypeObj(t).directRange)
+        Return MaxTypeValue(unr, True)
     End Function
 
-    ' The largest value of the unit's subformation types that still have troops (0 for none).
-    Private Function MaxTypeValue(ByVal unr As Integer, ByVal sel As Func(Of Integer, Integer)) As Integer
+    ' The largest ArtRange (direct: directRange) of the unit's subformation types that still have troops (0 for none).
+    Private Function MaxTypeValue(ByVal unr As Integer, ByVal direct As Boolean) As Integer
         Dim r As Integer = 0
         If Not ValidUnit(unr) Then Return 0
         For i As Integer = 0 To game.Data.UnitObj(unr).SFCount
             Dim sf As Integer = game.Data.UnitObj(unr).SFList(i)
-            If game.Data.SFObj(sf).Qty > 0 Then r = Math.Max(r, sel(game.Data.SFObj(sf).Type))
+            If game.Data.SFObj(sf).Qty > 0 Then
+                If direct Then
+                    r = Math.Max(r, game.Data.SFTypeObj(game.Data.SFObj(sf).Type).directRange)
+                Else
+                    r = Math.Max(r, game.Data.SFTypeObj(game.Data.SFObj(sf).Type).ArtRange)
+                End If
+            End If
         Next
         Return r
     End Function
@@ -440,7 +556,7 @@ Partial Public Class HandyFunctionsClass
     Public Function GetArtPercent(ByVal unr As Integer, Optional ByVal notUsed As Boolean = False) As Integer
         Dim all As Single = GetPowerPtsAbsolute(unr)
         If all <= 0 Then Return 0
-        Dim art As Single = SumSF(unr, Function(t) If(game.Data.SFTypeObj(t).ArtRange > 0, game.Data.SFTypeObj(t).PowerPts, 0))
+        Dim art As Single = SumSF(unr, 3) ' PowerPts of artillery
         Return CInt(100 * art / all)
     End Function
 
@@ -464,7 +580,7 @@ Partial Public Class HandyFunctionsClass
     ''' <summary>The people with the largest share of the unit's troops; the regime's people when it has none.</summary>
     Public Function GetUnitPeople(ByVal unr As Integer) As Integer
         If Not ValidUnit(unr) Then Return 0
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         Dim best As Integer = -1
         Dim bestQty As Integer = -1
         For i As Integer = 0 To u.SFCount
@@ -481,21 +597,21 @@ Partial Public Class HandyFunctionsClass
     End Function
 
     Public Function GetUnitRecon(ByVal unr As Integer, Optional ByVal notUsed As Integer = 0, Optional ByVal notUsed2 As Boolean = False) As Integer
-        Return CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).ReconPts))
+        Return CInt(SumSF(unr, 4)) ' ReconPts
     End Function
 
     Public Function GetUnitZOC(ByVal unr As Integer) As Integer
-        Return CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).ZOCPts))
+        Return CInt(SumSF(unr, 5)) ' ZOCPts
     End Function
 
     Public Function GetUnitStackPts(ByVal unr As Integer) As Integer
-        Return CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).StackPts))
+        Return CInt(SumSF(unr, 6)) ' StackPts
     End Function
 
     Public Function GetHexStackPts(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer) As Integer
         If Not OnMap(x, y, map) Then Return 0
         Dim total As Integer = 0
-        Dim hx = game.Data.MapObj(map).HexObj(x, y)
+        Dim hx As HexClass = game.Data.MapObj(map).HexObj(x, y)
         For i As Integer = 0 To hx.UnitCounter
             total += GetUnitStackPts(hx.UnitList(i))
         Next
@@ -512,11 +628,12 @@ Partial Public Class HandyFunctionsClass
     Public Function GetAirFieldStackModifier(ByVal x As Integer, ByVal y As Integer, Optional ByVal regime As Integer = -1) As Single
         If Not OnMap(x, y, 0) Then Return 1
         Dim air As Single = 0
-        Dim hx = game.Data.MapObj(0).HexObj(x, y)
+        Dim hx As HexClass = game.Data.MapObj(0).HexObj(x, y)
         For i As Integer = 0 To hx.UnitCounter
             Dim u As Integer = hx.UnitList(i)
-            If regime > -1 AndAlso game.Data.UnitObj(u).Regime <> regime Then Continue For
-            air += SumSF(u, Function(t) game.Data.SFTypeObj(t).StackPts, 2)
+            If regime <= -1 OrElse game.Data.UnitObj(u).Regime = regime Then
+                air += SumSF(u, 6, 2) ' StackPts
+            End If
         Next
         Dim limit As Single = game.Data.RuleVar(UnitPtsEnum.StackPts)
         If air <= 0 Or limit <= 0 Or air <= limit Then Return 1
@@ -528,7 +645,7 @@ Partial Public Class HandyFunctionsClass
     ' ---------------------------------------------------------------------------------------
 
     Public Function GetUnitNonSeaWeight(ByVal unr As Integer, Optional ByVal notUsed As Boolean = False) As Integer
-        Return CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).Weight, -1, 1))
+        Return CInt(SumSF(unr, 7, -1, 1)) ' Weight
     End Function
 
     ''' <summary>
@@ -537,17 +654,17 @@ Partial Public Class HandyFunctionsClass
     ''' </summary>
     Public Function GetUnitExcessWeight(ByVal unr As Integer) As Integer
         If Not ValidUnit(unr) Then Return 0
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         Return Math.Max(0, u.Supply - UnitSupplyStore(unr)) + Math.Max(0, u.Fuel - UnitMaximumFuelReserve(unr))
     End Function
 
     ''' <summary>Carry capacity of the unit's subformations of a theater; with free True what is left after its passengers' weight.</summary>
     Public Function GetUnitCarryCap(ByVal unr As Integer, Optional ByVal theater As Integer = 1, Optional ByVal free As Boolean = False) As Integer
         If Not ValidUnit(unr) Then Return 0
-        Dim cap As Integer = CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).CarryCap, theater))
+        Dim cap As Integer = CInt(SumSF(unr, 8, theater)) ' CarryCap
         If Not free Then Return cap
         Dim used As Integer = 0
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         For i As Integer = 0 To u.PassengerCounter
             used += GetUnitNonSeaWeight(u.PassengerList(i))
         Next
@@ -557,8 +674,8 @@ Partial Public Class HandyFunctionsClass
     ''' <summary>A unit can transport others when its land carry capacity exceeds its own land weight.</summary>
     Public Function CanTransport(ByVal unr As Integer) As Boolean
         If Not ValidUnit(unr) Then Return False
-        Dim cap As Integer = CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).CarryCap, 0))
-        Dim w As Integer = CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).Weight, 0))
+        Dim cap As Integer = CInt(SumSF(unr, 8, 0)) ' CarryCap
+        Dim w As Integer = CInt(SumSF(unr, 7, 0)) ' Weight
         Return cap > 0 And cap > w
     End Function
 
@@ -571,7 +688,7 @@ Partial Public Class HandyFunctionsClass
         If GetLowestAp(unr) <= 0 Then Return False
         If GetUnitExcessWeight(unr) > 0 Then Return False
         If Not ignoreFuel Then
-            Dim need As Single = SumSF(unr, Function(t) game.Data.SFTypeObj(t).FuelForMove)
+            Dim need As Single = SumSF(unr, 9) ' FuelForMove
             If need > 0 And game.Data.UnitObj(unr).Fuel < need Then Return False
         End If
         Return True
@@ -591,7 +708,7 @@ Partial Public Class HandyFunctionsClass
         Dim c As New Coordinate
         c.x = -1 : c.y = -1
         If Not ValidUnit(unr) Or recon.x < 2 Then Return c
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         If GetUnitExcessWeight(unr) > 0 Then
             c.x = CInt(game.SUPPLIESSYMBOL)
             Return c
@@ -623,27 +740,32 @@ Partial Public Class HandyFunctionsClass
     Public Function Get8Subformations(ByVal unr As Integer, Optional ByVal notUsed As Integer = 0, Optional ByVal split As Boolean = False) As SimpleList
         Dim list As New SimpleList
         If Not ValidUnit(unr) Then Return list
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         Dim mode As Integer = 0
         If Not split And u.SFCount + 1 > 8 Then
             mode = 1
             If CountGroups(unr, 1) > 8 Then mode = 2
         End If
-        Dim keys As New List(Of Integer)
-        Dim reps As New List(Of Integer)
-        Dim qtys As New List(Of Integer)
+        Dim keys() As Integer = New Integer() {}
+        Dim reps() As Integer = New Integer() {}
+        Dim qtys() As Integer = New Integer() {}
+        Dim keyCounter As Integer = -1
         For i As Integer = 0 To u.SFCount
             Dim sf As Integer = u.SFList(i)
             Dim key As Integer = GroupKey(sf, mode, i)
-            Dim k As Integer = keys.IndexOf(key)
+            Dim k As Integer = Array.IndexOf(keys, key)
             If k < 0 Then
-                keys.Add(key) : reps.Add(sf) : qtys.Add(game.Data.SFObj(sf).Qty)
+                keyCounter += 1
+                ReDim Preserve keys(keyCounter)
+                ReDim Preserve reps(keyCounter)
+                ReDim Preserve qtys(keyCounter)
+                keys(keyCounter) = key : reps(keyCounter) = sf : qtys(keyCounter) = game.Data.SFObj(sf).Qty
             Else
                 qtys(k) += game.Data.SFObj(sf).Qty
                 If game.Data.SFObj(sf).Qty > game.Data.SFObj(reps(k)).Qty Then reps(k) = sf
             End If
         Next
-        For k As Integer = 0 To keys.Count - 1
+        For k As Integer = 0 To keyCounter
             list.Add(reps(k), 0, k, 1, mode, qtys(k), 0, False, False)
         Next
         Return list
@@ -661,12 +783,17 @@ Partial Public Class HandyFunctionsClass
     End Function
 
     Private Function CountGroups(ByVal unr As Integer, ByVal mode As Integer) As Integer
-        Dim keys As New List(Of Integer)
+        Dim keys() As Integer = New Integer() {}
+        Dim keyCounter As Integer = -1
         For i As Integer = 0 To game.Data.UnitObj(unr).SFCount
             Dim key As Integer = GroupKey(game.Data.UnitObj(unr).SFList(i), mode, i)
-            If Not keys.Contains(key) Then keys.Add(key)
+            If Array.IndexOf(keys, key) < 0 Then
+                keyCounter += 1
+                ReDim Preserve keys(keyCounter)
+                keys(keyCounter) = key
+            End If
         Next
-        Return keys.Count
+        Return keyCounter + 1
     End Function
 
     ' ---------------------------------------------------------------------------------------
@@ -675,39 +802,39 @@ Partial Public Class HandyFunctionsClass
 
     ''' <summary>Supply the unit consumes per round (Qty x SupplyUse of the type).</summary>
     Public Function UnitSupplyUse(ByVal unr As Integer, Optional ByVal notUsed As Boolean = False, Optional ByVal notUsed2 As Integer = -1) As Integer
-        Return CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).SupplyUse))
+        Return CInt(SumSF(unr, 10)) ' SupplyUse
     End Function
 
     ''' <summary>Supply the unit can store (Qty x SupplyCarry of the type).</summary>
     Public Function UnitSupplyStore(ByVal unr As Integer, Optional ByVal notUsed As Integer = -1) As Integer
-        Return CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).SupplyCarry))
+        Return CInt(SumSF(unr, 11)) ' SupplyCarry
     End Function
 
     Public Function UnitMaximumFuelReserve(ByVal unr As Integer) As Integer
-        Return CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).FuelCarry))
+        Return CInt(SumSF(unr, 12)) ' FuelCarry
     End Function
 
     Public Function DoesUnitUseFuel(ByVal unr As Integer) As Boolean
-        Return SumSF(unr, Function(t) game.Data.SFTypeObj(t).FuelForMove + game.Data.SFTypeObj(t).FuelForAttack + game.Data.SFTypeObj(t).FuelForAttackDef) > 0
+        Return SumSF(unr, 13) > 0 ' all fuel use
     End Function
 
     ''' <summary>Artillery ammunition used per round of fire: Qty x SupplyForAttack of the subformations with an artillery range.</summary>
     Public Function GetStockpileUsePerRound(ByVal unr As Integer) As Integer
-        Return CInt(SumSF(unr, Function(t) If(game.Data.SFTypeObj(t).ArtRange > 0, game.Data.SFTypeObj(t).SupplyForAttack, 0)))
+        Return CInt(SumSF(unr, 14)) ' SupplyForAttack of artillery
     End Function
 
     ''' <summary>Stockpile capacity: Qty x SupplyCarry of the subformations with an artillery range.</summary>
     Public Function GetMaxStockpile(ByVal unr As Integer) As Integer
-        Return CInt(SumSF(unr, Function(t) If(game.Data.SFTypeObj(t).ArtRange > 0, game.Data.SFTypeObj(t).SupplyCarry, 0)))
+        Return CInt(SumSF(unr, 15)) ' SupplyCarry of artillery
     End Function
 
     ''' <summary>Supply an HQ can hand out: its own stock plus that of a location of its regime under it.</summary>
     Public Function GetRealHQSupplyPts(ByVal unr As Integer) As Integer
         If Not ValidUnit(unr) Then Return 0
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         Dim pts As Integer = u.Supply
         If UnitOnMap(unr) Then
-            Dim hx = game.Data.MapObj(UnitMap(unr)).HexObj(u.X, u.Y)
+            Dim hx As HexClass = game.Data.MapObj(UnitMap(unr)).HexObj(u.X, u.Y)
             If hx.Location > -1 AndAlso hx.Regime = u.Regime Then pts += game.Data.LocObj(hx.Location).supply
         End If
         Return pts
@@ -722,16 +849,16 @@ Partial Public Class HandyFunctionsClass
     Public Function GetAverageOffensiveMod_SupplyOnly(ByVal unr As Integer, Optional ByVal supply As Boolean = True, Optional ByVal fuel As Boolean = True) As Integer
         If Not ValidUnit(unr) Then Return 0
         Dim m As Integer = 0
-        If supply Then m = Math.Min(m, ShortageMod(game.Data.UnitObj(unr).Supply, SumSF(unr, Function(t) game.Data.SFTypeObj(t).SupplyForAttack)))
-        If fuel Then m = Math.Min(m, ShortageMod(game.Data.UnitObj(unr).Fuel, SumSF(unr, Function(t) game.Data.SFTypeObj(t).FuelForAttack)))
+        If supply Then m = Math.Min(m, ShortageMod(game.Data.UnitObj(unr).Supply, SumSF(unr, 16))) ' SupplyForAttack
+        If fuel Then m = Math.Min(m, ShortageMod(game.Data.UnitObj(unr).Fuel, SumSF(unr, 17))) ' FuelForAttack
         Return m
     End Function
 
     Public Function GetAverageDefensiveMod_SupplyOnly(ByVal unr As Integer, Optional ByVal supply As Boolean = True, Optional ByVal fuel As Boolean = True) As Integer
         If Not ValidUnit(unr) Then Return 0
         Dim m As Integer = 0
-        If supply Then m = Math.Min(m, ShortageMod(game.Data.UnitObj(unr).Supply, SumSF(unr, Function(t) game.Data.SFTypeObj(t).SupplyForAttackDef)))
-        If fuel Then m = Math.Min(m, ShortageMod(game.Data.UnitObj(unr).Fuel, SumSF(unr, Function(t) game.Data.SFTypeObj(t).FuelForAttackDef)))
+        If supply Then m = Math.Min(m, ShortageMod(game.Data.UnitObj(unr).Supply, SumSF(unr, 18))) ' SupplyForAttackDef
+        If fuel Then m = Math.Min(m, ShortageMod(game.Data.UnitObj(unr).Fuel, SumSF(unr, 19))) ' FuelForAttackDef
         Return m
     End Function
 
@@ -760,7 +887,12 @@ Partial Public Class HandyFunctionsClass
     ''' </summary>
     Public Function GetAggregatedSupplyRequest(ByVal unr As Integer, Optional ByVal pct As Integer = -1) As Integer
         If Not ValidUnit(unr) Then Return 0
-        Dim p As Single = If(pct >= 0, pct, game.Data.UnitObj(unr).SOSupReqPercent)
+        Dim p As Single
+        If pct >= 0 Then
+            p = pct
+        Else
+            p = game.Data.UnitObj(unr).SOSupReqPercent
+        End If
         Dim h As Integer = game.Data.UnitObj(unr).HQ
         Dim guard As Integer = 0
         While h > -1 And guard < 100
@@ -777,7 +909,12 @@ Partial Public Class HandyFunctionsClass
     ''' </summary>
     Public Function GetAggregatedReplacementRequest(ByVal unr As Integer, Optional ByVal pct As Integer = -1) As Integer
         If Not ValidUnit(unr) Then Return 0
-        Dim p As Single = If(pct >= 0, pct, game.Data.UnitObj(unr).SOReplacementPercent)
+        Dim p As Single
+        If pct >= 0 Then
+            p = pct
+        Else
+            p = game.Data.UnitObj(unr).SOReplacementPercent
+        End If
         If p = 0 Or p = 999 Then Return CInt(p)
         Dim h As Integer = game.Data.UnitObj(unr).HQ
         Dim guard As Integer = 0
@@ -796,7 +933,7 @@ Partial Public Class HandyFunctionsClass
     ' ---------------------------------------------------------------------------------------
 
     Public Function GetStaffPoints(ByVal unr As Integer) As Integer
-        Return CInt(SumSF(unr, Function(t) game.Data.SFTypeObj(t).StaffPts))
+        Return CInt(SumSF(unr, 20)) ' StaffPts
     End Function
 
     ''' <summary>
@@ -805,7 +942,7 @@ Partial Public Class HandyFunctionsClass
     ''' </summary>
     Public Function GetStaffNeeded(ByVal unr As Integer) As Integer
         If Not ValidUnit(unr) Then Return 0
-        Dim total As Single = SumSF(unr, Function(t) If(game.Data.SFTypeObj(t).StaffPts > 0, 0, game.Data.SFTypeObj(t).PowerPts))
+        Dim total As Single = SumSF(unr, 21) ' PowerPts of non-staff
         For u As Integer = 0 To game.Data.UnitCounter
             If u <> unr AndAlso game.Data.UnitObj(u).HQ = unr AndAlso game.Data.UnitObj(u).PreDef = -1 Then total += GetPowerPtsAbsolute(u)
         Next
@@ -820,8 +957,14 @@ Partial Public Class HandyFunctionsClass
             Dim sf As Integer = game.Data.UnitObj(unr).SFList(i)
             Dim t As Integer = game.Data.SFObj(sf).Type
             Dim pts As Single = game.Data.SFObj(sf).Qty * game.Data.SFTypeObj(t).StaffPts
+            Dim md As Integer
+            If morale Then
+                md = game.Data.SFTypeObj(t).StaffMoraleMod
+            Else
+                md = game.Data.SFTypeObj(t).StaffCombatMod
+            End If
             x2 += pts
-            x3 += pts * (game.Data.SFObj(sf).Xp / 100.0F) * If(morale, game.Data.SFTypeObj(t).StaffMoraleMod, game.Data.SFTypeObj(t).StaffCombatMod)
+            x3 += pts * (game.Data.SFObj(sf).Xp / 100.0F) * md
         Next
         If x2 <= 0 Then Return 0
         Return x3 / x2
@@ -845,7 +988,11 @@ Partial Public Class HandyFunctionsClass
         Dim need As Single = GetStaffNeeded(hq)
         Dim cover As Single
         If need <= 0 Then
-            cover = If(staff > 0, 100, 0)
+            If staff > 0 Then
+                cover = 100
+            Else
+                cover = 0
+            End If
         Else
             cover = 100 * staff / need
         End If
@@ -909,7 +1056,7 @@ Partial Public Class HandyFunctionsClass
     ''' <summary>Number of the commander's traits that are shown (HisVarValue &gt; 0).</summary>
     Public Function GetVisibleHisVar(ByVal hist As Integer) As Integer
         If hist < 0 Or hist > game.Data.HistoricalUnitCounter Then Return 0
-        Dim hu = game.Data.HistoricalUnitObj(hist)
+        Dim hu As HistoricalUnitClass = game.Data.HistoricalUnitObj(hist)
         Dim n As Integer = 0
         For i As Integer = 0 To hu.HisVarCount
             If hu.HisVarValue(i) > 0 Then n += 1
@@ -933,8 +1080,8 @@ Partial Public Class HandyFunctionsClass
         Dim h As Integer = game.Data.UnitObj(unr).HQ
         If Not UnitOnMap(h) Or Not OnMap(x, y, 0) Then Return True
         Dim slot As Integer = CInt(game.Data.RuleVar(983))
-        Dim a = game.Data.MapObj(0).HexObj(x, y).AreaCode
-        Dim b = game.Data.MapObj(0).HexObj(game.Data.UnitObj(h).X, game.Data.UnitObj(h).Y).AreaCode
+        Dim a() As Integer = game.Data.MapObj(0).HexObj(x, y).AreaCode
+        Dim b() As Integer = game.Data.MapObj(0).HexObj(game.Data.UnitObj(h).X, game.Data.UnitObj(h).Y).AreaCode
         If IsNothing(a) OrElse slot > a.GetUpperBound(0) Then Return True
         Return a(slot) = b(slot)
     End Function
@@ -952,12 +1099,12 @@ Partial Public Class HandyFunctionsClass
         Dim res As New OrderResult
         res.OK = False : res.Data = 0
         If Not UnitOnMap(unr) Then Return res
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         Dim map As Integer = UnitMap(unr)
         If u.Regime <> game.Data.Turn Then Return res
         If Not OnMap(target.x, target.y, map) Then Return res
         If Distance(u.X, u.Y, map, target.x, target.y, map) <> 1 Then Return res
-        Dim hx = game.Data.MapObj(map).HexObj(target.x, target.y)
+        Dim hx As HexClass = game.Data.MapObj(map).HexObj(target.x, target.y)
         If game.Data.LandscapeTypeObj(hx.LandscapeType).IsSea Then Return res
         Dim hostile As Boolean = IsHostileNotSelf(u.Regime, hx.Regime)
         For i As Integer = 0 To hx.UnitCounter
@@ -968,10 +1115,11 @@ Partial Public Class HandyFunctionsClass
         For i As Integer = 0 To u.SFCount
             Dim sf As Integer = u.SFList(i)
             Dim t As Integer = game.Data.SFObj(sf).Type
-            If game.Data.SFTypeObj(t).Theater <> 0 Then Continue For
-            Dim p As Single = game.Data.SFObj(sf).Qty * Math.Max(1, game.Data.SFTypeObj(t).PowerPts)
-            all += p
-            If game.Data.SFObj(sf).Ap > 0 Then able += p
+            If game.Data.SFTypeObj(t).Theater = 0 Then
+                Dim p As Single = game.Data.SFObj(sf).Qty * Math.Max(1, game.Data.SFTypeObj(t).PowerPts)
+                all += p
+                If game.Data.SFObj(sf).Ap > 0 Then able += p
+            End If
         Next
         If all <= 0 Or able <= 0 Then Return res
         res.Data = CInt(Math.Max(1, Math.Floor(100 * able / all)))
@@ -982,7 +1130,7 @@ Partial Public Class HandyFunctionsClass
     ''' <summary>There is a bridge on one of the hex's sides, and the hex is held by the side on turn or an ally.</summary>
     Public Function CanWeBlowBridge(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer) As Boolean
         If Not OnMap(x, y, map) Then Return False
-        Dim hx = game.Data.MapObj(map).HexObj(x, y)
+        Dim hx As HexClass = game.Data.MapObj(map).HexObj(x, y)
         If Not IsAlliedOrSelf(game.Data.Turn, hx.Regime) Then Return False
         For d As Integer = 0 To 5
             If hx.Bridge(d) Then Return True
@@ -992,7 +1140,7 @@ Partial Public Class HandyFunctionsClass
 
     ''' <summary>Bridge demolition points: power points of the engineer subformations (type EP &gt; 0).</summary>
     Public Function GetBlowBridgePts(ByVal unr As Integer) As Integer
-        Return CInt(SumSF(unr, Function(t) If(game.Data.SFTypeObj(t).EP > 0, Math.Max(1, game.Data.SFTypeObj(t).PowerPts), 0)))
+        Return CInt(SumSF(unr, 22)) ' PowerPts of engineers
     End Function
 
     ''' <summary>Engineering points the unit has: the sum of its subformations' positive EP.</summary>
@@ -1012,7 +1160,7 @@ Partial Public Class HandyFunctionsClass
     ''' </summary>
     Public Function CanUnitInfra(ByVal unr As Integer) As Boolean
         If GetUnitEP(unr) <= 0 Or Not UnitOnMap(unr) Then Return False
-        Dim u = game.Data.UnitObj(unr)
+        Dim u As UnitClass = game.Data.UnitObj(unr)
         Dim map As Integer = UnitMap(unr)
         For d As Integer = 1 To 6
             Dim c As Coordinate = HexNeighbour(u.X, u.Y, map, d)
@@ -1034,7 +1182,7 @@ Partial Public Class HandyFunctionsClass
         r.result = False
         If loc < 0 Or loc > game.Data.LocCounter Then Return r
         If item < 0 Or item > game.Data.ItemTypeCounter Then Return r
-        Dim l = game.Data.LocObj(loc)
+        Dim l As LocationClass = game.Data.LocObj(loc)
         If Not OnMap(l.X, l.Y, 0) OrElse game.Data.MapObj(0).HexObj(l.X, l.Y).Regime <> regime Then Return r
         If game.Data.ItemTypeObj(item).Blocked Then Return r
         r.result = True
@@ -1044,10 +1192,10 @@ Partial Public Class HandyFunctionsClass
     ''' <summary>At least one hex of map 0 carries the card's area value in its area slot.</summary>
     Public Function CardSelectHexTestPossible(ByVal card As Integer, ByVal areaSlot As Integer, ByVal areaValue As Integer) As Boolean
         If areaSlot < 0 Then Return False
-        Dim m = game.Data.MapObj(0)
+        Dim m As MapClass = game.Data.MapObj(0)
         For x As Integer = 0 To m.MapWidth
             For y As Integer = 0 To m.MapHeight
-                Dim a = m.HexObj(x, y).AreaCode
+                Dim a() As Integer = m.HexObj(x, y).AreaCode
                 If Not IsNothing(a) AndAlso areaSlot <= a.GetUpperBound(0) AndAlso a(areaSlot) = areaValue Then Return True
             Next
         Next
@@ -1077,7 +1225,7 @@ Partial Public Class HandyFunctionsClass
     ''' <summary>The name of the location on the hex, else of its landscape type.</summary>
     Public Function GetHexName(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, Optional ByVal notUsed As Boolean = False) As String
         If Not OnMap(x, y, map) Then Return ""
-        Dim hx = game.Data.MapObj(map).HexObj(x, y)
+        Dim hx As HexClass = game.Data.MapObj(map).HexObj(x, y)
         If hx.Location > -1 AndAlso Len(game.Data.LocObj(hx.Location).Name) > 0 Then Return game.Data.LocObj(hx.Location).Name
         If hx.Location2 > -1 AndAlso hx.Location2 <= game.Data.LocCounter AndAlso Len(game.Data.LocObj(hx.Location2).Name) > 0 Then Return game.Data.LocObj(hx.Location2).Name
         Return game.Data.LandscapeTypeObj(hx.LandscapeType).Name
@@ -1087,8 +1235,8 @@ Partial Public Class HandyFunctionsClass
     Public Function GetLandscapeMouseOverText() As String
         Dim map As Integer = game.EditObj.MapSelected
         If Not OnMap(game.SelectX, game.SelectY, map) Then Return ""
-        Dim hx = game.Data.MapObj(map).HexObj(game.SelectX, game.SelectY)
-        Dim lt = game.Data.LandscapeTypeObj(hx.LandscapeType)
+        Dim hx As HexClass = game.Data.MapObj(map).HexObj(game.SelectX, game.SelectY)
+        Dim lt As LandscapeTypeClass = game.Data.LandscapeTypeObj(hx.LandscapeType)
         Dim s As String = GetHexName(game.SelectX, game.SelectY, map) & vbCrLf
         s &= "Landscape: " & lt.Name & vbCrLf
         s &= "Hide points: " & lt.HidePts.ToString()
@@ -1126,7 +1274,7 @@ Partial Public Class HandyFunctionsClass
     Public Function ClickOnHexGivesUnit(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal notUsed As Boolean, ByVal button As Integer, ByVal relX As Integer, ByVal relY As Integer) As Integer
         If Not OnMap(x, y, map) Then Return -1
         If relX < (128 - 76) \ 2 Or relX >= (128 + 76) \ 2 Or relY < (96 - 76) \ 2 Or relY >= (96 + 76) \ 2 Then Return -1
-        Dim hx = game.Data.MapObj(map).HexObj(x, y)
+        Dim hx As HexClass = game.Data.MapObj(map).HexObj(x, y)
         For i As Integer = hx.UnitCounter To 0 Step -1
             If CanWeSeeUnit(hx.UnitList(i), game.Data.Turn) > 0 Then Return hx.UnitList(i)
         Next
