@@ -84,7 +84,11 @@ Public Class PopupBattleDetailWindowClass
                     Dim name As String = "?"
                     If unr > -1 And unr <= game.Data.UnitCounter Then name = game.Data.UnitObj(unr).Name
                     DrawMod.DrawTextColouredBradatro(g, Left(name, 36), game.BradatroFont5, 20, y, Color.LightGray)
-                    DrawMod.DrawTextColouredBradatro(g, If(c.UList(i).Uattacker = 1, "Attacker", "Defender"), game.BradatroFont5, 300, y, Color.LightGray)
+                    If c.UList(i).Uattacker = 1 Then
+                        DrawMod.DrawTextColouredBradatro(g, "Attacker", game.BradatroFont5, 300, y, Color.LightGray)
+                    Else
+                        DrawMod.DrawTextColouredBradatro(g, "Defender", game.BradatroFont5, 300, y, Color.LightGray)
+                    End If
                     DrawMod.DrawTextColouredBradatro(g, UnitStatus(c, i), game.BradatroFont5, 390, y, Color.LightGray)
                     DrawMod.DrawTextColouredBradatro(g, c.UList(i).UApSpend.ToString, game.BradatroFont5, 510, y, Color.LightGray)
                     y += 18
@@ -100,15 +104,24 @@ Public Class PopupBattleDetailWindowClass
                 Dim sl As SimpleList = GetTroopTable()
                 For side As Integer = 1 To 0 Step -1
                     For j As Integer = 0 To sl.Counter
-                        If sl.Data1(j) <> side Then Continue For
-                        If y > H - 75 Then Exit For
-                        Dim col As Color = If(side = 1, Color.FromArgb(255, 230, 190, 170), Color.FromArgb(255, 170, 200, 230))
-                        DrawMod.DrawTextColouredBradatro(g, If(side = 1, "A: ", "D: ") & Left(game.Data.SFTypeObj(sl.Id(j)).Name, 30), game.BradatroFont5, 20, y, col)
-                        DrawMod.DrawTextColouredBradatro(g, sl.Weight(j).ToString, game.BradatroFont5, 300, y, col)
-                        DrawMod.DrawTextColouredBradatro(g, sl.Data2(j).ToString, game.BradatroFont5, 370, y, col)
-                        DrawMod.DrawTextColouredBradatro(g, sl.Data3(j).ToString, game.BradatroFont5, 445, y, col)
-                        DrawMod.DrawTextColouredBradatro(g, sl.Data4(j).ToString, game.BradatroFont5, 530, y, col)
-                        y += 18
+                        If sl.Data1(j) = side Then
+                            If y > H - 75 Then Exit For
+                            Dim col As Color
+                            Dim prefix As String
+                            If side = 1 Then
+                                col = Color.FromArgb(255, 230, 190, 170)
+                                prefix = "A: "
+                            Else
+                                col = Color.FromArgb(255, 170, 200, 230)
+                                prefix = "D: "
+                            End If
+                            DrawMod.DrawTextColouredBradatro(g, prefix & Left(game.Data.SFTypeObj(sl.Id(j)).Name, 30), game.BradatroFont5, 20, y, col)
+                            DrawMod.DrawTextColouredBradatro(g, sl.Weight(j).ToString, game.BradatroFont5, 300, y, col)
+                            DrawMod.DrawTextColouredBradatro(g, sl.Data2(j).ToString, game.BradatroFont5, 370, y, col)
+                            DrawMod.DrawTextColouredBradatro(g, sl.Data3(j).ToString, game.BradatroFont5, 445, y, col)
+                            DrawMod.DrawTextColouredBradatro(g, sl.Data4(j).ToString, game.BradatroFont5, 530, y, col)
+                            y += 18
+                        End If
                     Next
                 Next
             End If

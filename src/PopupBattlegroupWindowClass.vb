@@ -24,15 +24,30 @@ Public Class PopupBattlegroupWindowClass
     End Sub
 
     ''' <summary>The other units of the unit's hex that can give or take subformations: same regime, not templates.</summary>
-    Public Function HexUnits(ByVal unr As Integer) As List(Of Integer)
-        Dim l As New List(Of Integer)
+    Public Function HexUnits(ByVal unr As Integer, ByRef HexUnitCounter As Integer) As Integer()
+        Dim HexUnit As Integer() = New Integer() {}
+        HexUnitCounter = -1
         Dim u As UnitClass = game.Data.UnitObj(unr)
         Dim hx As HexClass = game.Data.MapObj(Math.Max(0, u.Map)).HexObj(u.X, u.Y)
         For i As Integer = 0 To hx.UnitCounter
             Dim o As Integer = hx.UnitList(i)
-            If o <> unr AndAlso game.Data.UnitObj(o).Regime = u.Regime AndAlso game.Data.UnitObj(o).PreDef = -1 Then l.Add(o)
+            If o <> unr AndAlso game.Data.UnitObj(o).Regime = u.Regime AndAlso game.Data.UnitObj(o).PreDef = -1 Then
+                HexUnitCounter += 1
+                ReDim Preserve HexUnit(HexUnitCounter)
+                HexUnit(HexUnitCounter) = o
+            End If
         Next
-        Return l
+        Return HexUnit
+    End Function
+
+    ' True when unit o is one of HexUnits(unr).
+    Private Function IsHexUnit(ByVal unr As Integer, ByVal o As Integer) As Boolean
+        Dim HexUnitCounter As Integer
+        Dim HexUnit As Integer() = HexUnits(unr, HexUnitCounter)
+        For i As Integer = 0 To HexUnitCounter
+            If HexUnit(i) = o Then Return True
+        Next
+        Return False
     End Function
 
     Private Function HasSF(ByVal unr As Integer, ByVal sf As Integer) As Boolean
@@ -55,7 +70,7 @@ Public Class PopupBattlegroupWindowClass
     ''' <summary>"" when subformation sf of unit unr can go to unit target, else why not.</summary>
     Public Function CanTransfer(ByVal unr As Integer, ByVal sf As Integer, ByVal target As Integer) As String
         If sf < 0 Or Not HasSF(unr, sf) Then Return "Select a subformation of the unit."
-        If target < 0 Or Not HexUnits(unr).Contains(target) Then Return "Select a unit of the hex to transfer to."
+        If target < 0 Or Not IsHexUnit(unr, target) Then Return "Select a unit of the hex to transfer to."
         If game.Data.UnitObj(unr).SFCount < 1 Then Return "The unit must keep at least one subformation."
         Return ""
     End Function
@@ -101,7 +116,11 @@ Public Class PopupBattlegroupWindowClass
         u.X = src.X
         u.Y = src.Y
         u.Map = src.Map
-        u.HQ = If(src.IsHQ, unr, src.HQ)
+        If src.IsHQ Then
+            u.HQ = unr
+        Else
+            u.HQ = src.HQ
+        End If
         u.Historical = d.HistoricalUnitCounter
         u.HistoricalSubPart = 0
         u.moveMode = src.moveMode
@@ -123,7 +142,7 @@ Public Class PopupBattlegroupWindowClass
         If Not game.HandyFunctionsObj.CheckIsBattlegroup(unr) Then Return "Only a battlegroup can be scrapped."
         If game.Data.UnitObj(unr).IsHQ Then Return "An HQ cannot be scrapped."
         If game.Data.UnitObj(unr).TransportCounter > -1 Then Return "Detach the units it transports first."
-        If target < 0 Or Not HexUnits(unr).Contains(target) Then Return "Select the unit of the hex that takes its troops."
+        If target < 0 Or Not IsHexUnit(unr, target) Then Return "Select the unit of the hex that takes its troops."
         Return ""
     End Function
 
@@ -151,7 +170,13 @@ Public Class PopupBattlegroupWindowClass
             DrawFrame(g, "BATTLEGROUP, SCRAP OR TRANSFER")
             If unr > -1 Then
                 Dim u As UnitClass = game.Data.UnitObj(unr)
-                DrawMod.DrawTextColouredBradatroCenter(g, u.Name & If(game.HandyFunctionsObj.CheckIsBattlegroup(unr), " (battlegroup)", ""), game.BradatroFont5, W \ 2, 38, Color.LightGray)
+                Dim bgText As String
+                If game.HandyFunctionsObj.CheckIsBattlegroup(unr) Then
+                    bgText = " (battlegroup)"
+                Else
+                    bgText = ""
+                End If
+                DrawMod.DrawTextColouredBradatroCenter(g, u.Name & bgText, game.BradatroFont5, W \ 2, 38, Color.LightGray)
                 DrawMod.DrawTextColouredBradatro(g, "SUBFORMATIONS", game.BradatroFont8b, 20, 64, Color.White)
                 DrawMod.DrawTextColouredBradatro(g, "UNITS IN HEX", game.BradatroFont8b, 310, 64, Color.White)
                 Dim y As Integer = 86
@@ -164,7 +189,10 @@ Public Class PopupBattlegroupWindowClass
                     If y > H - 90 Then Exit For
                 Next
                 y = 86
-                For Each o As Integer In HexUnits(unr)
+                Dim HexUnitCounter As Integer
+                Dim HexUnit As Integer() = HexUnits(unr, HexUnitCounter)
+                For i As Integer = 0 To HexUnitCounter
+                    Dim o As Integer = HexUnit(i)
                     DrawListRow(g, 310, y, 270, RowH, Left(game.Data.UnitObj(o).Name, 36), o = SelTarget)
                     AddMouse(New Rectangle(310, y, 270, RowH), "", "Click to select this unit", 1000000 + o)
                     y += RowH

@@ -49,23 +49,42 @@ Public Class PopupBridgeWindowClass
     End Function
 
     ''' <summary>The sides the popup lists: bridged sides (blow) or river sides without a bridge (build).</summary>
-    Public Function Sides(ByVal unr As Integer) As List(Of Integer)
-        Dim l As New List(Of Integer)
+    Public Function Sides(ByVal unr As Integer, ByRef SideCounter As Integer) As Integer()
+        Dim Side As Integer() = New Integer() {}
+        SideCounter = -1
         Dim hx As HexClass = UnitHex(unr)
         For d As Integer = 0 To 5
             If BlowMode Then
-                If hx.Bridge(d) Then l.Add(d)
+                If hx.Bridge(d) Then
+                    SideCounter += 1
+                    ReDim Preserve Side(SideCounter)
+                    Side(SideCounter) = d
+                End If
             Else
-                If hx.RiverType(d) > -1 And Not hx.Bridge(d) Then l.Add(d)
+                If hx.RiverType(d) > -1 And Not hx.Bridge(d) Then
+                    SideCounter += 1
+                    ReDim Preserve Side(SideCounter)
+                    Side(SideCounter) = d
+                End If
             End If
         Next
-        Return l
+        Return Side
+    End Function
+
+    ' True when side d is one of Sides(unr).
+    Private Function IsSide(ByVal unr As Integer, ByVal d As Integer) As Boolean
+        Dim SideCounter As Integer
+        Dim Side As Integer() = Sides(unr, SideCounter)
+        For i As Integer = 0 To SideCounter
+            If Side(i) = d Then Return True
+        Next
+        Return False
     End Function
 
     ''' <summary>"" when the unit can blow (BlowMode) or build at side d now, else why not.</summary>
     Public Function CanDo(ByVal unr As Integer, ByVal d As Integer) As String
         If unr < 0 Then Return "No unit selected."
-        If d < 0 Or Not Sides(unr).Contains(d) Then Return "Select a side of the hex."
+        If d < 0 Or Not IsSide(unr, d) Then Return "Select a side of the hex."
         If BlowMode Then
             If game.HandyFunctionsObj.GetBlowBridgePts(unr) <= 0 Then Return "Unit does not have capability to blow bridge."
             If game.HandyFunctionsObj.GetLowestAp(unr) < 50 Then Return "You need at least 50 Action Pts for an attempt."
@@ -127,7 +146,11 @@ Public Class PopupBridgeWindowClass
         Dim unr As Integer = SelectedUnit(True)
         Dim why As String = CanDo(unr, SelSide)
         Using g As Graphics = Graphics.FromImage(OwnBitmap)
-            DrawFrame(g, If(BlowMode, "BLOW BRIDGE", "BUILD BRIDGE"))
+            If BlowMode Then
+                DrawFrame(g, "BLOW BRIDGE")
+            Else
+                DrawFrame(g, "BUILD BRIDGE")
+            End If
             If unr > -1 Then
                 Dim info As String
                 If BlowMode Then
@@ -137,11 +160,17 @@ Public Class PopupBridgeWindowClass
                 End If
                 DrawMod.DrawTextColouredBradatroCenter(g, info, game.BradatroFont5, W \ 2, 38, Color.LightGray)
                 Dim y As Integer = 70
-                Dim list As List(Of Integer) = Sides(unr)
-                If list.Count = 0 Then
-                    DrawMod.DrawTextColouredBradatro(g, If(BlowMode, "No bridge is present in this hex.", "No river without a bridge in this hex."), game.BradatroFont5, 20, y, Color.LightGray)
+                Dim SideCounter As Integer
+                Dim Side As Integer() = Sides(unr, SideCounter)
+                If SideCounter = -1 Then
+                    If BlowMode Then
+                        DrawMod.DrawTextColouredBradatro(g, "No bridge is present in this hex.", game.BradatroFont5, 20, y, Color.LightGray)
+                    Else
+                        DrawMod.DrawTextColouredBradatro(g, "No river without a bridge in this hex.", game.BradatroFont5, 20, y, Color.LightGray)
+                    End If
                 End If
-                For Each d As Integer In list
+                For i As Integer = 0 To SideCounter
+                    Dim d As Integer = Side(i)
                     Dim s As String = "Side " & SideName(d)
                     Dim rt As Integer = UnitHex(unr).RiverType(d)
                     If rt > -1 And rt <= game.Data.RiverTypeCounter Then s &= " - " & game.Data.RiverTypeObj(rt).Name
@@ -153,8 +182,16 @@ Public Class PopupBridgeWindowClass
             End If
         End Using
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
-        Dim caption As String = If(BlowMode, "BLOW", "BUILD")
-        okId = AddTextButton(caption, 120, If(BlowMode, "Click to blow the bridge", "Click to build the bridge"), W \ 2 - 130, why)
+        Dim caption As String
+        Dim tip As String
+        If BlowMode Then
+            caption = "BLOW"
+            tip = "Click to blow the bridge"
+        Else
+            caption = "BUILD"
+            tip = "Click to build the bridge"
+        End If
+        okId = AddTextButton(caption, 120, tip, W \ 2 - 130, why)
         closeId = AddTextButton("CLOSE", 120, "Close", W \ 2 + 10)
     End Sub
 
@@ -165,7 +202,11 @@ Public Class PopupBridgeWindowClass
             Dim wc As WindowClass = CallingWindow()
             If Not IsNothing(wc) Then
                 wc.form3_orderResult = res
-                wc.form3_data1 = If(BlowMode, 35, 36)
+                If BlowMode Then
+                    wc.form3_data1 = 35
+                Else
+                    wc.form3_data1 = 36
+                End If
                 wc.form3_returnInstruction = True
             End If
             Return CloseReturn(ret)

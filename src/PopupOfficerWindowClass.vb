@@ -48,6 +48,18 @@ Public Class PopupOfficerWindowClass
                 If game.Data.FOWOn And game.Data.Round > 0 And game.Data.UnitObj(unr).Regime <> game.Data.Turn Then known = False
                 Dim staff As Integer = game.HandyFunctionsObj.GetStaffPoints(unr)
                 Dim need As Integer = game.HandyFunctionsObj.GetStaffNeeded(unr)
+                Dim offStfRatio As String
+                If staff > 0 Then
+                    offStfRatio = Format(hu.StaffSize / staff, "0.00")
+                Else
+                    offStfRatio = "-"
+                End If
+                Dim stfTrpRatio As String
+                If need > 0 Then
+                    stfTrpRatio = Format(staff / need, "0.00")
+                Else
+                    stfTrpRatio = "-"
+                End If
                 Dim rows(,) As String = {
                     {"Staff points", Fig(staff.ToString, known)},
                     {"Staff needed", Fig(need.ToString, known)},
@@ -55,8 +67,8 @@ Public Class PopupOfficerWindowClass
                     {"Officer staff size", Fig(hu.StaffSize.ToString, known)},
                     {"Officer combat mod", Fig(hu.CombatMod.ToString, known)},
                     {"Staff XP combat mod", Fig(Format(game.HandyFunctionsObj.GetStaffCombatMod(unr), "0.00"), known)},
-                    {"Off:Stf ratio", Fig(If(staff > 0, Format(hu.StaffSize / staff, "0.00"), "-"), known)},
-                    {"Stf:Trp ratio", Fig(If(need > 0, Format(staff / need, "0.00"), "-"), known)}}
+                    {"Off:Stf ratio", Fig(offStfRatio, known)},
+                    {"Stf:Trp ratio", Fig(stfTrpRatio, known)}}
                 For r As Integer = 0 To rows.GetUpperBound(0)
                     DrawMod.DrawTextColouredBradatro(g, rows(r, 0), game.BradatroFont5, 160, 66 + r * 22, Color.LightGray)
                     DrawMod.DrawTextColouredBradatro(g, rows(r, 1), game.BradatroFont8b, 330, 66 + r * 22, Color.White)

@@ -21,23 +21,39 @@ Public Class PopupSetHQWindowClass
     End Sub
 
     ''' <summary>The HQs the unit may be put under.</summary>
-    Public Function PossibleHQs(ByVal unr As Integer) As List(Of Integer)
-        Dim l As New List(Of Integer)
+    Public Function PossibleHQs(ByVal unr As Integer, ByRef PossibleHQCounter As Integer) As Integer()
+        Dim PossibleHQ As Integer() = New Integer() {}
+        PossibleHQCounter = -1
         For h As Integer = 0 To game.Data.UnitCounter
             Dim o As UnitClass = game.Data.UnitObj(h)
-            If h = unr Or Not o.IsHQ Or o.PreDef <> -1 Then Continue For
-            If o.Regime <> game.Data.UnitObj(unr).Regime Then Continue For
-            If game.HandyFunctionsObj.IsUnitInHQChain(h, unr) Then Continue For
-            l.Add(h)
+            If h <> unr And o.IsHQ And o.PreDef = -1 Then
+                If o.Regime = game.Data.UnitObj(unr).Regime Then
+                    If Not game.HandyFunctionsObj.IsUnitInHQChain(h, unr) Then
+                        PossibleHQCounter += 1
+                        ReDim Preserve PossibleHQ(PossibleHQCounter)
+                        PossibleHQ(PossibleHQCounter) = h
+                    End If
+                End If
+            End If
         Next
-        Return l
+        Return PossibleHQ
+    End Function
+
+    ' True when hq is one of PossibleHQs(unr).
+    Private Function IsPossibleHQ(ByVal unr As Integer, ByVal hq As Integer) As Boolean
+        Dim PossibleHQCounter As Integer
+        Dim PossibleHQ As Integer() = PossibleHQs(unr, PossibleHQCounter)
+        For i As Integer = 0 To PossibleHQCounter
+            If PossibleHQ(i) = hq Then Return True
+        Next
+        Return False
     End Function
 
     ''' <summary>"" when the unit may be put under hq now, else why not.</summary>
     Public Function CanSwitch(ByVal unr As Integer, ByVal hq As Integer) As String
         If hq < 0 Then Return "Select an HQ."
         If game.Data.UnitObj(unr).HQ = hq Then Return "This is the unit's HQ already."
-        If Not PossibleHQs(unr).Contains(hq) Then Return "The unit cannot be put under this HQ."
+        If Not IsPossibleHQ(unr, hq) Then Return "The unit cannot be put under this HQ."
         Dim cost As Integer = game.HandyFunctionsObj.ExtraHQSwitchPPCost(unr)
         If cost > game.Data.RegimeObj(game.Data.Turn).ResPts And Not game.EditObj.TutMode Then
             Return "You dont have the required " & cost.ToString & " PP to switch the HQ of this unit."
@@ -67,8 +83,11 @@ Public Class PopupSetHQWindowClass
                 DrawMod.DrawTextColouredBradatroCenter(g, u.Name & " - HQ now: " & cur, game.BradatroFont5, W \ 2, 38, Color.LightGray)
                 DrawMod.DrawTextColouredBradatroCenter(g, "Switch cost: " & game.HandyFunctionsObj.ExtraHQSwitchPPCost(unr).ToString & " PP (you have " & game.Data.RegimeObj(game.Data.Turn).ResPts.ToString & " PP)", game.BradatroFont5, W \ 2, 58, Color.LightGray)
                 Dim y As Integer = 86
+                Dim PossibleHQCounter As Integer
+                Dim PossibleHQ As Integer() = PossibleHQs(unr, PossibleHQCounter)
                 ' (hq, not h: Visual Basic would take h for the constant H below.)
-                For Each hq As Integer In PossibleHQs(unr)
+                For i As Integer = 0 To PossibleHQCounter
+                    Dim hq As Integer = PossibleHQ(i)
                     Dim s As String = game.Data.UnitObj(hq).Name
                     If hq = u.HQ Then s &= " (current)"
                     DrawListRow(g, 20, y, W - 40, RowH, Left(s, 50), hq = SelHQ)

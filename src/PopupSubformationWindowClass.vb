@@ -42,17 +42,27 @@ Public Class PopupSubformationWindowClass
                 DrawMod.DrawTextColouredBradatroCenter(g, UCase(t.Name), game.BradatroFont3, W \ 2, 12, Color.White)
                 Dim people As String = ""
                 If s.People > -1 And s.People <= game.Data.PeopleCounter Then people = game.Data.PeopleObj(s.People).Name
-                DrawMod.DrawTextColouredBradatroCenter(g, game.Data.UnitObj(unr).Name & If(people <> "", " - " & people, ""), game.BradatroFont5, W \ 2, 38, Color.LightGray)
+                If people <> "" Then
+                    DrawMod.DrawTextColouredBradatroCenter(g, game.Data.UnitObj(unr).Name & " - " & people, game.BradatroFont5, W \ 2, 38, Color.LightGray)
+                Else
+                    DrawMod.DrawTextColouredBradatroCenter(g, game.Data.UnitObj(unr).Name, game.BradatroFont5, W \ 2, 38, Color.LightGray)
+                End If
                 If t.PicSpriteID > -1 Then
                     DrawMod.DrawScaled(g, BitmapStore.GetBitmap(t.PicSpriteID, 0), 20, 70, 140, 100, True)
                     DrawMod.DrawRectangle(g, 20, 70, 140, 100, 120, 120, 100, 255, 1)
                 End If
                 Dim moveName As String = ""
                 If t.MoveType >= 0 And t.MoveType <= 99 Then moveName = game.Data.TempString(t.MoveType)
+                Dim modText As String
+                If full Then
+                    modText = s.OffMod.ToString & "% / " & s.DefMod.ToString & "%"
+                Else
+                    modText = "?"
+                End If
                 Dim rows(,) As String = {
                     {"Quantity", Fig(s.Qty, full)}, {"Experience", Fig(s.Xp, full)}, {"Readiness", Fig(s.Rdn, full)},
                     {"Morale", Fig(s.Mor, full)}, {"Action points", Fig(s.Ap, full)}, {"Entrenchment", Fig(s.CurrentEntrench, full)},
-                    {"Vigor", Fig(s.Vigor, full)}, {"Engineer pts", Fig(s.EP, full)}, {"Off./Def. mod", If(full, s.OffMod.ToString & "% / " & s.DefMod.ToString & "%", "?")}}
+                    {"Vigor", Fig(s.Vigor, full)}, {"Engineer pts", Fig(s.EP, full)}, {"Off./Def. mod", modText}}
                 Dim rows2(,) As String = {
                     {"Move type", moveName}, {"Power pts", t.PowerPts.ToString}, {"Weight", t.Weight.ToString},
                     {"Carry cap.", t.CarryCap.ToString}, {"Stack pts", t.StackPts.ToString}, {"Recon pts", t.ReconPts.ToString},

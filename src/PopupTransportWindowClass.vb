@@ -28,7 +28,13 @@ Public Class PopupTransportWindowClass
         For i As Integer = 0 To game.Data.UnitObj(unr).SFCount
             Dim sf As Integer = game.Data.UnitObj(unr).SFList(i)
             Dim t As SFTypeClass = game.Data.SFTypeObj(game.Data.SFObj(sf).Type)
-            If t.Theater = 0 Then total += game.Data.SFObj(sf).Qty * If(cap, t.CarryCap, t.Weight)
+            If t.Theater = 0 Then
+                If cap Then
+                    total += game.Data.SFObj(sf).Qty * t.CarryCap
+                Else
+                    total += game.Data.SFObj(sf).Qty * t.Weight
+                End If
+            End If
         Next
         Return total
     End Function
@@ -43,25 +49,41 @@ Public Class PopupTransportWindowClass
     End Function
 
     ''' <summary>The units of the carrier's hex that could be attached to it (own, not carrying, not the carrier).</summary>
-    Public Function Candidates(ByVal car As Integer) As List(Of Integer)
-        Dim l As New List(Of Integer)
+    Public Function Candidates(ByVal car As Integer, ByRef CandidateCounter As Integer) As Integer()
+        Dim Candidate As Integer() = New Integer() {}
+        CandidateCounter = -1
         Dim u As UnitClass = game.Data.UnitObj(car)
-        If u.X < 0 Or u.Y < 0 Then Return l
+        If u.X < 0 Or u.Y < 0 Then Return Candidate
         Dim hx As HexClass = game.Data.MapObj(Math.Max(0, u.Map)).HexObj(u.X, u.Y)
         For i As Integer = 0 To hx.UnitCounter
             Dim o As Integer = hx.UnitList(i)
-            If o = car Then Continue For
-            If game.Data.UnitObj(o).Regime <> u.Regime Then Continue For
-            If game.Data.UnitObj(o).TransportCounter > -1 Or game.Data.UnitObj(o).attachedTo > -1 Then Continue For
-            l.Add(o)
+            If o <> car Then
+                If game.Data.UnitObj(o).Regime = u.Regime Then
+                    If Not (game.Data.UnitObj(o).TransportCounter > -1 Or game.Data.UnitObj(o).attachedTo > -1) Then
+                        CandidateCounter += 1
+                        ReDim Preserve Candidate(CandidateCounter)
+                        Candidate(CandidateCounter) = o
+                    End If
+                End If
+            End If
         Next
-        Return l
+        Return Candidate
+    End Function
+
+    ' True when unit o is one of Candidates(car).
+    Private Function IsCandidate(ByVal car As Integer, ByVal o As Integer) As Boolean
+        Dim CandidateCounter As Integer
+        Dim Candidate As Integer() = Candidates(car, CandidateCounter)
+        For i As Integer = 0 To CandidateCounter
+            If Candidate(i) = o Then Return True
+        Next
+        Return False
     End Function
 
     ''' <summary>"" when unit o may be attached to the carrier, else why not.</summary>
     Public Function CanAttach(ByVal car As Integer, ByVal o As Integer) As String
         If Not game.HandyFunctionsObj.CanTransport(car) Then Return "Unit is not capable of Transporting other Units."
-        If Not Candidates(car).Contains(o) Then Return "Unit cannot be attached."
+        If Not IsCandidate(car, o) Then Return "Unit cannot be attached."
         Dim wgt As Integer = LandFigure(o, False)
         Dim free As Integer = FreeCapacity(car)
         If wgt > free Then Return "Weight " & wgt.ToString & " is more than the " & Math.Max(0, free).ToString & " carry capacity left."
@@ -107,7 +129,10 @@ Public Class PopupTransportWindowClass
                 DrawMod.DrawTextColouredBradatro(g, "UNITS IN HEX (weight)", game.BradatroFont8b, 20, 64, Color.White)
                 DrawMod.DrawTextColouredBradatro(g, "ATTACHED (weight)", game.BradatroFont8b, 290, 64, Color.White)
                 Dim y As Integer = 86
-                For Each o As Integer In Candidates(car)
+                Dim CandidateCounter As Integer
+                Dim Candidate As Integer() = Candidates(car, CandidateCounter)
+                For i As Integer = 0 To CandidateCounter
+                    Dim o As Integer = Candidate(i)
                     DrawListRow(g, 20, y, 250, RowH, Left(game.Data.UnitObj(o).Name & " (" & LandFigure(o, False).ToString & ")", 34), o = SelAttach)
                     AddMouse(New Rectangle(20, y, 250, RowH), "", "Click to select this unit for attaching", 1000 + o)
                     y += RowH
@@ -127,7 +152,13 @@ Public Class PopupTransportWindowClass
         BackBitmap = CType(OwnBitmap.Clone(), Bitmap)
         ' why is "" only when a unit to attach is selected and may be attached.
         attachId = AddTextButton("ATTACH", 120, "Attach the selected unit for transport", 20, why)
-        detachId = AddTextButton("DETACH", 120, "Detach the selected unit", 290, If(car > -1 And SelDetach > -1, "", "Select an attached unit to detach."))
+        Dim whyDetach As String
+        If car > -1 And SelDetach > -1 Then
+            whyDetach = ""
+        Else
+            whyDetach = "Select an attached unit to detach."
+        End If
+        detachId = AddTextButton("DETACH", 120, "Detach the selected unit", 290, whyDetach)
         closeId = AddTextButton("CLOSE", 100, "Close", W - 120)
     End Sub
 
