@@ -54,12 +54,8 @@ Public Class PopupOfficerWindowClass
                 Else
                     offStfRatio = "-"
                 End If
-                Dim stfTrpRatio As String
-                If need > 0 Then
-                    stfTrpRatio = Format(staff / need, "0.00")
-                Else
-                    stfTrpRatio = "-"
-                End If
+                ' Staff needed 0 counts as 1 in the ratio, as the right side bar takes it.
+                Dim stfTrpRatio As String = Format(staff / Math.Max(1, need), "0.00")
                 Dim rows(,) As String = {
                     {"Staff points", Fig(staff.ToString, known)},
                     {"Staff needed", Fig(need.ToString, known)},

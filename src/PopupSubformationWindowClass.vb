@@ -69,11 +69,11 @@ Public Class PopupSubformationWindowClass
                     {"ZOC pts", t.ZOCPts.ToString}, {"Supply use", t.SupplyUse.ToString}, {"Fuel / move", t.FuelForMove.ToString}}
                 For r As Integer = 0 To rows.GetUpperBound(0)
                     DrawMod.DrawTextColouredBradatro(g, rows(r, 0), game.BradatroFont5, 180, 70 + r * 24, Color.LightGray)
-                    DrawMod.DrawTextColouredBradatro(g, rows(r, 1), game.BradatroFont8b, 290, 70 + r * 24, Color.White)
+                    DrawMod.DrawTextColouredBradatro(g, rows(r, 1), game.BradatroFont8b, 280, 70 + r * 24, Color.White)
                 Next
                 For r As Integer = 0 To rows2.GetUpperBound(0)
-                    DrawMod.DrawTextColouredBradatro(g, rows2(r, 0), game.BradatroFont5, 370, 70 + r * 24, Color.LightGray)
-                    DrawMod.DrawTextColouredBradatro(g, rows2(r, 1), game.BradatroFont8b, 460, 70 + r * 24, Color.White)
+                    DrawMod.DrawTextColouredBradatro(g, rows2(r, 0), game.BradatroFont5, 355, 70 + r * 24, Color.LightGray)
+                    DrawMod.DrawTextColouredBradatro(g, rows2(r, 1), game.BradatroFont8b, 430, 70 + r * 24, Color.White)
                 Next
             End If
         End Using
