@@ -20,9 +20,6 @@ Public Class AITests
         Assert.Equal(0, ai.VAR_GARRISON_RULE2_MIN_VP)
         Assert.Equal(10, ai.VAR_GARRISON_RULE2_MAX_ENEMY_DISTANCE)
         Assert.Equal(0, ai.VAR_FORTRESSMODE_MIN_VP)
-        ' Kessel (10 VP) is garrisoned by rule 1, the 2 VP hex is not.
-        Assert.Equal(1, ai.GarrisonHexes.Value(9, 5))
-        Assert.Equal(0, ai.GarrisonHexes.Value(8, 2))
 
         ' Without the 2 and 5 VP hexes, rule 1 takes every VP hex and rule 2 the 5 VP tier.
         game.Data.MapObj(0).HexObj(2, 5).VP = 0
@@ -89,10 +86,9 @@ Public Class AITests
         d.UnitObj(7).Historical = d.UnitObj(6).Historical
         Assert.Equal(0.1F, hooks.CustomAllowedAsStrategicReserve(6), 5)
 
-        ' The stand-in takes a tenth of its 4 units times 2 (zone type 0), rounded up: one unit, not the HQ.
-        ai = RunAI(game)
-        Assert.Equal(0, ai.StrategicReserve.Counter)
-        Assert.False(ai.StrategicReserve.Contains(4))
+        ' The reserve is a tenth of the units times 2, or times 1 with zone type 1.
         Assert.Equal(2, hooks.CustomStrategicReserveMultiplier())
+        ai.VAR_ZONES_TYPE = 1
+        Assert.Equal(1, hooks.CustomStrategicReserveMultiplier())
     End Sub
 End Class

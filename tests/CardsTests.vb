@@ -75,7 +75,7 @@ Public Class CardsTests
         ClickHex(game, 8, 4)
         Assert.False(game.EditObj.MapPopupMode)
         Assert.Equal(30, game.Data.RegimeObj(0).ResPts)
-        Assert.Equal({1, 2, 4}, game.Data.RegimeObj(0).ActionCard.Take(game.Data.RegimeObj(0).ActionCardCounter + 1).ToArray())
+        Assert.Equal({1, 2, 4}, Upto(game.Data.RegimeObj(0).ActionCard, game.Data.RegimeObj(0).ActionCardCounter))
         Assert.Equal(0, game.Data.MapObj(0).HexObj(9, 4).AreaCode(0))
         Assert.Equal("Air strike on 8,4.", MessageShown(game))
     End Sub
@@ -108,7 +108,7 @@ Public Class CardsTests
         PlayFromView(game, tab, 2)
         ' 5 PP paid, 5 PP from the event.
         Assert.Equal(50, game.Data.RegimeObj(0).ResPts)
-        Assert.Equal({0, 1, 4}, game.Data.RegimeObj(0).ActionCard.Take(3).ToArray())
+        Assert.Equal({0, 1, 4}, Upto(game.Data.RegimeObj(0).ActionCard, 2))
         Assert.Equal("Propaganda raises support at home.", MessageShown(game))
 
         ClickButton(game, TestGame.Win(Of PopupMessageWindowClass)(game), "OK")
@@ -154,7 +154,7 @@ Public Class CardsTests
         Assert.Equal(3, game.EditObj.HandCard)
 
         ClickButton(game, p, "PLAY")
-        Assert.Equal({1}, game.Data.HistoricalUnitObj(0).HandCard.Take(game.Data.HistoricalUnitObj(0).HandCardCounter + 1).ToArray())
+        Assert.Equal({1}, Upto(game.Data.HistoricalUnitObj(0).HandCard, game.Data.HistoricalUnitObj(0).HandCardCounter))
         Assert.Equal("The troops dig in.", MessageShown(game))
     End Sub
 
@@ -178,6 +178,15 @@ Public Class CardsTests
         ClickHex(game, 5, 3, 2)
         Assert.False(game.EditObj.MapPopupMode)
         Assert.Equal(50, game.Data.RegimeObj(0).ResPts)
-        Assert.Equal({3, 1}, game.Data.HistoricalUnitObj(0).HandCard.Take(game.Data.HistoricalUnitObj(0).HandCardCounter + 1).ToArray())
+        Assert.Equal({3, 1}, Upto(game.Data.HistoricalUnitObj(0).HandCard, game.Data.HistoricalUnitObj(0).HandCardCounter))
     End Sub
+
+    ''' <summary>The entries 0 to counter of list.</summary>
+    Private Function Upto(ByVal list As Integer(), ByVal counter As Integer) As Integer()
+        Dim res(counter) As Integer
+        For i As Integer = 0 To counter
+            res(i) = list(i)
+        Next
+        Return res
+    End Function
 End Class

@@ -63,6 +63,39 @@ Public Class CombatTests
         Return game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(CInt(game.Data.RuleVar(485))))
     End Function
 
+    ''' <summary>
+    ''' Side att's troops in battle c (1 attackers, 0 defenders): all, or with killed only those
+    ''' killed (and with captured those captured too).
+    ''' </summary>
+    Private Function Troops(ByVal c As CombatClass, ByVal att As Integer, Optional ByVal killed As Boolean = False, Optional ByVal captured As Boolean = False) As Integer
+        Dim n As Integer = 0
+        For i As Integer = 0 To c.ICounter
+            If c.IList(i).IAttacker = att Then
+                If Not killed Or c.IList(i).IKilled > 0 Or (captured And c.IList(i).ICapitulate) Then n += 1
+            End If
+        Next
+        Return n
+    End Function
+
+    ''' <summary>Index in battle c of side att's first troop of SF type sftype, -1 when there is none.</summary>
+    Private Function FirstTroop(ByVal c As CombatClass, ByVal att As Integer, ByVal sftype As Integer) As Integer
+        For i As Integer = 0 To c.ICounter
+            If c.IList(i).IAttacker = att And c.IList(i).ISFType = sftype Then Return i
+        Next
+        Return -1
+    End Function
+
+    ''' <summary>Qty/Ap/Rdn/Mor of subformations sfs.</summary>
+    Private Function SFState(ByVal game As GameClass, ByVal sfs As Integer()) As String
+        Dim res As String = ""
+        For i As Integer = 0 To sfs.GetUpperBound(0)
+            With game.Data.SFObj(sfs(i))
+                res &= .Qty & "/" & .Ap & "/" & .Rdn & "/" & .Mor & ","
+            End With
+        Next
+        Return res
+    End Function
+
     ' ---- the attack window ----
 
     <Fact>
@@ -87,13 +120,15 @@ Public Class CombatTests
             game.FormRef.Screeny.DoCommands(cs, cs.handleTimer())
         Loop
         Assert.NotNull(cs.preview)
-        Dim icons As New List(Of Integer)
+        Dim attack As Boolean = False
+        Dim defence As Boolean = False
         For i As Integer = 0 To cs.preview.Counter
             Assert.True(cs.preview.Id(i).Contains("#"))
-            If cs.preview.Data2(i) > 0 Then icons.Add(cs.preview.Data1(i))
+            If cs.preview.Data2(i) > 0 And cs.preview.Data1(i) = 26 Then attack = True
+            If cs.preview.Data2(i) > 0 And cs.preview.Data1(i) = 28 Then defence = True
         Next
-        Assert.True(icons.Contains(26))
-        Assert.True(icons.Contains(28))
+        Assert.True(attack)
+        Assert.True(defence)
     End Sub
 
     <Fact>
@@ -103,11 +138,11 @@ Public Class CombatTests
         game.EditObj.TempUnitList = New UnitList
         game.EditObj.TempUnitList.add(2)
         Dim sfs() As Integer = {4, 5, 12, 13}
-        Dim before As String = String.Join(",", sfs.Select(Function(s) game.Data.SFObj(s).Qty & "/" & game.Data.SFObj(s).Ap & "/" & game.Data.SFObj(s).Rdn & "/" & game.Data.SFObj(s).Mor))
+        Dim before As String = SFState(game, sfs)
         Dim rows As Integer = HistoryRows(game).Length
         Dim res As SimpleStringList = game.HandyFunctionsObj.CombatPreviewStats(8, 6)
         Assert.True(res.Counter > -1)
-        Assert.Equal(before, String.Join(",", sfs.Select(Function(s) game.Data.SFObj(s).Qty & "/" & game.Data.SFObj(s).Ap & "/" & game.Data.SFObj(s).Rdn & "/" & game.Data.SFObj(s).Mor)))
+        Assert.Equal(before, SFState(game, sfs))
         Assert.Null(game.TempCombat)
         Assert.Equal(rows, HistoryRows(game).Length)
     End Sub
@@ -135,7 +170,7 @@ Public Class CombatTests
         Assert.Equal(2, c.UList(0).UNr)
         Assert.Equal(1, c.UList(0).Uattacker)
         Assert.Equal(6, c.UList(1).UNr)
-        Assert.Equal(25, c.IList.Count(Function(i) i.IAttacker = 1))
+        Assert.Equal(25, Troops(c, 1))
     End Sub
 
     <Fact>
@@ -216,8 +251,8 @@ Public Class CombatTests
     Public Sub ShotValuesFollowReadinessExperienceAndEntrenchment()
         Dim game As GameClass = TestGame.Start()
         Dim c As CombatClass = Battle(game, 2, 2)
-        Dim a As Integer = Array.FindIndex(c.IList, Function(i) i.IAttacker = 1 And i.ISFType = 2)
-        Dim t As Integer = Array.FindIndex(c.IList, Function(i) i.IAttacker = 0 And i.ISFType = 2)
+        Dim a As Integer = FirstTroop(c, 1, 2)
+        Dim t As Integer = FirstTroop(c, 0, 2)
         Dim av, dv, av2, dv2 As Single
         c.IList(a).IRdn = 100 : c.IList(a).IXp = 0 : c.IList(t).IEntrench = 0
         c.ShotValues(a, t, False, False, av, dv, "")
@@ -260,8 +295,8 @@ Public Class CombatTests
         Assert.Equal(3, c.CombatType)
         Assert.Equal(3, RunOut(c))
         Assert.Equal(3, c.CombatRound)
-        Assert.False(c.IList.Any(Function(i) i.IAttacker = 1 And i.IKilled > 0))
-        Assert.True(c.IList.Any(Function(i) i.IAttacker = 0 And i.IKilled > 0))
+        Assert.Equal(0, Troops(c, 1, True))
+        Assert.True(Troops(c, 0, True) > 0)
     End Sub
 
     <Fact>
@@ -288,8 +323,8 @@ Public Class CombatTests
         game.Data.UnitObj(6).SODefendPercent = 1
         Dim c As CombatClass = Battle(game, 2, 2)
         Assert.Equal(1, RunOut(c))
-        Dim lostAtt As Integer = c.IList.Count(Function(i) i.IAttacker = 1 And (i.IKilled > 0 Or i.ICapitulate))
-        Dim lostDef As Integer = c.IList.Count(Function(i) i.IAttacker = 0 And (i.IKilled > 0 Or i.ICapitulate))
+        Dim lostAtt As Integer = Troops(c, 1, True, True)
+        Dim lostDef As Integer = Troops(c, 0, True, True)
         Dim rows As Integer = HistoryRows(game).Length
         c.EndBattle()
 

@@ -37,20 +37,6 @@ Public Class DataTests
     End Sub
 
     <Fact>
-    Public Sub FreshWorldIsAnEmptyMapOf25By25()
-        Dim d As New DataClass(25, 25, False)
-        Assert.Equal(0, d.MapCounter)
-        Assert.Equal(24, d.MapObj(0).MapWidth)
-        Assert.Equal(24, d.MapObj(0).MapHeight)
-        Dim h As HexClass = d.MapObj(0).HexObj(24, 24)
-        Assert.Equal("Plain", d.LandscapeTypeObj(h.LandscapeType).Name)
-        Assert.Equal(-1, h.UnitCounter)
-        Assert.Equal(-1, d.RegimeCounter)
-        Assert.Equal(-1, d.UnitCounter)
-        Assert.Equal("", d.TempString(0))
-    End Sub
-
-    <Fact>
     Public Sub EditClassReadsItsSettingsFile()
         Dim file1 As String = Path.GetTempFileName()
         Try

@@ -8,7 +8,9 @@ Public Class FrameworkTests
         Dim idb As Integer = w.AddSubPart(b, 100, 0, 100, 100, 1)
         Dim idc As Integer = w.AddSubPart(c, 200, 0, 100, 100, 1)
         Assert.Equal(-1, Array.IndexOf({ida, idb, idc}, 0))
-        Assert.Equal(3, {ida, idb, idc}.Distinct().Count())
+        Assert.NotEqual(ida, idb)
+        Assert.NotEqual(idb, idc)
+        Assert.NotEqual(ida, idc)
 
         w.RemoveSubPart(idb)
         Assert.Equal(1, w.SubPartCounter)

@@ -6,7 +6,7 @@ Public Class ListItemTests
             New ListItem(2, "Alpha", "", "Charlie"),
             New ListItem(3, "Mike", "", "ALPHA")}
         items.Sort(New SortListArray(True))
-        Assert.Equal({3, 1, 2}, items.Cast(Of ListItem).Select(Function(i) i.ID).ToArray())
+        Assert.Equal({3, 1, 2}, Ids(items))
     End Sub
 
     <Fact>
@@ -16,6 +16,14 @@ Public Class ListItemTests
             New ListItem(2, "Charlie", "", "a"),
             New ListItem(3, "Bravo")}
         items.Sort(New SortListArray(False))
-        Assert.Equal({2, 3, 1}, items.Cast(Of ListItem).Select(Function(i) i.ID).ToArray())
+        Assert.Equal({2, 3, 1}, Ids(items))
     End Sub
+
+    Private Function Ids(ByVal items As ArrayList) As Integer()
+        Dim res(items.Count - 1) As Integer
+        For i As Integer = 0 To items.Count - 1
+            res(i) = CType(items(i), ListItem).ID
+        Next
+        Return res
+    End Function
 End Class

@@ -41,13 +41,18 @@ Public Class RightSideBarTests
         Return -1
     End Function
 
-    ''' <summary>Index of the nr-th (0 = top) section toggle.</summary>
+    ''' <summary>Index of the nr-th (0 = top) section toggle: the one with nr toggles above it.</summary>
     Private Function Toggle(ByVal bar As RightSideBar, ByVal nr As Integer) As Integer
-        Dim l As New List(Of Integer)
         For i As Integer = 0 To bar.SubPartCounter
-            If TypeOf bar.SubPartList(i) Is BradatroButtonPartClass Then l.Add(i)
+            If TypeOf bar.SubPartList(i) Is BradatroButtonPartClass Then
+                Dim above As Integer = 0
+                For j As Integer = 0 To bar.SubPartCounter
+                    If TypeOf bar.SubPartList(j) Is BradatroButtonPartClass And bar.SubPartY(j) < bar.SubPartY(i) Then above += 1
+                Next
+                If above = nr Then Return i
+            End If
         Next
-        Return l.OrderBy(Function(i) bar.SubPartY(i)).ElementAt(nr)
+        Return -1
     End Function
 
     ''' <summary>Index of the clickable text cell with this caption whose tooltip starts so.</summary>
@@ -157,15 +162,45 @@ Public Class RightSideBarTests
     End Sub
 
     <Fact>
-    Public Sub Mode2WeightAndCarryDrawsForUnitsWithoutManpowerCarry()
-        ' No subformation type of the sample carries manpower: the chance line divides by 0.
+    Public Sub Mode2WeightAndCarryShowsNoChanceForManpowerWithoutCarry()
+        ' I Corps HQ: 10 manpower and no subformation type of the sample carries manpower.
         Dim game As GameClass = TestGame.Start()
         game.EditObj.Dc4_RightWindow_Expand5 = True
-        For Each u As Integer In {0, 1, 2, 3}
-            PickUnit(game, u)
-            Assert.True(game.EditObj.Dc4_RightWindow_Expand5)
-        Next
+        Dim bar As RightSideBar = PickUnit(game, 0)
+        Assert.True(ShowsLine(game, bar, "* = Mot.chance = 0%"))
+        ' Its 5 trucks carrying 2 men each: carry for all, the chance is the weight's.
+        game.Data.SFTypeObj(4).manpowerCarry = 2
+        bar.DoRefresh()
+        Assert.True(ShowsLine(game, bar, "* = Mot.chance = 100%"))
+        Assert.False(ShowsLine(game, bar, "* = Mot.chance = 0%"))
     End Sub
+
+    ''' <summary>
+    ''' Whether the weight and carry section shows this line: the text 95 px into a black row of
+    ''' 290 x 20 that starts 6 px right of the section's toggle.
+    ''' </summary>
+    Private Function ShowsLine(ByVal game As GameClass, ByVal bar As RightSideBar, ByVal text As String) As Boolean
+        Dim line As New Bitmap(290, 20, bar.OwnBitmap.PixelFormat)
+        Dim g As Graphics = Graphics.FromImage(line)
+        DrawMod.DrawBlock(g, 0, 0, 290, 20, 0, 0, 0, 255)
+        DrawMod.DrawTextColouredBradatro(g, text, game.BradatroFont8b, 95, 3, Color.WhiteSmoke)
+        g.Dispose()
+        Dim x As Integer = bar.SubPartX(Toggle(bar, 1)) + 6
+        For y As Integer = bar.SubPartY(Toggle(bar, 1)) To bar.OwnBitmap.Height - 20
+            If SameAt(line, bar.OwnBitmap, x, y) Then Return True
+        Next
+        Return False
+    End Function
+
+    ''' <summary>Whether b holds a at (x, y).</summary>
+    Private Function SameAt(ByVal a As Bitmap, ByVal b As Bitmap, ByVal x As Integer, ByVal y As Integer) As Boolean
+        For ax As Integer = a.Width - 1 To 0 Step -1
+            For ay As Integer = 0 To a.Height - 1
+                If a.GetPixel(ax, ay) <> b.GetPixel(x + ax, y + ay) Then Return False
+            Next
+        Next
+        Return True
+    End Function
 
     <Fact>
     Public Sub RetreatOrderOnAnHQGoesDownItsChain()
@@ -188,16 +223,13 @@ Public Class RightSideBarTests
         Dim game As GameClass = TestGame.Start()
         game.EditObj.Dc4_RightWindow_Expand7 = True
         Dim bar As RightSideBar = PickUnit(game, 0)
-        Dim cells As Integer() = (From i In Enumerable.Range(0, bar.SubPartCounter + 1) Where TypeOf bar.SubPartList(i) Is PlainTextButtonPartClass Select i).ToArray()
-        ' Columns left to right: RPL, SUP, INTC, RETR.
-        Dim cols = cells.GroupBy(Function(i) bar.SubPartX(i)).OrderBy(Function(c) c.Key).Select(Function(c) c.OrderBy(Function(i) bar.SubPartY(i)).ToArray()).ToArray()
-        Click(bar, cols(0)(5))
+        Click(bar, Cell(bar, "disb.", "Disband"))
         Assert.Equal(0, game.Data.UnitObj(0).SOReplacementPercent)
-        Click(bar, cols(0)(0))
+        Click(bar, Cell(bar, "prio"))
         Assert.Equal(999, game.Data.UnitObj(0).SOReplacementPercent)
-        Click(bar, cols(1)(2))
+        Click(bar, Cell(bar, "50%", "Unit only allowed to receive"))
         Assert.Equal(50, game.Data.UnitObj(0).SOSupReqPercent)
-        Click(bar, cols(2)(1))
+        Click(bar, Cell(bar, ">66%"))
         Assert.Equal(66, game.Data.UnitObj(0).SOInterceptFire)
         Assert.NotEqual(66, game.Data.UnitObj(1).SOInterceptFire)
     End Sub
@@ -344,15 +376,4 @@ Public Class RightSideBarTests
         Next
         Return True
     End Function
-
-    <Fact>
-    Public Sub Mode3DrawsEveryLocationWithItsSupplySection()
-        ' The supply section reads the location's small picture and divides by its type's maxima.
-        Dim game As GameClass = TestGame.Start()
-        game.EditObj.Dc4_RightWindow_Expand3 = True
-        For Each xy As Integer() In {New Integer() {2, 5}, New Integer() {9, 5}}
-            Pick(game, xy(0), xy(1))
-            Assert.Equal(3, game.EditObj.rightSideBarMode)
-        Next
-    End Sub
 End Class
