@@ -132,6 +132,55 @@ Public Class CombatTests
     End Sub
 
     <Fact>
+    Public Sub AttackWindowCountsTheDefendersStackPointsWithFogOfWarOff()
+        Dim game As GameClass = TestGame.Start()
+        game.Data.FOWOn = False
+        Dim cs As CombatSelectWindowClass = OpenAttack(game, "Attack")
+        ' Unit 6 on (8,6): 20 tanks and 5 rifles; with frontage 2 and 1, or 1 and 5, both 45 stack
+        ' points, so the window looks the same; with 1 and 6 (50) it shows another figure.
+        Dim at45 As Byte() = Pixels(cs)
+        game.Data.SFTypeObj(2).Frontage = 1
+        game.Data.SFTypeObj(1).Frontage = 5
+        Assert.Equal(at45, Pixels(cs))
+        game.Data.SFTypeObj(1).Frontage = 6
+        Assert.NotEqual(at45, Pixels(cs))
+    End Sub
+
+    ''' <summary>The attack window drawn anew (no odds preview), as bytes.</summary>
+    Private Function Pixels(ByVal cs As CombatSelectWindowClass) As Byte()
+        cs.View(False)
+        Dim b As Bitmap = cs.OwnBitmap
+        Dim d As Imaging.BitmapData = b.LockBits(New Rectangle(0, 0, b.Width, b.Height), Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
+        Dim bytes(d.Stride * d.Height - 1) As Byte
+        Runtime.InteropServices.Marshal.Copy(d.Scan0, bytes, 0, bytes.Length)
+        b.UnlockBits(d)
+        Return bytes
+    End Function
+
+    ' The defence strength (icon 28) of the odds preview of unit 2 attacking (8,6).
+    Private Function DefenceOdds(ByVal game As GameClass) As Integer
+        game.EditObj.OrderType = 2
+        game.EditObj.TempUnitList = New UnitList
+        game.EditObj.TempUnitList.add(2)
+        Dim res As SimpleStringList = game.HandyFunctionsObj.CombatPreviewStats(8, 6)
+        For i As Integer = 0 To res.Counter
+            If res.Data1(i) = 28 Then Return res.Data2(i)
+        Next
+        Return -1
+    End Function
+
+    <Fact>
+    Public Sub DefenderOnHillsGetsTheTerrainBonusInTheOdds()
+        Dim game As GameClass = TestGame.Start()
+        Dim plain As Integer = DefenceOdds(game)
+        game.Data.MapObj(0).HexObj(8, 6).LandscapeType = 2
+        ' Hills add 50 entrenchment (up to 150) to the defenders' 10.
+        Dim c As CombatClass = Battle(game, 2, 2)
+        Assert.Equal(60, c.IList(FirstTroop(c, 0, 2)).IEntrench)
+        Assert.True(DefenceOdds(game) > plain)
+    End Sub
+
+    <Fact>
     Public Sub OddsPreviewChangesNoGameData()
         Dim game As GameClass = TestGame.Start()
         game.EditObj.OrderType = 2

@@ -50,6 +50,39 @@ Public Class MapTests
         Assert.Equal(0, game.EditObj.UnitSelected)
     End Sub
 
+    ' Puts units 1 and 3 onto the HQ's hex (3,4), behind it: its unit list reads 0, 1, 3.
+    Private Sub StackOnTheHQ(ByVal game As GameClass)
+        For Each u As Integer In {1, 3}
+            game.Data.MapObj(0).HexObj(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y).RemoveUnitList(u)
+            game.Data.UnitObj(u).X = 3
+            game.Data.UnitObj(u).Y = 4
+            game.Data.MapObj(0).HexObj(3, 4).AddUnitList(u)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RightClickOnAStackBringsTheNextUnitToTheTopAndSelectsIt()
+        Dim game As GameClass = TestGame.Start()
+        Dim map As MapWindowClass2 = TestGame.Win(Of MapWindowClass2)(game)
+        StackOnTheHQ(game)
+        Dim p As Point = HexCentre(game, 3, 4)
+        TestGame.Click(game, map, p.X, p.Y, 2)
+        Assert.Equal(3, game.Data.MapObj(0).HexObj(3, 4).UnitList(0))
+        Assert.Equal(3, game.CustomBitmapObj.TopVisibleUnit(3, 4, 0))
+        Assert.Equal(3, game.EditObj.UnitSelected)
+        Assert.Equal(2, game.EditObj.rightSideBarMode)
+
+        ' The bottom bar's jump to the HQ rotates the HQ back on top: the map shows what is selected.
+        TestGame.ClickArea(game, TestGame.Win(Of PlayExtraWindowClass2)(game), 1)
+        Assert.Equal(0, game.EditObj.UnitSelected)
+        Assert.Equal(0, game.CustomBitmapObj.TopVisibleUnit(3, 4, 0))
+
+        ' A right click on a lone unit changes nothing.
+        p = HexCentre(game, 7, 5)
+        TestGame.Click(game, map, p.X, p.Y, 2)
+        Assert.Equal(0, game.EditObj.UnitSelected)
+    End Sub
+
     <Fact>
     Public Sub ClickOnAnEmptyHexSelectsTheHex()
         Dim game As GameClass = TestGame.Start()

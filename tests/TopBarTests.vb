@@ -171,6 +171,10 @@ Public Class TopBarTests
 
         Key(game, 72)
         Assert.Equal(OrderEnum.StartingUp, game.EditObj.OrderType)
+        ' Escape, through the screen's key routing, leaves history as MAP does.
+        game.FormRef.Screeny.HandleKeyPress(Keys.Escape)
+        Assert.Equal(OrderEnum.Nothing, game.EditObj.OrderType)
+        Assert.True(EndTurnPart(TopBarTests.Bar(game)) > -1)
     End Sub
 
     <Fact>
