@@ -22,9 +22,8 @@ Public Module BitmapStore
     Private SpriteWidth(0) As Integer
     Private SpriteHeight(0) As Integer
     Private SpriteStyle(0) As Integer
-    ' The bitmaps made so far, each under its key (id and variant); CacheCounter is the last index.
+    ' The bitmaps made so far, at index id * 3 + variant + 1; CacheCounter is the last index.
     Private CacheCounter As Integer = -1
-    Private CacheKey(0) As Long
     Private Cache(0) As Bitmap
     Private CacheLock As New Object
 
@@ -43,21 +42,23 @@ Public Module BitmapStore
     Public Function GetBitmap(ByVal id As Integer, Optional ByVal tvariant As Integer = 0) As Bitmap
         If tvariant > 1 Then tvariant = 1
         If tvariant < -1 Then tvariant = -1
-        Dim key As Long = CLng(id) * 4 + tvariant + 1
-        Dim bmp As Bitmap = Nothing
+        ' A negative id is unregistered like id 0: the same blank.
+        If id < 0 Then id = 0
+        Dim key As Integer = id * 3 + tvariant + 1
+        Dim bmp As Bitmap
         SyncLock CacheLock
-            For i As Integer = 0 To CacheCounter
-                If CacheKey(i) = key Then Return Cache(i)
-            Next
-            Dim size As Size = SpriteSize(id, tvariant)
-            Dim style As Integer = StyleTransparent
-            If id > 0 And id <= SpriteCounter Then style = SpriteStyle(id)
-            bmp = MakePlaceholder(size.Width, size.Height, style)
-            CacheCounter += 1
-            ReDim Preserve CacheKey(CacheCounter)
-            ReDim Preserve Cache(CacheCounter)
-            CacheKey(CacheCounter) = key
-            Cache(CacheCounter) = bmp
+            If key > CacheCounter Then
+                CacheCounter = key
+                ReDim Preserve Cache(CacheCounter)
+            End If
+            bmp = Cache(key)
+            If bmp Is Nothing Then
+                Dim size As Size = SpriteSize(id, tvariant)
+                Dim style As Integer = StyleTransparent
+                If id > 0 And id <= SpriteCounter Then style = SpriteStyle(id)
+                bmp = MakePlaceholder(size.Width, size.Height, style)
+                Cache(key) = bmp
+            End If
         End SyncLock
         Return bmp
     End Function
