@@ -528,6 +528,14 @@ Public Class CombatResultWindowClass2
         TotalPowerPointsRetr(1) = 0
         TotalPowerPointsKeep(0) = 0
         TotalPowerPointsKeep(1) = 0
+        If game.TempCombat.CombatRound = 0 Then
+            For i = 0 To 1
+                StartRdn(i) = 0
+                StartXp(i) = 0
+                StartMor(i) = 0
+                StartEntr(i) = 0
+            Next
+        End If
 
         For i = 0 To game.TempCombat.ICounter
             LineSfType = game.TempCombat.IList(i).IAttacker
@@ -1354,12 +1362,12 @@ Public Class CombatResultWindowClass2
                     blah = blah & blah2 & Space(j)
                     'calculate miapowretr
                     Dim attMiaPowRetr As Integer = 0
-                    ' For Product 6, estimated defender strength not matched by seen lines is
+                    ' For Product 6, estimated attacker strength not matched by seen lines is
                     ' added to initial, front and alive. The estimates read here are the
-                    ' defender's (index 0).
+                    ' attacker's (index 1).
                     If game.Data.Product = 6 Then
-                        If SfTypeQtyEstimated(i, 0) > SfTypeQtyFront(i, 0) + SfTypeQtyKIA(i, 0) + SfTypeQtyRetr(i, 0) Then
-                            attMiaPowRetr = SfTypeQtyEstimated(i, 0) - (SfTypeQtyFront(i, 0) + SfTypeQtyKIA(i, 0) + SfTypeQtyRetr(i, 0))
+                        If SfTypeQtyEstimated(i, 1) > SfTypeQtyFront(i, 1) + SfTypeQtyKIA(i, 1) + SfTypeQtyRetr(i, 1) Then
+                            attMiaPowRetr = SfTypeQtyEstimated(i, 1) - (SfTypeQtyFront(i, 1) + SfTypeQtyKIA(i, 1) + SfTypeQtyRetr(i, 1))
                         End If
                     End If
                     blah2 = Trim(Str(X * (attMiaPowRetr + SfTypeQtyFront(i, 1) + SfTypeQtyKIA(i, 1) + SfTypeQtyRetr(i, 1)))) 'initial
@@ -1802,6 +1810,7 @@ Public Class CombatResultWindowClass2
         If blah2.Length > 1 Then
             TAid = AddSubPart(New TextAreaClass2(game, 290, 3, game.BradatroFont5, blah2, 15, OwnBitmap, 696, 0, False, False, 0, False, 0, 0, 0, 0, True, False, False, True, False), 696, 0, 290, 60, 0)
         End If
+        rg.Dispose()
 
 
     End Sub

@@ -261,6 +261,10 @@ Public Class CombatTests
         game.EditObj.TargetMap = 0
         game.FormRef.Screeny.StartBattle()
         Dim cr As CombatResultWindowClass2 = TestGame.Win(Of CombatResultWindowClass2)(game)
+        ' A redraw before the first round, as after a card popup, keeps the starting averages.
+        Dim rdn As Integer = game.EditObj.StartRdn(1)
+        cr.PopUpRefresh()
+        Assert.Equal(rdn, game.EditObj.StartRdn(1))
 
         TestGame.ClickPart(game, cr, "Click to initiate next Combat Round.", True)
         Assert.Equal(1, game.TempCombat.CombatRound)
