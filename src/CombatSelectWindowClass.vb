@@ -41,6 +41,7 @@ Public Class CombatSelectWindowClass
     Private rlistid As Integer
     Private rlist2id As Integer
     Private oddsThread As System.Threading.Thread
+    Private oddsLock As New Object
     ''' <summary>
     ''' Set while preview is swapped or read. Waiters spin in 1 ms sleeps until it clears.
     ''' </summary>
@@ -311,10 +312,12 @@ Public Class CombatSelectWindowClass
     Public Sub Go()
         previewTemp = game.HandyFunctionsObj.CombatPreviewStats(game.SelectX, game.SelectY)
 
-        Do While oddsThreadBlock
-            System.Threading.Thread.Sleep(1)
-        Loop
-        oddsThreadBlock = True
+        SyncLock oddsLock
+            Do While oddsThreadBlock
+                System.Threading.Thread.Sleep(1)
+            Loop
+            oddsThreadBlock = True
+        End SyncLock
         preview = previewTemp.Clone
         DrawMod.TGame.EditObj.OddsCalcFinished = True
         DrawMod.TGame.EditObj.OddsCalcStarted = False
@@ -641,6 +644,7 @@ Public Class CombatSelectWindowClass
         startY = 534
         ' A SelectX of -1 means there is no target hex; exit before indexing the map.
         If game.SelectX = -1 Then
+            g.Dispose()
             Exit Sub
         End If
         defTerrainType = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).LandscapeType
@@ -769,6 +773,7 @@ Public Class CombatSelectWindowClass
         startX = 64
         startY = 30
         If game.SelectX = -1 Then
+            g.Dispose()
             Exit Sub
         End If
 
@@ -868,11 +873,13 @@ Public Class CombatSelectWindowClass
 
         'PREVIEW ODDS CODE
 
-        Do While oddsThreadBlock
-            System.Threading.Thread.Sleep(1)
-        Loop
+        SyncLock oddsLock
+            Do While oddsThreadBlock
+                System.Threading.Thread.Sleep(1)
+            Loop
 
-        oddsThreadBlock = True
+            oddsThreadBlock = True
+        End SyncLock
 
         x = 0
         value = 0
@@ -1117,6 +1124,7 @@ Public Class CombatSelectWindowClass
         startX = 64
         startY = 534
         If game.SelectX = -1 Then
+            g.Dispose()
             Exit Sub
         End If
 
@@ -1422,7 +1430,7 @@ Public Class CombatSelectWindowClass
 
         End If
 
-        If tempunitr2(i) = 0 And canSeeAny = True Then
+        If canSeeAny = True Then
             tempUnitList.add("Stack Points", -1, Trim(Str(sumFrontage)) & " / " & Trim(Str(h)), "? / " & Trim(Str(dist)))
         Else
 
@@ -1475,6 +1483,7 @@ Public Class CombatSelectWindowClass
         switchId = AddSubPart(New TextButtonPartClass("Switch", 160, "Switch between Regular Attack and Ranged Attack preperation", OwnBitmap, 450, 112, , False, 65, 13, game.marcFont4, , , ""), 450, 112, 160, 65, 1)
 
         mapButId = AddSubPart(New TextButtonPartClass("Map", 80, "Select elgible Units on the Map instead.", OwnBitmap, 450, 182, , False, 55, 13, game.marcFont4, , , ""), 450, 182, 80, 55, 1)
+        g.Dispose()
 
 
     End Sub
@@ -1762,6 +1771,7 @@ Public Class CombatSelectWindowClass
 
                         ' Switch toggles only between order types 2 and 11. Setup rebuilds EL and
                         ' drops chosen units that are no longer eligible.
+                        BreakOff()
                         If game.EditObj.OrderType = 2 Then
                             game.EditObj.OrderType = 11
                         ElseIf game.EditObj.OrderType = 11 Then
