@@ -121,18 +121,20 @@ Partial Public Class CustomBitmapClass
                 ' Values are capped at four digits so they fit on the counter.
                 If force > 9999 Then force = 9999
                 col = force
-                sz1 = g2.MeasureString(Trim(Str(col)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel))
+                Dim fnt As Font = New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel)
+                sz1 = g2.MeasureString(Trim(Str(col)), fnt)
                 ' Centres the text on x=18; a width of 20 starts it at 8.
                 arraysize = 18 - sz1.Width / 2
 
 
                 ' Four one-pixel offsets draw the outline, then the last call fills in the faction
                 ' colour.
-                DrawTextColoured(g2, Trim(Str(col)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), arraysize - 1, 23, Color.FromArgb(255, x, z, y))
-                DrawTextColoured(g2, Trim(Str(col)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), arraysize + 1, 23, Color.FromArgb(255, x, z, y))
-                DrawTextColoured(g2, Trim(Str(col)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), arraysize, 22, Color.FromArgb(255, x, z, y))
-                DrawTextColoured(g2, Trim(Str(col)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), arraysize, 24, Color.FromArgb(255, x, z, y))
-                DrawTextColoured(g2, Trim(Str(col)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), arraysize, 23, Color.FromArgb(255, xlen, ylen, OffsetX))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize - 1, 23, Color.FromArgb(255, x, z, y))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize + 1, 23, Color.FromArgb(255, x, z, y))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize, 22, Color.FromArgb(255, x, z, y))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize, 24, Color.FromArgb(255, x, z, y))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize, 23, Color.FromArgb(255, xlen, ylen, OffsetX))
+                fnt.Dispose()
             End If
 
 
@@ -159,6 +161,8 @@ Partial Public Class CustomBitmapClass
                 OffsetX = 255
             End If
         End If
+
+        g2.Dispose()
 
         Return tmpbmp2
     End Function
