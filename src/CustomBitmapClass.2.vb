@@ -364,7 +364,7 @@ Partial Public Class CustomBitmapClass
                                 If n.lineHeightLevel(1) = neighbourhm(i).lineHeightLevel(1) And neighbourhm(i).lineHeightLevel(1) >= 1 AndAlso game.Data.MapObj(0).HexObj(cx, cy).RiverType(i - 1) = -1 Then  'both have middle height, do we have river ?
                                     DoRiverTriangles = False
                                 End If
-                                If n.lineHeightLevel(1) = neighbourhm(q).lineHeightLevel(1) And neighbourhm(q).lineHeightLevel(1) >= 1 AndAlso game.Data.MapObj(0).HexObj(cx, cy).RiverType(i - 1) = -1 Then  'both have middle height, do we have river ?
+                                If n.lineHeightLevel(1) = neighbourhm(q).lineHeightLevel(1) And neighbourhm(q).lineHeightLevel(1) >= 1 AndAlso game.Data.MapObj(0).HexObj(cx, cy).RiverType(q - 1) = -1 Then  'both have middle height, do we have river ?
                                     DoRiverTriangles = False
                                 End If
                                 If n.lineHeightLevel(1) = neighbourhm(i).lineHeightLevel(2) And neighbourhm(i).lineHeightLevel(2) >= 1 AndAlso (game.Data.MapObj(0).HexObj(cx, cy).RiverType(i - 1) = -1 And game.Data.MapObj(0).HexObj(cx, cy).RiverType(q - 1) = -1) Then  'both have middle height, do we have river ?
