@@ -161,9 +161,10 @@ Partial Public Class CustomBitmapClass
 				End If
 			End If
 		End If
-		' Alternate picture for regimes that use them, when a card has one. This pass does not set
+		' Alternate picture for regimes that use them, when a card has one. This pass sets
 		' drawn.
 		If game.Data.Round > 0 AndAlso (drawn = False And game.Data.ActionCardObj(nr).AlternateEventPicNr > -1 And game.Data.RegimeObj(regnr).UseAlternateActionCardPics = True) Then
+			drawn = True
 			If size = 1 Then
 				pic2 = BitmapStore.GetBitmap(game.Data.EventPicNr(game.Data.ActionCardObj(nr).AlternateEventPicNr), 0)
 				DrawMod.DrawScaled(g2, pic2, 8, 37, 165, 76, False)
@@ -397,7 +398,11 @@ Partial Public Class CustomBitmapClass
                     temptext = game.Data.ActionCardObj(nr).HisVarCostQty.ToString()
                 End If
 			End If
-            xsize = g2.MeasureString(temptext, game.BradatroFont10)
+            If game.Data.Product < 6 Then
+                xsize = g2.MeasureString(temptext, game.BradatroFont10)
+            Else
+                xsize = g2.MeasureString(temptext, game.BradatroFont11b)
+            End If
             ' This centres the cost on x = 50.
             resize = CInt(39 + (11 - (xsize.Width / 2)))
             If game.Data.Product < 6 Then
