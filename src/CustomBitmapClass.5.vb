@@ -285,8 +285,8 @@ Partial Public Class CustomBitmapClass
             ' The title is cut one character at a time until it fits 160 pixels, and "..." is
             ' added only if something was removed.
             While (SizeF.Width > 160)
-                SizeF = g.MeasureString(NewText, game.BradatroFont16)
                 NewText = Left(NewText, Len(NewText) - 1)
+                SizeF = g.MeasureString(NewText, game.BradatroFont16)
                 Flag = 1
             End While
             If Flag = 1 Then
@@ -365,6 +365,10 @@ Partial Public Class CustomBitmapClass
 
             TempBM = TAObj.Paint
             DrawMod.DrawSimple(g, TempBM, -17, 196 + CInt((56 - HeightUsed) / 2))
+            TAObj.Dispose()
+            TAObj = Nothing
+            TempBM.Dispose()
+            TempBM = Nothing
 
         ElseIf size = 2 Then
 
@@ -486,6 +490,10 @@ Partial Public Class CustomBitmapClass
                                        True)
             TempBM = TAobj.Paint
             DrawMod.DrawSimple(g, TempBM, -22, 99 + CInt((45 - Heightused) / 2))
+            TAobj.Dispose()
+            TAobj = Nothing
+            TempBM.Dispose()
+            TempBM = Nothing
 
             ' The shading is drawn last so it darkens the art, frame and text alike. It covers
             ' 100x145, not the full 105x147.
