@@ -386,6 +386,7 @@ Partial Public Class CustomBitmapClass
 
                 If Not game.Data.UnitObj(nr).IsHQ Then
                     'select symbolgroup, then symbol
+                    BestOf = -1
 
                     For x = 0 To game.Data.UnitObj(nr).SFCount
                         k = game.Data.UnitObj(nr).SFList(x)
@@ -868,7 +869,8 @@ Partial Public Class CustomBitmapClass
         End If
 
         If IsNothing(toG) Then
-            Return tmpbmp2
+            g2.Dispose()
+            Return tmpbmp2b
         Else
             Return tmpbmp
         End If
