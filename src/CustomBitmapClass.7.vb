@@ -79,7 +79,8 @@ Partial Public Class CustomBitmapClass
         If game.Data.RuleVar(344) = 0 AndAlso game.EditObj.HideUnit = 2 Then game.EditObj.HideUnit = 1
 
         ' g2 is not a local. After this call it keeps pointing at whichever target was chosen
-        ' here, and any SmoothingMode set below stays on it.
+        ' here; an internal target is disposed before returning. Any SmoothingMode set below
+        ' stays on a caller's target.
         If Not IsNothing(toG) Then
             'if ToG is defined use it as graphic instead of tmpbmp2
             g2 = toG
@@ -764,7 +765,7 @@ Partial Public Class CustomBitmapClass
         ' power keeps the strength for the power bar, because CouRes is reused below for the
         ' stockpile and supply percentages.
         power = CouRes
-        If OverruleHis > -1 Then
+        If OverruleHis > -1 And OverruleRegime > -1 Then
             er = game.Data.RegimeObj(OverruleRegime).Red2
             eg = game.Data.RegimeObj(OverruleRegime).Green2
             eb = game.Data.RegimeObj(OverruleRegime).Blue2
@@ -915,9 +916,9 @@ Partial Public Class CustomBitmapClass
                                 End If
                                 If canmove = True Or OverruleHis > -1 Or game.EditObj.PrefMinimalistCounter = True Then
                                     If game.EditObj.PrefMinimalistCounter = False And game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove Or game.Data.UnitObj(nr).DidAttack) Then
-                                        DrawTextColouredBradatroCounter(g2, Trim(s), stdFont1, tx + currentWidth, ty + 2, Color.FromArgb(255, er, eg, eb), False)
-                                    Else
                                         DrawTextColouredBradatroCounter(g2, Trim(s), stdFont1, tx + currentWidth, ty + 2, Color.FromArgb(255, er / 1.2, eg / 1.2, eb / 1.2), False)
+                                    Else
+                                        DrawTextColouredBradatroCounter(g2, Trim(s), stdFont1, tx + currentWidth, ty + 2, Color.FromArgb(255, er, eg, eb), False)
                                     End If
                                 Else
                                     DrawTextColouredBradatroCounter(g2, Trim(s), stdFont1, tx + currentWidth, ty + 2, Color.FromArgb(128, er, eg, eb), False)
@@ -988,7 +989,7 @@ Partial Public Class CustomBitmapClass
                             ' Under RuleVar(999) in mode 1, strength is right-aligned to x 70 next
                             ' to an 18x18 crop of the historical small picture at tx+21. In
                             ' minimalist mode nothing is drawn here.
-                            If game.Data.RuleVar(999) = 1 And game.EditObj.HideUnit = 1 And game.Data.UnitObj(nr).IsHQ = False Then
+                            If game.Data.RuleVar(999) = 1 And game.EditObj.HideUnit = 1 And game.Data.UnitObj(nr).IsHQ = False AndAlso game.Data.UnitObj(nr).Historical > -1 Then
                                 If game.EditObj.PrefMinimalistCounter = False Then
                                     s = Trim(Str(CouRes))
                                     s3 = g2.MeasureString(s, stdFont1)
@@ -1132,6 +1133,7 @@ Partial Public Class CustomBitmapClass
 
                     ' A start power of 0 is replaced by current power, so the bar shows as full.
                     If maxcr = 0 Then maxcr = currentcr
+                    If maxcr = 0 Then maxcr = 1
 
                     percent2 = Int(currentcr / maxcr * 100)
 
@@ -1353,7 +1355,8 @@ Partial Public Class CustomBitmapClass
 
         ' With toG supplied the drawing exists only on toG. tmpbmp3 is never assigned here, so
         ' that path returns Nothing.
-        If IsNothing(toG) Then Return tmpbmp2 Else Return tmpbmp3
+        If IsNothing(toG) Then g2.Dispose()
+        If IsNothing(toG) Then Return tmpbmp2b Else Return tmpbmp3
 
     End Function
 
