@@ -368,6 +368,7 @@ Partial Public Class CustomBitmapClass
         If OverruleHis = -1 And overruleSfType = -1 Then
             s = -1
             ar = -1
+            as2 = -1
             fr = 255
             fc = 255
             ja = 255
@@ -901,6 +902,7 @@ Partial Public Class CustomBitmapClass
                 End If
 
                 If IsNothing(toG) Then
+                    g2.Dispose()
                     If useZoom = 1 Then
                         Return tmpbmp2b
                     Else
@@ -1041,6 +1043,7 @@ Partial Public Class CustomBitmapClass
         ' never drawn for it.
         If OverruleHis > -1 Or overruleSfType > -1 Then
             If IsNothing(toG) Then
+                g2.Dispose()
                 If useZoom = 1 Then
                     Return tmpbmp2b
                 Else
@@ -1352,6 +1355,7 @@ Partial Public Class CustomBitmapClass
         ' With a caller's Graphics the function returns Nothing. Otherwise it returns the shared
         ' cached bitmap for the zoom.
         If IsNothing(toG) Then
+            g2.Dispose()
             If useZoom = 1 Then
                 Return tmpbmp2b
             Else
