@@ -323,7 +323,7 @@ Partial Public Class CustomBitmapClass
                 ' attacking.
                 If game.Data.UnitObj(nr).tempCanAttack = True And attacking = False And ShowAttacker = True Then
                     DrawMod.DrawRectangle(g2, tx, ty, 37, 37, 255, 255, 0, 255, 1)
-                    DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 255, 0, 0, 0, 0, 255, 1)
+                    DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 35, 35, 0, 0, 0, 255, 1)
                 End If
             End If
         Else
@@ -906,9 +906,9 @@ Partial Public Class CustomBitmapClass
                         Else
                             If (game.EditObj.PrefMinimalistCounter = True Or isHere = True OrElse OverruleHis > -1) AndAlso nr > -1 Then
                                 If game.EditObj.PrefMinimalistCounter = False And game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) Then
-                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str1), stdFont1, tx + textOfs, ty + 22, Color.FromArgb(255, redfactor, greenfactor, bluefactor), False)
-                                Else
                                     DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str1), stdFont1, tx + textOfs, ty + 22, Color.FromArgb(255, redfactor / 1.2, greenfactor / 1.2, bluefactor / 1.2), False)
+                                Else
+                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str1), stdFont1, tx + textOfs, ty + 22, Color.FromArgb(255, redfactor, greenfactor, bluefactor), False)
                                 End If
 
                             Else
@@ -918,9 +918,9 @@ Partial Public Class CustomBitmapClass
 
                             If (game.EditObj.PrefMinimalistCounter = True Or isHere = True OrElse OverruleHis > -1) AndAlso nr > -1 Then
                                 If game.EditObj.PrefMinimalistCounter = False And game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) Then
-                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str2), stdFont2, tx + textOfs, ty + 22, Color.FromArgb(255, redfactor, greenfactor, bluefactor), False)
-                                Else
                                     DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str2), stdFont2, tx + textOfs, ty + 22, Color.FromArgb(255, redfactor / 1.2, greenfactor / 1.2, bluefactor / 1.2), False)
+                                Else
+                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(str2), stdFont2, tx + textOfs, ty + 22, Color.FromArgb(255, redfactor, greenfactor, bluefactor), False)
                                 End If
 
                             Else
@@ -1050,7 +1050,7 @@ Partial Public Class CustomBitmapClass
                             If (game.Data.HistoricalUnitObj(HisNr).Type < 5 Or power = -9999) AndAlso power <> -9999 Then
                                 str1 = Trim(Str(power))
                                 size1 = g2.MeasureString(str1, stdFont2)
-                                DrawMod.DrawTextVert(g3, Trim(Str(power)), stdFont2, tx + 1, ty + 26 - (size1.Width / 2))
+                                DrawMod.DrawTextVert(g2, Trim(Str(power)), stdFont2, tx + 1, ty + 26 - (size1.Width / 2))
                             End If
                         End If
 
@@ -1412,6 +1412,7 @@ Partial Public Class CustomBitmapClass
 
         ' Without toG, the drawing is in tmpbmp2.
         If IsNothing(toG) Then
+            g2.Dispose()
             Return tmpbmp2
         Else
             Return resultBitmap
