@@ -278,7 +278,7 @@ Public Class CustomDC2AICalls
         Else
             If ai.VAR_GARRISON_RULE2_MAX_ENEMY_DISTANCE > 20 Then ai.VAR_GARRISON_RULE2_MAX_ENEMY_DISTANCE = 20
 
-            If ai.VAR_GARRISON_RULE1_MAX_ENEMY_DISTANCE > 10 Then ai.VAR_GARRISON_RULE2_MAX_ENEMY_DISTANCE = 10
+            If ai.VAR_GARRISON_RULE1_MAX_ENEMY_DISTANCE > 10 Then ai.VAR_GARRISON_RULE1_MAX_ENEMY_DISTANCE = 10
 
             ' Outside zone type 2 the cutoff is 1/100 of hexCount instead of 1/35, so fortress
             ' mode needs much scarcer VP hexes.

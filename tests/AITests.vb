@@ -16,9 +16,9 @@ Public Class AITests
         ' VP hexes 2, 5, 10 and 20 against Borovia's 4 units: only the 10 VP tier is scarce enough.
         Dim ai As DC2AIClass = RunAI(game)
         Assert.Equal(10, ai.VAR_GARRISON_RULE1_MIN_VP)
-        Assert.Equal(12, ai.VAR_GARRISON_RULE1_MAX_ENEMY_DISTANCE)
+        Assert.Equal(10, ai.VAR_GARRISON_RULE1_MAX_ENEMY_DISTANCE)
         Assert.Equal(0, ai.VAR_GARRISON_RULE2_MIN_VP)
-        Assert.Equal(10, ai.VAR_GARRISON_RULE2_MAX_ENEMY_DISTANCE)
+        Assert.Equal(0, ai.VAR_GARRISON_RULE2_MAX_ENEMY_DISTANCE)
         Assert.Equal(0, ai.VAR_FORTRESSMODE_MIN_VP)
 
         ' Without the 2 and 5 VP hexes, rule 1 takes every VP hex and rule 2 the 5 VP tier.
