@@ -17,9 +17,9 @@ Public Class SortListArray
             ' Both arguments must be ListItem or the cast throws; the comparison ignores case.
             Return New CaseInsensitiveComparer().Compare(CType(x, ListItem).mRealName, CType(y, ListItem).mRealName)
         Else
-            ' Descending order compares ToString, which is the display Name, with y and x swapped,
-            ' not the sort name.
-            Return New CaseInsensitiveComparer().Compare(y.ToString(), x.ToString())
+            ' Descending order compares the sort name with y and x swapped,
+            ' so it is the reverse of ascending order.
+            Return New CaseInsensitiveComparer().Compare(CType(y, ListItem).mRealName, CType(x, ListItem).mRealName)
         End If
     End Function
 

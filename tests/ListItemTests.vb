@@ -10,13 +10,13 @@ Public Class ListItemTests
     End Sub
 
     <Fact>
-    Public Sub DescendingSortsByDisplayName()
+    Public Sub DescendingSortsBySortNameInReverse()
         Dim items As New ArrayList From {
             New ListItem(1, "alpha", "", "z"),
             New ListItem(2, "Charlie", "", "a"),
             New ListItem(3, "Bravo")}
         items.Sort(New SortListArray(False))
-        Assert.Equal({2, 3, 1}, Ids(items))
+        Assert.Equal({1, 3, 2}, Ids(items))
     End Sub
 
     Private Function Ids(ByVal items As ArrayList) As Integer()
