@@ -43,9 +43,9 @@ Partial Public Class PlayExtraWindowClass2
             ok2 = False
         End If
 
-        ' ok2 is also cleared when FOWOn is False.
+        ' With fog of war off, values are shown to everyone.
         If game.Data.FOWOn = False Then
-            ok2 = False
+            ok2 = True
         End If
 
         ' Offset that centres the 1024 layout. For example, w = 1280 gives mx = 128.
@@ -208,7 +208,7 @@ Partial Public Class PlayExtraWindowClass2
 
         'and now the toggle buttons
         xoff = mx + 22
-        If ok2 = False Then
+        If ok2 = True Then
             If game.Data.LocTypeObj(lt).isSupplyBase = True Then
 
                 ' Button index i equals the supplyBaseMode value it stands for, 1 to 5. Each
@@ -413,6 +413,7 @@ Partial Public Class PlayExtraWindowClass2
                 list1Container = New ListSubPartClass(list1, 10, 270, -1, game, False, "", False, False, 0, True, 60, False, OwnBitmap, mx, 29, True, Nothing, 16)
                 bmp = list1Container.Paint
                 DrawSimple(g, bmp, mx, 29)
+                list1Container.Dispose()
 
             End If
         End If
