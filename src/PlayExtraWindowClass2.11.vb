@@ -136,11 +136,12 @@ Partial Public Class PlayExtraWindowClass2
             ' even, so 2.5 shows as +2.
             s3 = "+" & CStr(CInt(game.Data.LocTypeObj(LocTypeNr).Logistical * (CDbl(game.Data.LocObj(LocNr).StructuralPts) / CDbl(game.Data.LocTypeObj(LocTypeNr).StructuralPts))))
             Dim s5 As String = CStr(game.Data.LocTypeObj(LocTypeNr).Logistical)
-            ' All parts of the logistical tooltip are masked except s4.
+            ' All parts of the logistical tooltip are masked.
             If invisible = True Then
                 s = "?"
                 s2 = "?"
                 s3 = "?"
+                s4 = "?"
                 s5 = "?"
             End If
             ItemSize = g.MeasureString(s3, game.BradatroFont8b)
@@ -297,6 +298,7 @@ Partial Public Class PlayExtraWindowClass2
                 ListSub = New ListSubPartClass(List, 10, 270, -1, game, False, "", False, False, 0, True, 60, False, OwnBitmap, ww, 29, True, Nothing, 16)
                 ABitmap = ListSub.Paint()
                 DrawMod.DrawSimple(g, ABitmap, ww, 29)
+                ListSub.Dispose()
             End If
         End If
 
