@@ -338,6 +338,7 @@ Partial Public Class PlayExtraWindowClass2
             tlist = New ListSubPartClass(slist1, 10, tx, -1, game, False, "", False, False, 0, True, tz, False, OwnBitmap, tpx, 29, True, Nothing, 16)
             tbpm = tlist.Paint()
             DrawMod.DrawSimple(g, tbpm, tpx, 29)
+            tlist.Dispose()
         End If
     End Sub
 End Class
