@@ -531,8 +531,8 @@ Partial Public Class PlayExtraWindowClass2
 
                 txt = txt & "CUR" & vbTab & "IDEAL" & vbTab & "REINFORCEMENT TYPE" & vbNewLine
                 For sftot = 0 To tsl.Counter
-                    ' Rows with id 0 are left out of the table.
-                    If tsl.Id(sftot) > 0 Then
+                    ' Rows with a negative id are left out of the table.
+                    If tsl.Id(sftot) > -1 Then
                         ' The ideal count is the TOE weight times the reinforcement ratio, rounded
                         ' on assignment to Integer. Weight 12 at ratio 10 gives 120.
                         rt = tsl.Weight(sftot) * game.Data.ReinfRatio(tsl.Id(sftot))
