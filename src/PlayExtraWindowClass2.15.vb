@@ -205,7 +205,9 @@ Partial Public Class PlayExtraWindowClass2
                                         game.Data.UnitObj(game.EditObj.UnitSelected).Name = tempstring
                                     End If
 
-                                    tempstring = VB.InputBox("Give New Counter Text (max 5 characters)", "Rename a Unit", game.Data.HistoricalUnitObj(game.Data.UnitObj(game.EditObj.UnitSelected).Historical).CounterString, -1, -1)
+                                    tempstring = ""
+                                    If temp > -1 Then tempstring = game.Data.HistoricalUnitObj(temp).CounterString
+                                    tempstring = VB.InputBox("Give New Counter Text (max 5 characters)", "Rename a Unit", tempstring, -1, -1)
                                     ' The counter text is capped at 5 characters. A blank answer
                                     ' keeps the old text.
                                     If Len(tempstring) > 5 Then tempstring = Left(tempstring, 5)
@@ -243,12 +245,14 @@ Partial Public Class PlayExtraWindowClass2
                                             End If
 
                                             'rotate the hex's unit list until the HQ is on top
+                                            z = game.Data.UnitObj(temp).Map
+                                            If game.Data.UnitObj(temp).X > -1 Then
                                             Do Until game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitList(0) = temp
 
                                                 tempunit = game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitList(game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitCounter)
-                                                ' The map index is fixed at 0, so the shift always
-                                                ' works on map 0's hex at SelectX, SelectY.
-                                                z = 0
+                                                ' The map index is the HQ's own map, so the shift
+                                                ' works on that map's hex at SelectX, SelectY.
+                                                z = game.Data.UnitObj(temp).Map
                                                 If game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitCounter > 0 Then
                                                     For k = game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitCounter To 1 Step -1
                                                         game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitList(k) = game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitList(k - 1)
@@ -256,6 +260,7 @@ Partial Public Class PlayExtraWindowClass2
                                                 End If
                                                 game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitList(0) = tempunit
                                             Loop
+                                            End If
 
                                             ' UnitSelected is set only after the HQ has been moved
                                             ' to the front of the hex list.

@@ -119,6 +119,15 @@ Public Class BottomBarTests
         Assert.Equal(0, game.EditObj.UnitSelected)
         Assert.Equal(New Point(3, 4), New Point(game.SelectX, game.SelectY))
         Assert.Equal(2, game.EditObj.rightSideBarMode)
+
+        ' An HQ carried aboard another unit is in no hex list: the jump goes to the carrier's hex.
+        game = StartWith(2)
+        game.Data.MapObj(0).HexObj(3, 4).RemoveUnitList(0)
+        game.Data.UnitObj(0).X = -1
+        game.Data.UnitObj(0).OnBoard = 1
+        bar = TestGame.Win(Of PlayExtraWindowClass2)(game)
+        TestGame.ClickArea(game, bar, 1)
+        Assert.Equal(New Point(game.Data.UnitObj(1).X, game.Data.UnitObj(1).Y), New Point(game.SelectX, game.SelectY))
     End Sub
 
     <Fact>
