@@ -25,7 +25,7 @@ Partial Public Class PlayExtraWindowClass2
         Dim cx As Int32 = CInt(440 + (w - 1024) / 2)
 
         n = game.EditObj.UnitSelected
-        j = game.Data.UnitObj(n).Historical
+        If n > -1 Then j = game.Data.UnitObj(n).Historical Else j = -1
         If n > -1 Then
             ' Own units, the setup round (Round 0) and games without fog of war are always fully
             ' visible (np.x = 3). Otherwise recon minus hide decides, and nothing is drawn unless
@@ -48,6 +48,9 @@ Partial Public Class PlayExtraWindowClass2
                     Dim staffpts, staffneeded As Integer
                     staffpts = game.HandyFunctionsObj.GetStaffPoints(n)
                     staffneeded = game.HandyFunctionsObj.GetStaffNeeded(n)
+                    If staffneeded = 0 Then
+                        staffneeded = 1
+                    End If
 
                     DrawMod.DrawBlockGradient2(g, cx + 5, 190, 79, 20, game.BradatroCol1, game.BradatroCol2)
                     DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, cx + 5, 191, 80, 19, -1, -1)
@@ -179,7 +182,7 @@ Partial Public Class PlayExtraWindowClass2
                     ' does, the biography is shown instead of an empty icon strip.
                     For c = 0 To game.Data.HistoricalUnitObj(j).HisVarCount
                         If game.Data.HistoricalUnitObj(j).HisVarCount >= c Then
-                            If game.Data.HistoricalUnitObj(j).HisVarNato(c) <= 0 Or game.Data.HistoricalUnitObj(j).HisVarSmall(c) > -1 Then
+                            If game.Data.HistoricalUnitObj(j).HisVarNato(c) > 0 Or game.Data.HistoricalUnitObj(j).HisVarSmall(c) > -1 Then
                                 Dim printokc As Boolean = True
                                 If game.Data.HistoricalUnitObj(j).HisVarType(c) <= 99 Then
                                     ' Trait types up to 99 are hidden when TempString(1400 + type)
@@ -315,7 +318,7 @@ Partial Public Class PlayExtraWindowClass2
                             ' Selection and hover ids are 5000 plus the hand index or 7000 plus
                             ' the deck index. A card is highlighted when it is selected, or when
                             ' nothing is selected and the mouse is over it.
-                            If cardsel = 5000 + c Or (cardsel = -1 And (cardhover = 7000 + c Or cardhover = 5000 + c)) Then
+                            If cardsel = 5000 + c Or (cardsel = -1 And cardhover = 5000 + c) Then
                                 bm = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(n).Regime, game.Data.HistoricalUnitObj(j).HandCard(c), -1, 3, False, 0)
                                 DrawMod.Draw(g, bm, r2, t, 0.2, 0.2, 0.2, 1.0)
                             Else
@@ -350,7 +353,7 @@ Partial Public Class PlayExtraWindowClass2
                                         t = 50 + 110
                                     End If
                                     Dim bm As Bitmap
-                                    If cardsel = 7000 + count Or (cardsel = -1 And (cardhover = 7000 + count Or cardhover = 5000 + count)) Then
+                                    If cardsel = 7000 + count Or (cardsel = -1 And cardhover = 7000 + count) Then
                                         bm = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(n).Regime, game.Data.HistoricalUnitObj(j).DeckCard(count), -1, 3, True, game.Data.HistoricalUnitObj(j).DeckChance(count))
                                         DrawMod.Draw(g, bm, r2, t, 0.2, 0.2, 0.2, 1.0)
 
@@ -393,6 +396,8 @@ Partial Public Class PlayExtraWindowClass2
                                         End If
                                     End If
                                     ignore = False
+                                Else
+                                    Exit Sub
                                 End If
                             Else
                                 card = game.Data.HistoricalUnitObj(j).DeckCard(cardsel - 7000)
@@ -451,6 +456,8 @@ Partial Public Class PlayExtraWindowClass2
                                         End If
                                     End If
                                     ignore = False
+                                Else
+                                    Exit Sub
                                 End If
                             Else
                                 card = game.Data.HistoricalUnitObj(j).DeckCard(cardhover - 7000)
