@@ -37,7 +37,8 @@ Partial Public Class PlayExtraWindowClass2
         Dim paintbitmap As Bitmap
         Dim TA As TextAreaClass2
         unr = game.EditObj.UnitSelected
-        worldmap = game.Data.UnitObj(unr).Historical
+        worldmap = -1
+        If unr > -1 Then worldmap = game.Data.UnitObj(unr).Historical
         If unr > -1 Then
             ' Own units, round 0 or FOW off give full detail (3); otherwise recon minus hide
             ' decides, and the panel needs more than 1.
@@ -55,6 +56,9 @@ Partial Public Class PlayExtraWindowClass2
             If game.Data.HistoricalUnitObj(worldmap).CommanderSpriteID < 0 Then
                 staff = game.HandyFunctionsObj.GetStaffPoints(unr)
                 troops = game.HandyFunctionsObj.GetStaffNeeded(unr)
+                If troops = 0 Then
+                    troops = 1
+                End If
                 DrawMod.DrawBlockGradient2(g, x_ofs + 5, 349 - 159, 79, 20, game.BradatroCol1, game.BradatroCol2)
                 DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, x_ofs + 5, 350 - 159, 80, 19, -1, -1)
                 dText = Trim(Str(Math.Round(staff / troops, 2)))
@@ -180,7 +184,7 @@ Partial Public Class PlayExtraWindowClass2
                 ' not count.
                 For i = 0 To game.Data.HistoricalUnitObj(worldmap).HisVarCount
                     If game.Data.HistoricalUnitObj(worldmap).HisVarCount >= i Then
-                        If game.Data.HistoricalUnitObj(worldmap).HisVarNato(i) <= 0 Or game.Data.HistoricalUnitObj(worldmap).HisVarSmall(i) > -1 Then
+                        If game.Data.HistoricalUnitObj(worldmap).HisVarNato(i) > 0 Or game.Data.HistoricalUnitObj(worldmap).HisVarSmall(i) > -1 Then
                             shownvar = True
                             If game.Data.HistoricalUnitObj(worldmap).HisVarType(i) <= 99 Then
                                 If game.Data.TempString(1400 + game.Data.HistoricalUnitObj(worldmap).HisVarType(i)) = "1" Then
@@ -302,7 +306,7 @@ Partial Public Class PlayExtraWindowClass2
                 cardsdisplay = game.Data.HistoricalUnitObj(worldmap).HandCardCounter + 1
                 ' Spreads the hand over the available width, overlapping cards as needed, but
                 ' never more than 107 px per card. Example: width 465 and 5 cards give 93.
-                xgap = marknewblock / cardsdisplay
+                xgap = marknewblock / Math.Max(1, cardsdisplay)
                 If xgap > 107 Then
                     xgap = 107
                 End If
@@ -436,7 +440,9 @@ Partial Public Class PlayExtraWindowClass2
                 End If
             Next
         Else
-            nat = game.Data.LandscapeTypeObj(terrain).BasicPicID(terrainpicinfo)
+            If terrain > -1 And terrainpicinfo > -1 Then
+                nat = game.Data.LandscapeTypeObj(terrain).BasicPicID(terrainpicinfo)
+            End If
             DrawMod.DrawLeather(g, centrebase + 20, 5, 410, 110)
             DrawMod.DrawBlockGradient2(g, centrebase + 20, 5, 399, 99, game.BradatroCol1, game.BradatroCol2)
             DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, centrebase + 20, 5, 400, 100, -1, -1)
