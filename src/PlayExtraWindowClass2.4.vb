@@ -60,7 +60,8 @@ Partial Public Class PlayExtraWindowClass2
             Next
 
         Else
-            Dim x1 As Integer = game.Data.LandscapeTypeObj(tx).BasicPicID(ty)
+            Dim x1 As Integer = -1
+            If tx > -1 And ty > -1 Then x1 = game.Data.LandscapeTypeObj(tx).BasicPicID(ty)
 
             DrawMod.DrawLeather(g, x + 20, 5, 410, 110)
             DrawMod.DrawBlockGradient2(g, x + 20, 5, 399, 99, game.MarcCol1, game.MarcCol2)
