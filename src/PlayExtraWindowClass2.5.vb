@@ -701,9 +701,13 @@ Partial Public Class PlayExtraWindowClass2
                     ' A filter value of -1 lets every value through.
                     If (game.Data.SFTypeObj(units).ReinforcementType = detailnr Or detailnr = -1) AndAlso (game.Data.SFObj(subf).People = detailnr3 Or detailnr3 = -1) Then
                         ' The row id is the position in the unit's SFList, not the subformation
-                        ' id. Data1 is Qty times Ratio, Data2 the subformation and Data3 its
-                        ' people.
-                        stacktroops.Add(i, 1, game.Data.SFObj(subf).Qty * game.Data.SFTypeObj(units).Ratio, subf, reinf, 0, 0, True, False)
+                        ' id. Data1 is Qty, times Ratio when Ratio is above 0, Data2 the
+                        ' subformation and Data3 its people.
+                        qty = game.Data.SFObj(subf).Qty
+                        If game.Data.SFTypeObj(units).Ratio > 0 Then
+                            qty = qty * game.Data.SFTypeObj(units).Ratio
+                        End If
+                        stacktroops.Add(i, 1, qty, subf, reinf, 0, 0, True, False)
                     End If
                 Next
                 rlist2obj = New ListClass
