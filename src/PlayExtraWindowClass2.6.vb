@@ -90,11 +90,10 @@ Partial Public Class PlayExtraWindowClass2
             ' under the previous one (False). With no large tiles, the second tile on the page
             ' goes under the first.
             If i1 = -1 Then checkx = False
-            ' Entries whose slot number is strictly between those of their neighbours get Data2 =
-            ' 1. The first and last entries are not touched here. Only entries with Data2 = 1 are
+            ' The first entry of each slot number gets Data2 = 1. Only entries with Data2 = 1 are
             ' drawn below.
-            For c = 1 To troops.Counter - 1
-                If troops.Data1(c) > troops.Data1(c - 1) And troops.Data1(c) < troops.Data1(c + 1) Then
+            For c = 0 To troops.Counter
+                If c = 0 OrElse troops.Data1(c) <> troops.Data1(c - 1) Then
                     troops.Data2(c) = 1
                 End If
             Next
@@ -329,7 +328,7 @@ Partial Public Class PlayExtraWindowClass2
                                         Randomize()
                                     End If
                                 End If
-                                troopqty = troopqty * game.Data.SFTypeObj(y).Ratio
+                                If game.Data.SFTypeObj(y).Ratio > 0 Then troopqty = troopqty * game.Data.SFTypeObj(y).Ratio
                                 word = game.Data.SFTypeObj(y).Name
                                 word2 = word2 & "•" & troopqty.ToString & "x " & game.Data.SFTypeObj(y).Name & " (" & game.Data.PeopleObj(game.Data.SFObj(troops.Id(d)).People).Name & ")"
                                 ' XP and readiness are only revealed to the regime whose turn it
@@ -478,9 +477,9 @@ Partial Public Class PlayExtraWindowClass2
                 End If
                 If pageupx = True Then
                     dx = w - 20 : dy = 87
-                    ' The page count is the highest slot over the page size. P = 19 with 8 per
-                    ' page gives Ceiling(2.375) = 3.
-                    i1 = Ceiling(P / perPage)
+                    ' The page count is the slot count over the page size. P = 19 with 8 per
+                    ' page gives Ceiling(2.5) = 3.
+                    i1 = Ceiling((P + 1) / perPage)
                     DrawMod.DrawTextColouredBradatroCenter(g, pageNr.ToString & "/" & i1.ToString, game.BradatroFont3, dx, dy, Color.White, False)
                     ' When only one direction applies, the other button is still added, with the
                     ' extra True argument, under sfid3b or sfid2b.
