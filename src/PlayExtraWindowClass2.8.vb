@@ -543,8 +543,8 @@ Partial Public Class PlayExtraWindowClass2
                 tlist.add("People", -1, txt, "", "", "", -1, Nothing, -1)
 
 
-                ' This is a single row, widened to 200 so regime and people names fit.
-                tsub = New ListSubPartClass(tlist, 1, 200, -1, game, False, "", False, False, 0, True, 130, False, OwnBitmap, xpos + 350, 59, True, Nothing, 16)
+                ' These are two rows, widened to 200 so regime and people names fit.
+                tsub = New ListSubPartClass(tlist, 2, 200, -1, game, False, "", False, False, 0, True, 130, False, OwnBitmap, xpos + 350, 59, True, Nothing, 16)
                 DrawMod.DrawTextColouredMarc(g, "REGIME & PEOPLE", game.MarcFont8b, xpos + 7 + 350, 41, Color.White, False)
                 DrawMod.DrawSimple(g, tsub.Paint(), xpos + 350, 59)
 
