@@ -79,6 +79,8 @@ Partial Public Class PlayExtraWindowClass2
         h = 150
 
         BlockBlit = True
+        CurrentView = 0
+        currentView4 = 0
 
         ' A pending view mode is read once and cleared to 0 on the edit object.
         If (game.EditObj.SetViewMode > 0) Then
@@ -103,8 +105,6 @@ Partial Public Class PlayExtraWindowClass2
         detailnr2Top = 0
         cardsel = -1
         cardhover = -1
-        CurrentView = 0
-        currentView4 = 0
         game.EditObj.SetViewMode4 = 0
 
         viewingtrooptab = False
