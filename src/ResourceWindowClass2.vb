@@ -206,6 +206,7 @@ Public Class ResourceWindowClass2
         Me.CurrentView = game.EditObj.SetViewMode2
 
         Me.ClearMouse()
+        Me.tab8 = -1
         Me.NewBackGroundAndClearAll(Me.w, Me.h, -1)
 
         g = Graphics.FromImage(Me.OwnBitmap)
@@ -406,6 +407,7 @@ Public Class ResourceWindowClass2
                     Dim size As SizeF = g.MeasureString("MINI", DrawMod.TGame.BradatroFont4)
                     DrawMod.DrawTextColouredBradatro(g, "MINI", game.BradatroFont4, x + CInt((53 - size.Width) / 2), 33, Color.White, False)
                     Me.AddMouse(New Rectangle(x, 32, 50, 27), "MINIMAP", "View the mini-map. [F8]", ViewEnum.MiniMap, -1)
+                    Me.tab8 = Me.MouseCounter
                 Else
 
                     Dim x As Integer = CInt(Math.Max(game.ScreenWidth / 2 + 158 + 300, game.ScreenWidth - DrawMod.GetWidthForMiniMap()))
@@ -414,6 +416,7 @@ Public Class ResourceWindowClass2
                     Dim size As SizeF = g.MeasureString("MINI", DrawMod.TGame.BradatroFont4)
                     DrawMod.DrawTextColouredBradatro(g, "MINI", game.BradatroFont4, x + CInt((78 - size.Width) / 2), 33, Color.White, False)
                     Me.AddMouse(New Rectangle(x, 32, 75, 27), "MINIMAP", "View the mini-map. [F8]", ViewEnum.MiniMap, -1)
+                    Me.tab8 = Me.MouseCounter
                 End If
 
             End If
@@ -1780,7 +1783,7 @@ Public Class ResourceWindowClass2
 
         ' When neither victory regime library variable is found or set above 0, nothing but the
         ' empty frame is drawn and the cache flag stays unset.
-        If vpA <= 0 And vpB <= 0 Then
+        If (vpA <= 0 And vpB <= 0) Or vpA < 0 Or vpB < 0 Then
             Exit Sub
         End If
 
@@ -1903,6 +1906,7 @@ Public Class ResourceWindowClass2
             VPposscore = Me.cacheVpA
         End If
 
+        If total = 0 Then total = 1
         vpResults = VPposscore
 
 
@@ -2620,7 +2624,7 @@ Public Class ResourceWindowClass2
                 i = tx2(2, 1) + 80
             End If
 
-            If j = 3 Then
+            If j >= 3 Then
                 i = tx2(3, 1) + 80
             End If
 

@@ -206,5 +206,15 @@ Public Class TopBarTests
         TopBarTests.Bar(game).HandleToolTip(300, 20)
         Assert.StartsWith("Republic of Astoria has 3 VP. Was modified with -2 VP", game.EditObj.TipText)
         Assert.Equal("Kingdom of Borovia Major Victory in 20 rounds", game.EditObj.TipTitle)
+
+        ' With no VP hex left on the map the bar still draws, on the kills alone.
+        For x As Integer = 0 To d.MapObj(0).MapWidth
+            For y As Integer = 0 To d.MapObj(0).MapHeight
+                d.MapObj(0).HexObj(x, y).VP = 0
+            Next
+        Next
+        game.FormRef.Screeny.BuildPlayScreen()
+        TopBarTests.Bar(game).HandleToolTip(300, 20)
+        Assert.StartsWith("Republic of Astoria has -2 VP", game.EditObj.TipText)
     End Sub
 End Class
