@@ -582,6 +582,7 @@ Public Class TabCardsWindowClass2
 
 
         DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, x, 0, 201, 336, -1, -1)
+        g.Dispose()
 
 
     End Sub
@@ -794,6 +795,7 @@ Public Class TabCardsWindowClass2
                                             com.SetFlag(True)
                                             Return com
                                         Else
+                                            game.FormRef.Cursor = Cursors.Default
                                             game.EditObj.SkippedPreSelectPopup = True 'used to tile the card play if user abandons the initial target selection
 
                                         End If
@@ -961,6 +963,7 @@ Public Class TabCardsWindowClass2
                                 End If
                                 ' Nothing more to show, so the tab redraws in place. DoRefresh
                                 ' checks the played slot against the remembered card id.
+                                Calculations()
                                 DoRefresh()
                                 com.SetFlag(True)
                                 Return com
