@@ -422,7 +422,9 @@ Public Class ScreenClass
             Case 2
                 Return New PopupHandCardWindowClass(game, caller, r)
             Case 7
-                Return New CombatResultWindowClass2(game, 700)
+                ' Tall enough that the buttons at the height less 40 lie below the textual table,
+                ' which ends at 670.
+                Return New CombatResultWindowClass2(game, 720)
             Case 8
                 Return New PopupBattleDetailWindowClass(game, caller, r)
             Case 22
