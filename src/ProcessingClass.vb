@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Orders and turn processing the windows trigger (game.ProcessingObj): going to march move and the
-''' location production prognosis. The card rules (PlayCard, PlayCardPreEvent) are in ProcessingClass.2.vb.
+''' location production prognosis. The card rules (PlayCard, PlayCardPreEvent) are in ProcessingClass.CardsAndTurns.vb.
 ''' </summary>
 Partial Public Class ProcessingClass
     Public game As GameClass
