@@ -1,5 +1,5 @@
 ''' <summary>
-''' Combat (issue 11): the attack window (CombatSelectWindowClass, popup 22) and the battle window
+''' Combat: the attack window (CombatSelectWindowClass, popup 22) and the battle window
 ''' (CombatResultWindowClass2, popup 7) driven through their own handlers and the host, and the
 ''' rules of CombatClass: a round's shots from the units' figures, each BattleEnded outcome and
 ''' EndBattle applied once.

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The right side bar (issue 8): each mode reached the way the program does (a hex or unit chosen
+''' The right side bar: each mode reached the way the program does (a hex or unit chosen
 ''' through the map window's UdsClickUnit, the screen then rebuilding the bar), then driven through
 ''' the bar's own HandleMouseClick, handleTimer, HandleToolTip and popup return (PopUpRefresh).
 ''' </summary>
