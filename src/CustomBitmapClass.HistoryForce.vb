@@ -21,8 +21,8 @@ Partial Public Class CustomBitmapClass
         Dim high As Boolean
         Dim sz1, sz2, sz3 As SizeF
         sz1 = New SizeF(0, 0)
-        Dim arraysize As Integer
-        Dim xlen, ylen, OffsetX As Single
+        Dim textX As Integer
+        Dim red, green, blue As Single
         Dim okSFnow As Boolean
 
         Dim SymbCounter(0) As Integer
@@ -77,19 +77,19 @@ Partial Public Class CustomBitmapClass
                     End If
 
                     If game.Data.SFTypeObj(sftype).SymbolOverrule = True Then
-                        xlen = 1
-                        ylen = 1
-                        OffsetX = 1
+                        red = 1
+                        green = 1
+                        blue = 1
                     Else
                         ' Faction colour becomes a factor, and the call below passes factor - 1.
                         ' Red2=128 gives 0.5, passed as -0.5; with SymbolOverrule, 1 is passed as
                         ' 0.
-                        xlen = game.Data.RegimeObj(regnr).Red2 / 256
-                        ylen = game.Data.RegimeObj(regnr).Green2 / 256
-                        OffsetX = game.Data.RegimeObj(regnr).Blue2 / 256
+                        red = game.Data.RegimeObj(regnr).Red2 / 256
+                        green = game.Data.RegimeObj(regnr).Green2 / 256
+                        blue = game.Data.RegimeObj(regnr).Blue2 / 256
                     End If
 
-                    DrawMod.Draw(g2, BitmapStore.GetBitmap(z, 0), -3, 0, xlen - 1, ylen - 1, OffsetX - 1, 1)
+                    DrawMod.Draw(g2, BitmapStore.GetBitmap(z, 0), -3, 0, red - 1, green - 1, blue - 1, 1)
 
                     ' Without this reset, the strength text would also be mirrored.
                     g2.ResetTransform()
@@ -102,9 +102,9 @@ Partial Public Class CustomBitmapClass
 
             ' This reads RegimeObj(regnr), so regnr must be a valid faction here.
             If force > -1 Then
-                xlen = game.Data.RegimeObj(regnr).Red2
-                ylen = game.Data.RegimeObj(regnr).Green2
-                OffsetX = game.Data.RegimeObj(regnr).Blue2
+                red = game.Data.RegimeObj(regnr).Red2
+                green = game.Data.RegimeObj(regnr).Green2
+                blue = game.Data.RegimeObj(regnr).Blue2
 
                 x = 0
                 y = 0
@@ -112,7 +112,7 @@ Partial Public Class CustomBitmapClass
 
                 ' A dark faction colour, with every channel under 128, gets a white outline;
                 ' otherwise the outline is black.
-                If xlen < 128 And ylen < 128 And OffsetX < 128 Then
+                If red < 128 And green < 128 And blue < 128 Then
                     x = 255
                     y = 255
                     z = 255
@@ -124,16 +124,16 @@ Partial Public Class CustomBitmapClass
                 Dim fnt As Font = New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel)
                 sz1 = g2.MeasureString(Trim(Str(col)), fnt)
                 ' Centres the text on x=18; a width of 20 starts it at 8.
-                arraysize = 18 - sz1.Width / 2
+                textX = 18 - sz1.Width / 2
 
 
                 ' Four one-pixel offsets draw the outline, then the last call fills in the faction
                 ' colour.
-                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize - 1, 23, Color.FromArgb(255, x, z, y))
-                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize + 1, 23, Color.FromArgb(255, x, z, y))
-                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize, 22, Color.FromArgb(255, x, z, y))
-                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize, 24, Color.FromArgb(255, x, z, y))
-                DrawTextColoured(g2, Trim(Str(col)), fnt, arraysize, 23, Color.FromArgb(255, xlen, ylen, OffsetX))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, textX - 1, 23, Color.FromArgb(255, x, z, y))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, textX + 1, 23, Color.FromArgb(255, x, z, y))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, textX, 22, Color.FromArgb(255, x, z, y))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, textX, 24, Color.FromArgb(255, x, z, y))
+                DrawTextColoured(g2, Trim(Str(col)), fnt, textX, 23, Color.FromArgb(255, red, green, blue))
                 fnt.Dispose()
             End If
 
@@ -141,24 +141,24 @@ Partial Public Class CustomBitmapClass
         Else
             If regnr > -1 Then
 
-                xlen = game.Data.RegimeObj(regnr).Red2
-                ylen = game.Data.RegimeObj(regnr).Green2
-                OffsetX = game.Data.RegimeObj(regnr).Blue2
+                red = game.Data.RegimeObj(regnr).Red2
+                green = game.Data.RegimeObj(regnr).Green2
+                blue = game.Data.RegimeObj(regnr).Blue2
 
                 x = 0
                 y = 0
                 z = 0
 
-                If xlen < 128 And ylen < 128 And OffsetX < 128 Then
+                If red < 128 And green < 128 And blue < 128 Then
                     x = 255
                     y = 255
                     z = 255
                 End If
 
             Else
-                xlen = 255
-                ylen = 255
-                OffsetX = 255
+                red = 255
+                green = 255
+                blue = 255
             End If
         End If
 

@@ -19,7 +19,7 @@ Partial Public Class PlayExtraWindowClass2
         Dim staffcombatmod As Integer
         Dim x_ofs As Integer = 650
         Dim unr As Integer
-        Dim worldmap As Integer
+        Dim hisNr As Integer
         Dim shownvar As Boolean
         Dim moveblock As Integer
         Dim anicount As Integer
@@ -37,8 +37,8 @@ Partial Public Class PlayExtraWindowClass2
         Dim paintbitmap As Bitmap
         Dim TA As TextAreaClass2
         unr = game.EditObj.UnitSelected
-        worldmap = -1
-        If unr > -1 Then worldmap = game.Data.UnitObj(unr).Historical
+        hisNr = -1
+        If unr > -1 Then hisNr = game.Data.UnitObj(unr).Historical
         If unr > -1 Then
             ' Own units, round 0 or FOW off give full detail (3); otherwise recon minus hide
             ' decides, and the panel needs more than 1.
@@ -50,10 +50,10 @@ Partial Public Class PlayExtraWindowClass2
         Else
             tog.x = 3
         End If
-        If tog.x > 1 AndAlso worldmap > -1 Then
+        If tog.x > 1 AndAlso hisNr > -1 Then
             ' Without a commander sprite only the staff-to-troops box is drawn; bonus, portrait,
             ' traits and cards are skipped.
-            If game.Data.HistoricalUnitObj(worldmap).CommanderSpriteID < 0 Then
+            If game.Data.HistoricalUnitObj(hisNr).CommanderSpriteID < 0 Then
                 staff = game.HandyFunctionsObj.GetStaffPoints(unr)
                 troops = game.HandyFunctionsObj.GetStaffNeeded(unr)
                 If troops = 0 Then
@@ -76,23 +76,23 @@ Partial Public Class PlayExtraWindowClass2
                 If ratio > 80 Then
                     ratio = 80
                 End If
-                officerstaffratio = game.Data.HistoricalUnitObj(worldmap).StaffSize
+                officerstaffratio = game.Data.HistoricalUnitObj(hisNr).StaffSize
                 ratio = 40 * (officerstaffratio / troops)
                 If ratio > 80 Then
                     ratio = 80
                 End If
                 If game.Data.UnitObj(unr).Historical > -1 Then
-                    If game.Data.HistoricalUnitObj(worldmap).StaffSize > 0 Then
+                    If game.Data.HistoricalUnitObj(hisNr).StaffSize > 0 Then
                         ' Unit types 6 and up get no officer bonus while RuleVar(927) is nonzero;
                         ' the HQ tooltip below tells the player this.
-                        If game.Data.HistoricalUnitObj(worldmap).Type < 6 Or game.Data.RuleVar(927) = 0 Then
-                            If troops > game.Data.HistoricalUnitObj(worldmap).StaffSize Then
+                        If game.Data.HistoricalUnitObj(hisNr).Type < 6 Or game.Data.RuleVar(927) = 0 Then
+                            If troops > game.Data.HistoricalUnitObj(hisNr).StaffSize Then
                                 ' Officer skill is scaled down when the troops exceed what the
                                 ' officer can handle, e.g. CombatMod 20, StaffSize 50 and troops
                                 ' 100 give 20 * 0.5 = 10.
-                                rbonus = game.Data.HistoricalUnitObj(worldmap).CombatMod * Math.Min(1, game.Data.HistoricalUnitObj(worldmap).StaffSize / troops)
+                                rbonus = game.Data.HistoricalUnitObj(hisNr).CombatMod * Math.Min(1, game.Data.HistoricalUnitObj(hisNr).StaffSize / troops)
                             Else
-                                rbonus = game.Data.HistoricalUnitObj(worldmap).CombatMod
+                                rbonus = game.Data.HistoricalUnitObj(hisNr).CombatMod
                             End If
                         Else
                             rbonus = 0
@@ -162,37 +162,37 @@ Partial Public Class PlayExtraWindowClass2
                 If game.Data.RuleVar(976) < 1 Then
                     DrawMod.DrawBlockGradient2(g, x_ofs + 5, 140, 79, 20, game.BradatroCol1, game.BradatroCol2)
                     DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, x_ofs + 5, 141, 80, 19, -1, -1)
-                    dText = game.Data.HistoricalUnitObj(worldmap).PP.ToString
+                    dText = game.Data.HistoricalUnitObj(hisNr).PP.ToString
                     DrawMod.DrawTextColouredBradatro(g, "POL = " & dText, game.BradatroFont5, x_ofs + 10, 145, Color.White, False)
                     AddMouse(New Rectangle(x_ofs + 10, 141, 80, 20), "POLITICAL VALUE", "A negative political value is the cost in PP to replace this officer." & Chr(13) & Chr(10) & "A positive political value is the cost to appoint the officer.", -1, -1)
                     DrawMod.DrawBlockGradient2(g, x_ofs + 5, 165, 79, 20, game.BradatroCol1, game.BradatroCol2)
                     DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, x_ofs + 5, 166, 80, 19, -1, -1)
-                    dText = Trim(Str(Math.Round(game.Data.HistoricalUnitObj(worldmap).StaffSize / staff, 2)))
+                    dText = Trim(Str(Math.Round(game.Data.HistoricalUnitObj(hisNr).StaffSize / staff, 2)))
                     DrawMod.DrawTextColouredBradatro(g, "O:S = " & dText, game.BradatroFont5, x_ofs + 10, 170, Color.White, False)
-                    AddMouse(New Rectangle(x_ofs + 10, 166, 80, 20), "OFFICER : STAFF RATIO", "If above 1 the officer can command more staff without penalty." & Chr(13) & Chr(10) & "If below 1 the officer has to much staff for his ability." & Chr(13) & Chr(10) & "Maximum staff points officer can command = " & Trim(Str(game.Data.HistoricalUnitObj(worldmap).StaffSize)) & "." & Chr(13) & Chr(10) & "Current staff points under command = " & Trim(Str(staff)), -1, -1)
+                    AddMouse(New Rectangle(x_ofs + 10, 166, 80, 20), "OFFICER : STAFF RATIO", "If above 1 the officer can command more staff without penalty." & Chr(13) & Chr(10) & "If below 1 the officer has to much staff for his ability." & Chr(13) & Chr(10) & "Maximum staff points officer can command = " & Trim(Str(game.Data.HistoricalUnitObj(hisNr).StaffSize)) & "." & Chr(13) & Chr(10) & "Current staff points under command = " & Trim(Str(staff)), -1, -1)
                 End If
                 DrawMod.DrawBlockGradient2(g, x_ofs + 5, 190, 79, 20, game.BradatroCol1, game.BradatroCol2)
                 DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, x_ofs + 5, 191, 80, 19, -1, -1)
                 dText = Trim(Str(Math.Round(staff / troops, 2)))
                 DrawMod.DrawTextColouredBradatro(g, "S:T = " & dText, game.BradatroFont5, x_ofs + 10, 195, Color.White, False)
                 AddMouse(New Rectangle(x_ofs + 10, 191, 80, 20), "STAFF : TROOPS RATIO", "If above 1.0 ratio the minimum staff complement is present." & Chr(13) & Chr(10) & "If below 1.0 there is not enough staff to command all troops. see details tab.", -1, -1)
-                DrawMod.DrawOfficer(g, worldmap, x_ofs, 5, 95, 105)
+                DrawMod.DrawOfficer(g, hisNr, x_ofs, 5, 95, 105)
                 AddMouse(New Rectangle(x_ofs, 5, 95, 105), "OFFICER PORTRAIT", "Click to get full stats and biography", 50, -1)
                 haspreference = False
                 ' This pass only decides whether any trait would be shown. Traits whose TempString
                 ' flag at 1400 plus type is "1", or whose small picture name contains "trans.", do
                 ' not count.
-                For i = 0 To game.Data.HistoricalUnitObj(worldmap).HisVarCount
-                    If game.Data.HistoricalUnitObj(worldmap).HisVarCount >= i Then
-                        If game.Data.HistoricalUnitObj(worldmap).HisVarNato(i) > 0 Or game.Data.HistoricalUnitObj(worldmap).HisVarSmall(i) > -1 Then
+                For i = 0 To game.Data.HistoricalUnitObj(hisNr).HisVarCount
+                    If game.Data.HistoricalUnitObj(hisNr).HisVarCount >= i Then
+                        If game.Data.HistoricalUnitObj(hisNr).HisVarNato(i) > 0 Or game.Data.HistoricalUnitObj(hisNr).HisVarSmall(i) > -1 Then
                             shownvar = True
-                            If game.Data.HistoricalUnitObj(worldmap).HisVarType(i) <= 99 Then
-                                If game.Data.TempString(1400 + game.Data.HistoricalUnitObj(worldmap).HisVarType(i)) = "1" Then
+                            If game.Data.HistoricalUnitObj(hisNr).HisVarType(i) <= 99 Then
+                                If game.Data.TempString(1400 + game.Data.HistoricalUnitObj(hisNr).HisVarType(i)) = "1" Then
                                     shownvar = False
                                 End If
                             End If
-                            If game.Data.HistoricalUnitObj(worldmap).HisVarSmall(i) > -1 Then
-                                If InStr(game.Data.SmallPicName(game.Data.HistoricalUnitObj(worldmap).HisVarSmall(i)), "trans.") > 0 Then
+                            If game.Data.HistoricalUnitObj(hisNr).HisVarSmall(i) > -1 Then
+                                If InStr(game.Data.SmallPicName(game.Data.HistoricalUnitObj(hisNr).HisVarSmall(i)), "trans.") > 0 Then
                                     shownvar = False
                                 End If
                             End If
@@ -204,7 +204,7 @@ Partial Public Class PlayExtraWindowClass2
                 Next
                 ' A Boolean And an Integer is a bitwise And here, so any nonzero GetVisibleHisVar
                 ' result with Product below 4 counts as having a preference.
-                If game.Data.Product < 4 And game.HandyFunctionsObj.GetVisibleHisVar(worldmap) Then
+                If game.Data.Product < 4 And game.HandyFunctionsObj.GetVisibleHisVar(hisNr) Then
                     haspreference = True
                 End If
                 ' Width for the card row and trait strip grows with any screen width beyond 1280,
@@ -212,16 +212,16 @@ Partial Public Class PlayExtraWindowClass2
                 marknewblock = 465 + (Math.Max(0, game.ScreenWidth - 1280))
                 ' The description is shown unless traits are enabled by RuleVar(879), visible, and
                 ' at least one is displayable.
-                If game.Data.RuleVar(879) < 1 Or game.HandyFunctionsObj.GetVisibleHisVar(worldmap) < 1 Or haspreference = False Then
+                If game.Data.RuleVar(879) < 1 Or game.HandyFunctionsObj.GetVisibleHisVar(hisNr) < 1 Or haspreference = False Then
                     ' Two leading line breaks keep the description below the commander name drawn
                     ' over the same area just after.
                     dText = (Chr(13) & Chr(10) & Chr(13) & Chr(10))
-                    dText = dText & (game.Data.HistoricalUnitObj(worldmap).Descript)
+                    dText = dText & (game.Data.HistoricalUnitObj(hisNr).Descript)
                     TA = New TextAreaClass2(game, 340, 5, game.BradatroFont13, dText, 12, BackBitmap, x_ofs + 110, -7, True, False, 0, False, 0, 0, 0, 0, True, False, False, True, False)
                     paintbitmap = TA.Paint()
                     DrawMod.DrawSimple(g, paintbitmap, x_ofs + 110, -7)
                     AddMouse(New Rectangle(x_ofs + 105, 5, 280, 100), "OFFICER INFO", "Click to get full stats and biography", 50, -1)
-                    DrawMod.DrawTextColouredBradatro(g, game.Data.HistoricalUnitObj(worldmap).CommanderName, game.BradatroFont6, x_ofs + 125, 15, Color.White, False)
+                    DrawMod.DrawTextColouredBradatro(g, game.Data.HistoricalUnitObj(hisNr).CommanderName, game.BradatroFont6, x_ofs + 125, 15, Color.White, False)
                 Else
                     ' An empty text area paints only the background band behind the name and trait
                     ' strip, capped at 600 px wide.
@@ -229,7 +229,7 @@ Partial Public Class PlayExtraWindowClass2
                     paintbitmap = TA.Paint()
                     DrawMod.DrawSimple(g, paintbitmap, x_ofs + 110, -2)
                     AddMouse(New Rectangle(x_ofs + 105, 5, Math.Min(600, marknewblock), 45), "OFFICER INFO", "Click to get full stats and biography", 50, -1)
-                    DrawMod.DrawTextColouredBradatro(g, game.Data.HistoricalUnitObj(worldmap).CommanderName, game.BradatroFont6, x_ofs + 365, 15, Color.White, False)
+                    DrawMod.DrawTextColouredBradatro(g, game.Data.HistoricalUnitObj(hisNr).CommanderName, game.BradatroFont6, x_ofs + 365, 15, Color.White, False)
                     ' moveblock lifts the trait icons 42 px into the band. marky steps 35 px per
                     ' shown trait and the loop stops at 425, so at most 9 traits fit (110 to 390).
                     moveblock = -42
@@ -238,39 +238,39 @@ Partial Public Class PlayExtraWindowClass2
                     While marky < 110 + 315
                         ' varcounter starts at 0 as a local default; running past HisVarCount ends
                         ' the loop by pushing marky to its limit.
-                        If game.Data.HistoricalUnitObj(worldmap).HisVarCount >= varcounter Then
+                        If game.Data.HistoricalUnitObj(hisNr).HisVarCount >= varcounter Then
                             shownvar = True
-                            If game.Data.HistoricalUnitObj(worldmap).HisVarType(varcounter) <= 99 Then
-                                If game.Data.TempString(1400 + game.Data.HistoricalUnitObj(worldmap).HisVarType(varcounter)) = "1" Then
+                            If game.Data.HistoricalUnitObj(hisNr).HisVarType(varcounter) <= 99 Then
+                                If game.Data.TempString(1400 + game.Data.HistoricalUnitObj(hisNr).HisVarType(varcounter)) = "1" Then
                                     shownvar = False
                                 End If
                             End If
-                            If game.Data.HistoricalUnitObj(worldmap).HisVarSmall(varcounter) > -1 Then
-                                If InStr(game.Data.SmallPicName(game.Data.HistoricalUnitObj(worldmap).HisVarSmall(varcounter)), "trans.") > 0 Then
+                            If game.Data.HistoricalUnitObj(hisNr).HisVarSmall(varcounter) > -1 Then
+                                If InStr(game.Data.SmallPicName(game.Data.HistoricalUnitObj(hisNr).HisVarSmall(varcounter)), "trans.") > 0 Then
                                     shownvar = False
                                 End If
                             End If
                             ' Hidden traits and traits with neither a NATO symbol nor a small
                             ' picture take no slot.
-                            If shownvar And (game.Data.HistoricalUnitObj(worldmap).HisVarNato(varcounter) > 0 Or game.Data.HistoricalUnitObj(worldmap).HisVarSmall(varcounter) > -1) Then
+                            If shownvar And (game.Data.HistoricalUnitObj(hisNr).HisVarNato(varcounter) > 0 Or game.Data.HistoricalUnitObj(hisNr).HisVarSmall(varcounter) > -1) Then
                                 DrawMod.DrawBlockGradient2(g, x_ofs + marky + 35, 51 + moveblock, 2, 41, game.BradatroCol3, game.BradatroCol2)
-                                dText = Trim(Str(game.Data.HistoricalUnitObj(worldmap).HisVarValue(varcounter)))
+                                dText = Trim(Str(game.Data.HistoricalUnitObj(hisNr).HisVarValue(varcounter)))
                                 nText = g.MeasureString(dText, game.BradatroFont8b)
                                 ' The value is centred 18 px into its 35 px slot.
                                 moneyblockxleft = x_ofs + marky + 18 - (nText.Width / 2)
                                 DrawMod.DrawTextColouredBradatro(g, dText, game.BradatroFont8b, moneyblockxleft, 73 + moveblock, Color.White, False)
-                                If game.Data.HistoricalUnitObj(worldmap).HisVarSmall(varcounter) > -1 Then
-                                    paintbitmap = BitmapStore.GetBitmap(game.Data.SmallPicNr(game.Data.HistoricalUnitObj(worldmap).HisVarSmall(varcounter)), 0)
+                                If game.Data.HistoricalUnitObj(hisNr).HisVarSmall(varcounter) > -1 Then
+                                    paintbitmap = BitmapStore.GetBitmap(game.Data.SmallPicNr(game.Data.HistoricalUnitObj(hisNr).HisVarSmall(varcounter)), 0)
                                     DrawMod.DrawSimple(g, paintbitmap, moneyblockxleft, 54 + moveblock)
                                 Else
-                                    If game.Data.HistoricalUnitObj(worldmap).HisVarNato(varcounter) < UBound(game.NATO) Then
-                                        paintbitmap = BitmapStore.GetBitmap(game.NATO(game.Data.HistoricalUnitObj(worldmap).HisVarNato(varcounter)), 0)
+                                    If game.Data.HistoricalUnitObj(hisNr).HisVarNato(varcounter) < UBound(game.NATO) Then
+                                        paintbitmap = BitmapStore.GetBitmap(game.NATO(game.Data.HistoricalUnitObj(hisNr).HisVarNato(varcounter)), 0)
                                         DrawMod.DrawSimple(g, paintbitmap, moneyblockxleft, 54 + moveblock)
                                     End If
                                 End If
                                 ' Trait tooltips are added only for the player's own units.
                                 If game.Data.Turn = game.Data.UnitObj(unr).Regime Then
-                                    AddMouse(New Rectangle(moneyblockxleft, 54 + moveblock, 35, 50), "", game.Data.TempString(1200 + game.Data.HistoricalUnitObj(worldmap).HisVarType(varcounter)), -1, -1)
+                                    AddMouse(New Rectangle(moneyblockxleft, 54 + moveblock, 35, 50), "", game.Data.TempString(1200 + game.Data.HistoricalUnitObj(hisNr).HisVarType(varcounter)), -1, -1)
                                 End If
                                 marky = marky + 35
                                 anicount = anicount + 1
@@ -303,7 +303,7 @@ Partial Public Class PlayExtraWindowClass2
                 If game.Data.Round = 0 Then
                     visiblecards = 1
                 End If
-                cardsdisplay = game.Data.HistoricalUnitObj(worldmap).HandCardCounter + 1
+                cardsdisplay = game.Data.HistoricalUnitObj(hisNr).HandCardCounter + 1
                 ' Spreads the hand over the available width, overlapping cards as needed, but
                 ' never more than 107 px per card. Example: width 465 and 5 cards give 93.
                 xgap = marknewblock / Math.Max(1, cardsdisplay)
@@ -320,18 +320,18 @@ Partial Public Class PlayExtraWindowClass2
                         ' If the hand has shrunk since the last hover, clamp to the last card.
                         ' With an empty hand (HandCardCounter -1) this sets 4999, so no card is
                         ' selected.
-                        If cardhover - 5000 > game.Data.HistoricalUnitObj(worldmap).HandCardCounter Then
-                            cardhover = game.Data.HistoricalUnitObj(worldmap).HandCardCounter + 5000
+                        If cardhover - 5000 > game.Data.HistoricalUnitObj(hisNr).HandCardCounter Then
+                            cardhover = game.Data.HistoricalUnitObj(hisNr).HandCardCounter + 5000
                         End If
                         If cardhover >= 5000 Then
-                            selectedcard = game.Data.HistoricalUnitObj(worldmap).HandCard(cardhover - 5000)
+                            selectedcard = game.Data.HistoricalUnitObj(hisNr).HandCard(cardhover - 5000)
                         End If
                     Else
-                        selectedcard = game.Data.HistoricalUnitObj(worldmap).DeckCard(cardhover - 7000)
+                        selectedcard = game.Data.HistoricalUnitObj(hisNr).DeckCard(cardhover - 7000)
                         selectedcardpos = True
                     End If
                     ' At most 16 cards (indices 0 to 15) are drawn.
-                    temprowneeded = Math.Min(15, game.Data.HistoricalUnitObj(worldmap).HandCardCounter)
+                    temprowneeded = Math.Min(15, game.Data.HistoricalUnitObj(hisNr).HandCardCounter)
                     anicount = x_ofs + 110
                     marky = 64
                     For counter = 0 To temprowneeded
@@ -339,18 +339,18 @@ Partial Public Class PlayExtraWindowClass2
                         skipdraw = False
                         ' Matching is by card ID, not position, so every copy of the selected card
                         ' in the hand is drawn dimmed.
-                        If selectedcard = game.Data.HistoricalUnitObj(worldmap).HandCard(counter) Then
+                        If selectedcard = game.Data.HistoricalUnitObj(hisNr).HandCard(counter) Then
                             skipdraw = True
                         End If
                         If skipdraw Then
-                            paintbitmap = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(unr).Regime, game.Data.HistoricalUnitObj(worldmap).HandCard(counter), -1, 2, False, 0)
+                            paintbitmap = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(unr).Regime, game.Data.HistoricalUnitObj(hisNr).HandCard(counter), -1, 2, False, 0)
                             DrawMod.Draw(g, paintbitmap, anicount, marky, 0.2, 0.2, 0.2, 1)
                         Else
-                            paintbitmap = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(unr).Regime, game.Data.HistoricalUnitObj(worldmap).HandCard(counter), -1, 2, False, 0)
+                            paintbitmap = game.CustomBitmapObj.DrawActionCardBradatro2(game.Data.UnitObj(unr).Regime, game.Data.HistoricalUnitObj(hisNr).HandCard(counter), -1, 2, False, 0)
                             DrawMod.DrawSimple(g, paintbitmap, anicount, marky)
                         End If
                         ' Click code 5000 plus hand position, read back through cardhover.
-                        AddMouse(New Rectangle(anicount, marky, 105, 147), "HAND CARD", game.Data.ActionCardObj(game.Data.HistoricalUnitObj(worldmap).HandCard(counter)).Title & Chr(13) & Chr(10) & "Click it to select it.", 5000 + counter, -1)
+                        AddMouse(New Rectangle(anicount, marky, 105, 147), "HAND CARD", game.Data.ActionCardObj(game.Data.HistoricalUnitObj(hisNr).HandCard(counter)).Title & Chr(13) & Chr(10) & "Click it to select it.", 5000 + counter, -1)
                         ' With xgap under 105 the cards overlap, each later card drawn over the
                         ' previous one.
                         anicount = anicount + xgap
