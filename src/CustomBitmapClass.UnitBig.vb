@@ -1355,8 +1355,12 @@ Partial Public Class CustomBitmapClass
 
         ' With toG supplied the drawing exists only on toG. tmpbmp3 is never assigned here, so
         ' that path returns Nothing.
-        If IsNothing(toG) Then g2.Dispose()
-        If IsNothing(toG) Then Return tmpbmp2b Else Return tmpbmp3
+        If IsNothing(toG) Then
+            g2.Dispose()
+            Return tmpbmp2b
+        Else
+            Return tmpbmp3
+        End If
 
     End Function
 

@@ -245,14 +245,13 @@ Partial Public Class PlayExtraWindowClass2
                                             End If
 
                                             'rotate the hex's unit list until the HQ is on top
+                                            ' The map index is the HQ's own map, so the shift works
+                                            ' on that map's hex at SelectX, SelectY.
                                             z = game.Data.UnitObj(temp).Map
                                             If game.Data.UnitObj(temp).X > -1 Then
                                             Do Until game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitList(0) = temp
 
                                                 tempunit = game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitList(game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitCounter)
-                                                ' The map index is the HQ's own map, so the shift
-                                                ' works on that map's hex at SelectX, SelectY.
-                                                z = game.Data.UnitObj(temp).Map
                                                 If game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitCounter > 0 Then
                                                     For k = game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitCounter To 1 Step -1
                                                         game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitList(k) = game.Data.MapObj(z).HexObj(game.SelectX, game.SelectY).UnitList(k - 1)
