@@ -100,11 +100,17 @@ Partial Public Class CustomBitmapClass
 
             End If
 
-            ' This reads RegimeObj(regnr), so regnr must be a valid faction here.
+            ' Without a faction (regnr -1) the strength is white, as in the branch below.
             If force > -1 Then
-                red = game.Data.RegimeObj(regnr).Red2
-                green = game.Data.RegimeObj(regnr).Green2
-                blue = game.Data.RegimeObj(regnr).Blue2
+                If regnr > -1 Then
+                    red = game.Data.RegimeObj(regnr).Red2
+                    green = game.Data.RegimeObj(regnr).Green2
+                    blue = game.Data.RegimeObj(regnr).Blue2
+                Else
+                    red = 255
+                    green = 255
+                    blue = 255
+                End If
 
                 x = 0
                 y = 0

@@ -2047,13 +2047,14 @@ Public Class RightSideBar
                             ' Only entered when totman is above 0; with nothing stranded, wd
                             ' equals tw and wprc stays 100. Example: tw 100, totman 10, wd 90
                             ' gives wdp 0.111. With a rule value of 20, wdp2 is 0.2 and wprc is
-                            ' CInt((1 - 0.556) * 100) = 44. The result is clamped to 0..100.
+                            ' CInt((1 - 0.556) * 100) = 44. The result is clamped to 0..100. With
+                            ' all carry stranded (wd 0) the ratio is infinite and the chance 0.
                             If tw > wd Then
                                 Dim wdp As Single = 1
                                 wdp = tw / wd
                                 wdp -= 1
                                 Dim wdp2 As Single = game.Data.RuleVar(490) / 100
-                                wprc = CInt((1 - (wdp / wdp2)) * 100)
+                                wprc = CInt(Math.Max(0, (1 - (wdp / wdp2)) * 100))
                                 If wprc < 0 Then
                                     wprc = 0
                                 End If
@@ -3368,9 +3369,17 @@ Public Class RightSideBar
                             rt1 = "Struc.Pts"
                             rt4 = bbc
 
-                            aac = CStr(CInt(100 * game.Data.LocObj(lg).fuel / (game.Data.LocTypeObj(lt).maxFuel)))
+                            ' A type that stores no fuel or supply counts as full, as the stock
+                            ' checks do.
+                            aac = "100"
+                            If game.Data.LocTypeObj(lt).maxFuel > 0 Then
+                                aac = CStr(CInt(100 * game.Data.LocObj(lg).fuel / (game.Data.LocTypeObj(lt).maxFuel)))
+                            End If
                             aac = aac & "%"
-                            bac = CStr(CInt(100 * game.Data.LocObj(lg).supply / (game.Data.LocTypeObj(lt).maxSupply)))
+                            bac = "100"
+                            If game.Data.LocTypeObj(lt).maxSupply > 0 Then
+                                bac = CStr(CInt(100 * game.Data.LocObj(lg).supply / (game.Data.LocTypeObj(lt).maxSupply)))
+                            End If
                             bac = bac & "%"
                             bbc = CStr(CInt(100 * game.Data.LocObj(lg).StructuralPts / (game.Data.LocTypeObj(lt).StructuralPts)))
                             bbc = bbc & "%"

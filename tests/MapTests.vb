@@ -111,6 +111,15 @@ Public Class MapTests
         Assert.False(DrawsTheDC4Counter(game))
     End Sub
 
+    <Fact>
+    Public Sub DrawHistoryForceWritesTheStrengthOnTheDefaultCounter()
+        Dim game As GameClass = TestGame.Start()
+        ' The classic counter (no DC4 hand-off), no faction (regnr -1): the strength is drawn
+        ' without a faction colour.
+        game.Data.RuleVar(492) = 0
+        Assert.NotNull(game.CustomBitmapObj.DrawHistoryForce(-1, 5, -1))
+    End Sub
+
     ' DrawUnit went through DrawUnit_DC4: only that one gives a unit without a log an empty
     ' txtLog (its warning-triangle test). (Comparing pixels does not work: the DC4 frame of a
     ' unit comes out darker on some draws than on others.)

@@ -173,6 +173,11 @@ Public Class RightSideBarTests
         bar.DoRefresh()
         Assert.True(ShowsLine(game, bar, "* = Mot.chance = 100%"))
         Assert.False(ShowsLine(game, bar, "* = Mot.chance = 0%"))
+        ' Staff too heavy for any truck: more weight is left over than all the carry; the line
+        ' still draws, with its [!] note.
+        game.Data.SFTypeObj(0).Weight = 20
+        bar.DoRefresh()
+        Assert.True(Array.IndexOf(bar.MouseTitle, "[!] = SPECIAL WEIGHT-CARRY SITUATION") > -1)
     End Sub
 
     ''' <summary>
@@ -255,6 +260,8 @@ Public Class RightSideBarTests
     <Fact>
     Public Sub Mode3OpeningASectionKeepsItOpenAndClosesTheOther()
         Dim game As GameClass = TestGame.Start()
+        ' The city's type stores no fuel: the section still opens.
+        game.Data.LocTypeObj(0).maxFuel = 0
         Dim bar As RightSideBar = Pick(game, 9, 5)
         Click(bar, Toggle(bar, 0))
         Click(bar, Toggle(bar, 2))
